@@ -3,6 +3,141 @@ Option Strict On
 Imports System.IO
 Imports System.Text.RegularExpressions
 
+''' <summary>
+''' Where fenrodex finds its files and pages. Installed data lies in AppPath, the user's copies in
+''' AppDataFolder; the folders under the user's profile are created when missing.
+''' </summary>
+Public Class AppSettings
+	Friend Const TabWidth As Integer = 4
+	Friend Shared ReadOnly Property AppProduct As String = "fenrodex"
+	Friend Const AppPage As String = "https://www.fenrodex.com/"
+	Friend Const HelpPage As String = AppPage & "help/"
+	Friend Const DownloadPage As String = AppPage & "download/"
+
+	Friend Shared ReadOnly Property AppPath As String
+		Get
+			Return Path.GetDirectoryName(GetType(AppSettings).Assembly.Location)
+		End Get
+	End Property
+
+	Friend Shared ReadOnly Property AppDataFolder As String
+		Get
+			Return Directory.CreateDirectory(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), AppProduct)).FullName
+		End Get
+	End Property
+
+	Friend Shared ReadOnly Property LocalAppDataFolder As String
+		Get
+			Return Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), AppProduct)
+		End Get
+	End Property
+
+	''' <summary>
+	''' The update's fragment zip unpacks its "VB6 Code" folder into My Documents.
+	''' </summary>
+	Friend Shared ReadOnly Property FragmentsFolder As String
+		Get
+			Return Directory.CreateDirectory(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "VB6 Code")).FullName
+		End Get
+	End Property
+
+	''' <summary>
+	''' Fragments that other fragments include, kept out of the menus.
+	''' </summary>
+	Friend Shared ReadOnly Property SharedHiddenFolder As String
+		Get
+			Return Path.Combine(AppDataFolder, "Shared")
+		End Get
+	End Property
+
+	Friend Shared ReadOnly Property AppToolbarFile As String
+		Get
+			Return Path.Combine(AppPath, "toolbar.xml")
+		End Get
+	End Property
+
+	Friend Shared ReadOnly Property AppPreferencesFile As String
+		Get
+			Return Path.Combine(AppDataFolder, "preferences.txt")
+		End Get
+	End Property
+
+	Friend Shared ReadOnly Property AppPrefixFile As String
+		Get
+			Return Path.Combine(AppDataFolder, "prefixes.txt")
+		End Get
+	End Property
+
+	Friend Shared ReadOnly Property AppDefaultInstancesFile As String
+		Get
+			Return Path.Combine(AppDataFolder, "defaultinstances.txt")
+		End Get
+	End Property
+
+	Friend Shared ReadOnly Property AppVariableNamesFile As String
+		Get
+			Return Path.Combine(AppDataFolder, "variablenames.txt")
+		End Get
+	End Property
+
+	Friend Shared ReadOnly Property LocalVersionFile As String
+		Get
+			Return Path.Combine(AppDataFolder, "version.txt")
+		End Get
+	End Property
+
+	''' <summary>
+	''' The update site is the UpdateSite setting; a relative one lies below AppPath.
+	''' </summary>
+	Friend Shared ReadOnly Property WebVersionFile As String
+		Get
+			Return New Uri(New Uri(AppPath & Path.DirectorySeparatorChar), My.Settings.UpdateSite & "version.txt").AbsoluteUri
+		End Get
+	End Property
+
+	Friend Shared ReadOnly Property WebVbaCodeZipFile As String
+		Get
+			Return New Uri(New Uri(AppPath & Path.DirectorySeparatorChar), My.Settings.UpdateSite & "vb6code.zip").AbsoluteUri
+		End Get
+	End Property
+
+	Friend Shared ReadOnly Property TraceFile As String
+		Get
+			Return Path.Combine(AppDataFolder, "trace.xml")
+		End Get
+	End Property
+
+	''' <summary>
+	''' Tracing is on while this file exists.
+	''' </summary>
+	Friend Shared ReadOnly Property TraceFileFlag As String
+		Get
+			Return Path.Combine(AppDataFolder, "trace.flag")
+		End Get
+	End Property
+
+	Friend Shared ReadOnly Property DiagFile As String
+		Get
+			Return Path.Combine(AppDataFolder, "diag.txt")
+		End Get
+	End Property
+
+	Friend Shared ReadOnly Property IsTraceMode As Boolean
+		Get
+			Return File.Exists(TraceFileFlag)
+		End Get
+	End Property
+
+	''' <summary>
+	''' Diagnostics are on while diag.flag lies beside the diagnostics file.
+	''' </summary>
+	Friend Shared ReadOnly Property IsDiagMode As Boolean
+		Get
+			Return File.Exists(Path.Combine(AppDataFolder, "diag.flag"))
+		End Get
+	End Property
+End Class
+
 Public Class Preferences
 
 	''' <summary>

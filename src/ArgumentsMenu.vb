@@ -39,7 +39,7 @@ Public Class ArgumentsMenu
                 AndAlso CodeContext.CurrentLine.Text.Contains(Procedure.Name) = True Then
                     ' When the ExplicitArguments preference is "-1", only optional arguments are
                     ' listed.
-                    Dim explicitArguments As Boolean = (Preferences.PreferenceValues.ContainsKey("ExplicitArguments") AndAlso Preferences.PreferenceValues("ExplicitArguments") = "-1")
+                    Dim explicitArguments As Boolean = (Preferences.preferenceTable.ContainsKey("ExplicitArguments") AndAlso Preferences.preferenceTable("ExplicitArguments") = "-1")
 
                     For Each arg As Argument In Me.Procedure.Arguments
                         If (explicitArguments = False) OrElse (arg.IsOptional = True) Then

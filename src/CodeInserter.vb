@@ -125,7 +125,7 @@ Class CodeInserter
 
         If _VariablesToDeclare.Count > 0 Then
             strParsedLine = ""
-            If Preferences.PreferenceValues("VariablesSeparateLines") = "-1" Then
+            If Preferences.preferenceTable("VariablesSeparateLines") = "-1" Then
                 For Each var As Variable In _VariablesToDeclare
 
                     Dim includeVariable As Boolean

@@ -233,6 +233,10 @@ Public Class CommandBarButton
         End If
     End Sub
 
+    Private Function Construct(Of T As {New, CommandBarButton})() As T
+        Return Helper.Construct(Of CommandBarButton, T)(Me)
+    End Function
+
     Private Sub MenuItem_MouseHover(ByVal sender As Object, ByVal e As System.EventArgs)
         ' Hides any custom tooltip still open from another item.
         AppToolbar.Menu.ExToolTip.Hide(True)
@@ -241,7 +245,7 @@ Public Class CommandBarButton
 
         ' Tooltips show on hover only when the preference exists and holds "-1", the VB True
         ' value.
-        If Preferences.pref.ContainsKey("ShowTooltipOnMouseHover") AndAlso Preferences.pref.Item("ShowTooltipOnMouseHover") = "-1" Then
+        If Preferences.preferenceTable.ContainsKey("ShowTooltipOnMouseHover") AndAlso Preferences.preferenceTable.Item("ShowTooltipOnMouseHover") = "-1" Then
             ShowToolTip()
         End If
     End Sub
@@ -271,6 +275,10 @@ Public Class CommandBarButton
                 If TypeOf (Parent) Is CommandBarPopup Then
                     AppToolbar.LastPopup = CType(Parent, CommandBarPopup)
                 End If
+            Else
+                Using message As New LicMessage()
+                    message.ShowDialog()
+                End Using
             End If
         End If
     End Sub

@@ -129,7 +129,7 @@ Class CommandBarButtonCallProcedure
         Dim variables As New List(Of Variable)
         Dim declareMissingVariables As Boolean
 
-        declareMissingVariables = CBool(Preferences.pref("DeclareVariables"))
+        declareMissingVariables = CBool(Preferences.preferenceTable("DeclareVariables"))
         ' In the immediate window there is no enclosing procedure, so nothing is scanned or
         ' declared.
         If CodeContext.ActiveWindow.Type = VBIDE.vbext_WindowType.vbext_wt_Immediate Then
@@ -139,7 +139,7 @@ Class CommandBarButtonCallProcedure
         End If
         callBuilder = New ProcedureCallCodeBuilder
         ' CBool turns a stored "-1" preference into True.
-        callBuilder.Execute(Me.Procedure, variables, declareMissingVariables, CBool(Preferences.pref("ExplicitArguments")))
+        callBuilder.Execute(Me.Procedure, variables, declareMissingVariables, CBool(Preferences.preferenceTable("ExplicitArguments")))
         Return callBuilder
     End Function
 
@@ -161,7 +161,7 @@ Class CommandBarButtonCallProcedure
         varCode = String.Format(varCode, arraySuffix)
         If Not String.IsNullOrEmpty(_variables) Then
             _variables = _variables + _variablesSeparator
-            If Preferences.pref("VariablesSeparateLines") = "-1" Then
+            If Preferences.preferenceTable("VariablesSeparateLines") = "-1" Then
                 varCode = _currentIndent + "Dim " + varCode
             End If
         Else

@@ -16,7 +16,7 @@ Public Class CommandBarButtonInsertClassModule
         Dim regexTest = "^\p{L}[\w]+$"
         Try
             ' 31 characters is the longest name accepted here.
-            If Not Text.RegularExpressions.Regex.IsMatch(className, regexTest) OrElse className.Length > 31 Then
+            If Not System.Text.RegularExpressions.Regex.IsMatch(className, regexTest) OrElse className.Length > 31 Then
                 ' Every failed check is thrown and shown by the catch below, before any component
                 ' is added.
                 Throw New Exception("Not a legal object name")

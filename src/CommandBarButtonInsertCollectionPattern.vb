@@ -84,9 +84,9 @@ Friend Class CommandBarButtonInsertCollectionPattern
         Dim tempvars As New List(Of Variable)
         Dim builder = New CollectionPatternCodeBuilder
         builder.Execute(Me.CollectionPattern, variables, CodeContext.CurrentLine.IsNewLine, _
-                          Preferences.am("DeclareVariables"), _
-                          Preferences.am("AddFragmentTitle"), _
-                          Preferences.am("AddFragmentTitle"))
+                          Preferences.preferenceTable("DeclareVariables"), _
+                          Preferences.preferenceTable("ExplicitArguments"), _
+                          Preferences.preferenceTable("UseShortSyntaxForItemInCollection"))
 
         Return builder
     End Function

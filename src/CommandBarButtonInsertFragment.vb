@@ -116,8 +116,8 @@ Friend Class CommandBarButtonInsertFragment
         Dim builder = New FragmentCodeBuilder
         builder.Execute(Me.CodeFragment, _
                         currentProcedure, currentProcedureKind, variables, _
-                         Preferences.am("DeclareVariables"), _
-                         Preferences.am("AddFragmentTitle"), fileFragmentName)
+                         Preferences.preferenceTable("DeclareVariables"), _
+                         Preferences.preferenceTable("AddFragmentTitle"), fileFragmentName)
         Return builder
     End Function
 

@@ -8,7 +8,7 @@ Partial Public Class CommandBarButtonMSO
     ''' Overridden by the action classes, which read only their own action element.
     ''' </summary>
     Friend Overridable Overloads Sub Parse(element As XElement)
-        Dim bar As Office.CommandBar = CType(Me.Parent, CommandBar).bv
+        Dim bar As Office.CommandBar = CType(Me.Parent, CommandBar).OfficeBar
         Dim name As String
         If Not bar Is Nothing Then
             Dim button As Office.CommandBarButton
@@ -118,7 +118,7 @@ Partial Public Class CommandBarButtonMSO
                         CType(Me.Inherited, CommandBarButtonMSOOpenUrl).Dispose()
                     End If
                 End If
-                Me.Image.Dispose()
+                If Me.Image IsNot Nothing Then Me.Image.Dispose()
                 Me.Image = Nothing
                 Me.Inherited = Nothing
                 Me.Parent = Nothing

@@ -17,7 +17,7 @@ Partial Public Class CommandBarButtonMenu
     ''' </summary>
     Friend Overloads Sub Parse(element As XElement)
         _xElement = element
-        Dim bar As Office.CommandBar = CType(Me.Parent, CommandBar).bv
+        Dim bar As Office.CommandBar = CType(Me.Parent, CommandBar).OfficeBar
         If Not bar Is Nothing Then
             Dim button As Office.CommandBarButton
             Try
@@ -163,7 +163,7 @@ Partial Public Class CommandBarButtonMenu
                 End If
                 Me.Inherited = Nothing
                 Me.Parent = Nothing
-                Me.Image.Dispose()
+                If Me.Image IsNot Nothing Then Me.Image.Dispose()
                 Me.Image = Nothing
             End If
         End If

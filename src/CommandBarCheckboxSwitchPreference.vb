@@ -20,8 +20,8 @@ Friend Class CommandBarCheckboxSwitchPreference
             _preferenceName = element.Attribute("Preference").Value
 
             ' If the preference is not stored yet, the check state stays as it was.
-            If Preferences.am.ContainsKey(_preferenceName) Then
-                If Preferences.am(_preferenceName) = "-1" Then
+            If Preferences.preferenceTable.ContainsKey(_preferenceName) Then
+                If Preferences.preferenceTable(_preferenceName) = "-1" Then
                     MenuItem.Checked = True
                 Else
                     MenuItem.Checked = False

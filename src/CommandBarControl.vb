@@ -456,8 +456,8 @@ Public Class CommandBarControl
                     ' value of True. A preference key that is not stored fails the rule.
                     Case element.StartsWith("Preference")
                         Dim preference As String = element.Split("="c)(1)
-                        If Preferences.am.ContainsKey(preference) Then
-                            result = (Preferences.am(preference) = "-1")
+                        If Preferences.preferenceTable.ContainsKey(preference) Then
+                            result = (Preferences.preferenceTable(preference) = "-1")
                         Else
                             result = False
                         End If

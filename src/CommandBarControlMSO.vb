@@ -157,7 +157,7 @@ Public Class CommandBarControlMSO
                     Me.Controls.Clear()
                     Me.Controls = Nothing
                 End If
-                Me.Image.Dispose()
+                If Me.Image IsNot Nothing Then Me.Image.Dispose()
                 Me.Image = Nothing
                 Me.Inherited = Nothing
                 Me.Parent = Nothing

@@ -217,7 +217,7 @@ Public Class CommandBarPopup
         ' ShowToolTip sets _isToolTipShown even while the dropdown is closed. The tooltip it
         ' prepared is shown here once the dropdown opens, and then the flag is reset.
         If _isToolTipShown = True Then
-            If Preferences.am.ContainsKey("ShowTooltipOnMouseHover") AndAlso Preferences.am("ShowTooltipOnMouseHover") = "-1" Then
+            If Preferences.preferenceTable.ContainsKey("ShowTooltipOnMouseHover") AndAlso Preferences.preferenceTable("ShowTooltipOnMouseHover") = "-1" Then
                 AppToolbar.Menu.ExToolTip.Show(Me.MenuItem)
             End If
             _isToolTipShown = False
@@ -441,7 +441,7 @@ Public Class CommandBarPopup
     Private Sub MenuItem_MouseHover(sender As Object, e As EventArgs)
         AppToolbar.Menu.ExToolTip.Hide(True)
         AppToolbar.SelectedMenuItem = Me.MenuItem
-        If Preferences.am.ContainsKey("ShowTooltipOnMouseHover") AndAlso Preferences.am("ShowTooltipOnMouseHover") = "-1" Then ShowToolTip(Me)
+        If Preferences.preferenceTable.ContainsKey("ShowTooltipOnMouseHover") AndAlso Preferences.preferenceTable("ShowTooltipOnMouseHover") = "-1" Then ShowToolTip(Me)
     End Sub
 
     ''' <summary>

@@ -461,7 +461,7 @@ Public Class ControlCodeExplorer
                     If IsCodeWindow() Then
                         ProcessCurrentProcedure(xe)
                     End If
-                ElseIf Preferences.Items("ShowCodeExplorer") = "-1" Then
+                ElseIf Preferences.preferenceTable("ShowCodeExplorer") = "-1" Then
                     Preferences.SetPreference("ShowCodeExplorer", "0")
                     Try
                         If AppToolbar.CodeExplorerMenuItem IsNot Nothing Then

@@ -27,7 +27,7 @@ Partial Class FormConstructor
         Help_Button = New Button()
         OK_Button = New Button()
         txtObjectName = New TextBox()
-        txtName = New Label()
+        txtName = New System.Windows.Forms.Label()
         GroupBoxFields = New GroupBox()
         grdControls = New DataGridView()
         txtControlName = New DataGridViewTextBoxColumn()
@@ -183,7 +183,7 @@ Partial Class FormConstructor
     Friend WithEvents OK_Button As Button
     Friend WithEvents Cancel_Button As Button
     Friend WithEvents txtObjectName As TextBox
-    Friend WithEvents txtName As Label
+    Friend WithEvents txtName As System.Windows.Forms.Label
     Friend WithEvents GroupBoxFields As GroupBox
     Friend WithEvents grdControls As DataGridView
     Friend WithEvents txtControlName As DataGridViewTextBoxColumn

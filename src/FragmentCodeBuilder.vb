@@ -47,9 +47,9 @@ Class FragmentCodeBuilder
         End If
         ' The markers are replaced before Parse, which would otherwise treat them as variable
         ' tags. With no current code module, <modulename> becomes empty.
-        Fragment = Text.RegularExpressions.Regex.Replace(Fragment, ModuleNameMarker, ModuleName, RegexOptions.IgnoreCase)
-        Fragment = Text.RegularExpressions.Regex.Replace(Fragment, ProcedureNameMarker, ProcedureName, RegexOptions.IgnoreCase)
-        Fragment = Text.RegularExpressions.Regex.Replace(Fragment, ProcedureTypeMarker, ProcedureType, RegexOptions.IgnoreCase)
+        Fragment = System.Text.RegularExpressions.Regex.Replace(Fragment, ModuleNameMarker, ModuleName, RegexOptions.IgnoreCase)
+        Fragment = System.Text.RegularExpressions.Regex.Replace(Fragment, ProcedureNameMarker, ProcedureName, RegexOptions.IgnoreCase)
+        Fragment = System.Text.RegularExpressions.Regex.Replace(Fragment, ProcedureTypeMarker, ProcedureType, RegexOptions.IgnoreCase)
 
         'Caso especial si en el fragmento se encuentra variable con tag <Object> intentamos esta logica:
         '   recorrer las variables definidas encima del fragmento en orden inverso hasta 
@@ -132,7 +132,7 @@ Class FragmentCodeBuilder
             Dim vf As VariableInFragment = reg.Value
             ' Tag is used as a case-insensitive regex pattern, and it replaces every occurrence of
             ' the tag.
-            Fragment = Text.RegularExpressions.Regex.Replace(Fragment, vf.Tag, vf.Name, RegexOptions.IgnoreCase)
+            Fragment = System.Text.RegularExpressions.Regex.Replace(Fragment, vf.Tag, vf.Name, RegexOptions.IgnoreCase)
         Next
 
         'Si está habilita la preferencia de agregar título AddFragmentTitle agregamos 
@@ -177,7 +177,7 @@ Class FragmentCodeBuilder
         Dim result As New Dictionary(Of String, VariableInFragment)
         Dim exotags As New List(Of String) From {"<cursor>"}
         ' The pattern cannot span a "<". In "a < b <Integer>", only "<Integer>" matches.
-        For Each match As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(Fragment, "<[^<]+?>")
+        For Each match As System.Text.RegularExpressions.Match In System.Text.RegularExpressions.Regex.Matches(Fragment, "<[^<]+?>")
             If exotags.Contains(match.Value.ToLower) Then
                 Continue For
             ElseIf match.Value.ToLower.StartsWith("<include ".ToLower) Then

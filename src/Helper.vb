@@ -1043,7 +1043,7 @@ Exit_:
             ' Names already in brackets need no more. A Nothing name throws, leaving True.
             RequiresBrackets = If((objectName.StartsWith("[") AndAlso
                                                objectName.EndsWith("]")) OrElse
-                                               Text.RegularExpressions.Regex.IsMatch(objectName, VBidentifierPattern), False, True)
+                                               System.Text.RegularExpressions.Regex.IsMatch(objectName, VBidentifierPattern), False, True)
 
         Catch ex As Exception
 

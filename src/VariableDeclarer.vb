@@ -155,7 +155,7 @@ Module VariableDeclarer
             ' Leading indentation is kept. Only later runs of two or more spaces collapse, so "
             ' Dim  x" becomes "    Dim x".
             Dim indentation As String = Space(Result.Length - Result.TrimStart.Length)
-            Result = indentation + Text.RegularExpressions.Regex.Replace(Result.Substring(indentation.Length), "[ ]{2,}", " ")
+            Result = indentation + System.Text.RegularExpressions.Regex.Replace(Result.Substring(indentation.Length), "[ ]{2,}", " ")
         End If
 
         Return Result

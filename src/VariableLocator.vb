@@ -115,7 +115,7 @@ Module VariableLocator
                     ' are dropped whole.
                     If Not CommentPrefixes.Any(Function(x) DoLoop.StartsWith(x)) Then
                         ' For example "Retry: x = 1" becomes "x = 1".
-                        If Text.RegularExpressions.Regex.IsMatch(DoLoop, "^([a-zA-Z0-9_]+)(:)") Then
+                        If System.Text.RegularExpressions.Regex.IsMatch(DoLoop, "^([a-zA-Z0-9_]+)(:)") Then
                             ' Remove a label if it starts at the line beginning.
                             DoLoop = DoLoop.Substring(DoLoop.IndexOf(":") + 1).Trim
                         End If

@@ -104,20 +104,3 @@ Namespace Microsoft.Office.Core
     Public Class CommandBarButton : Inherits CommandBarControl : End Class
     Public Class CommandBarPopup : Inherits CommandBarControl : End Class
 End Namespace
-Namespace Licensing
-    Public Class LicManager : End Class
-    Public Class LicenseItem : End Class
-    Public Enum LicenseState
-        lsNoLicense
-        lsInvalidLicense
-        lsLicensed
-        lsTrialExpired
-        lsTrialRunning
-    End Enum
-End Namespace
-Namespace ExceptionManager
-    Public Class UnhandledExceptionManager : End Class
-End Namespace
-Namespace Digitalis.GUI.Controls
-    Public Class InteractiveToolTip : End Class
-End Namespace

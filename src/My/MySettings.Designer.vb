@@ -43,5 +43,22 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://www.fenrodex.com/update/")> _
+        Public ReadOnly Property UpdateSite() As String
+            Get
+                Return CType(Me("UpdateSite"), String)
+            End Get
+        End Property
     End Class
+
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute()> _
+    Friend Module MySettingsProperty
+        Friend ReadOnly Property Settings() As Global.fenrodex.My.MySettings
+            Get
+                Return Global.fenrodex.My.MySettings.Default
+            End Get
+        End Property
+    End Module
 End Namespace

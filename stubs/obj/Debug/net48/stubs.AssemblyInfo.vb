@@ -15,7 +15,7 @@ Imports System.Reflection
 <Assembly: System.Reflection.AssemblyCompanyAttribute("stubs"),  _
  Assembly: System.Reflection.AssemblyConfigurationAttribute("Debug"),  _
  Assembly: System.Reflection.AssemblyFileVersionAttribute("1.0.0.0"),  _
- Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0+8aff692800586fbecc2a5b1967d3dad2a69807ad"),  _
+ Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0+b24711c7a7b9e167c4fd85fdbd26790fa1713976"),  _
  Assembly: System.Reflection.AssemblyProductAttribute("stubs"),  _
  Assembly: System.Reflection.AssemblyTitleAttribute("stubs"),  _
  Assembly: System.Reflection.AssemblyVersionAttribute("1.0.0.0")> 
