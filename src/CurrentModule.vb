@@ -289,7 +289,7 @@ Friend Module CurrentModule
 
                 If CountOfLines > 0 Then
                     For Line As Integer = CountOfDeclarationLines To (CountOfLines) - 1
-                        Dim strText As String = _codeLines(Line).Replace("Private", "").Replace("Public", "").Replace("Friend", "").Replace("Static", "").Trim()
+                        Dim strText As String = RemoveScopeWords(_codeLines(Line))
 
                         If ProcKind = VBIDE.vbext_ProcKind.vbext_pk_Proc Then
                             If Not strText.StartsWith("Sub " & ProcName & "(") AndAlso Not strText.StartsWith("Function " & ProcName & "(") Then
@@ -365,12 +365,12 @@ Friend Module CurrentModule
                 ' procedures, and the name stays empty.
                 For Index As Integer = Line - 1 To CountOfDeclarationLines - 1 Step -1
                     Dim strLineOrig As String = _codeLines(Index).Trim()
-                    Dim strLine As String = strLineOrig.Replace("Private", "").Replace("Public", "").Replace("Friend", "").Replace("Static", "").Trim()
+                    Dim strLine As String = RemoveScopeWords(strLineOrig)
                     strLine = Helper.RemoveComment(strLine)
 
                     If strLine.EndsWith("End Sub") OrElse strLine.EndsWith("End Function") OrElse strLine.EndsWith("End Property") Then
                         If Index = (Line - 1) Then
-                            If strLine.StartsWith("Function") OrElse strLine.StartsWith("Sub") OrElse strLine.StartsWith("Property") Then
+                            If strLine.StartsWith("Function ") OrElse strLine.StartsWith("Sub ") OrElse strLine.StartsWith("Property ") Then
                                 iResult = ProcNameFromDefLine(strLine)
                                 Exit For
                             End If
@@ -380,7 +380,7 @@ Friend Module CurrentModule
                             Continue For
                         End If
                     Else
-                        If strLine.StartsWith("Function") OrElse strLine.StartsWith("Sub") OrElse strLine.StartsWith("Property") Then
+                        If strLine.StartsWith("Function ") OrElse strLine.StartsWith("Sub ") OrElse strLine.StartsWith("Property ") Then
                             iResult = ProcNameFromDefLine(strLine)
                             Exit For
                         End If
@@ -390,6 +390,13 @@ Friend Module CurrentModule
             Return iResult
         End Get
     End Property
+    ''' <summary>
+    ''' Drops the scope words that open a line: "Private Static Sub A()" gives "Sub A()".
+    ''' </summary>
+    Private Function RemoveScopeWords(line As String) As String
+        Return System.Text.RegularExpressions.Regex.Replace(line, "^\s*((Private|Public|Friend|Static)\s+)*", "").Trim()
+    End Function
+
     ''' <summary>
     ''' Returns the procedure on a given code line.
     ''' </summary>
@@ -405,12 +412,12 @@ Friend Module CurrentModule
                 ' default is an empty name with vbext_pk_Proc.
                 For Index As Integer = Line - 1 To CountOfDeclarationLines - 1 Step -1
                     Dim strLineOrig As String = _codeLines(Index).Trim()
-                    Dim strLine As String = strLineOrig.Replace("Private", "").Replace("Public", "").Replace("Friend", "").Replace("Static", "").Trim()
+                    Dim strLine As String = RemoveScopeWords(strLineOrig)
                     strLine = Helper.RemoveComment(strLine)
 
                     If strLine.EndsWith("End Sub") OrElse strLine.EndsWith("End Function") OrElse strLine.EndsWith("End Property") Then
                         If Index = (Line - 1) Then
-                            If strLine.StartsWith("Function") OrElse strLine.StartsWith("Sub") OrElse strLine.StartsWith("Property") Then
+                            If strLine.StartsWith("Function ") OrElse strLine.StartsWith("Sub ") OrElse strLine.StartsWith("Property ") Then
                                 result = ProcFromDefLine(strLine)
                                 Exit For
                             End If
@@ -420,7 +427,7 @@ Friend Module CurrentModule
                             Continue For
                         End If
                     Else
-                        If strLine.StartsWith("Function") OrElse strLine.StartsWith("Sub") OrElse strLine.StartsWith("Property") Then
+                        If strLine.StartsWith("Function ") OrElse strLine.StartsWith("Sub ") OrElse strLine.StartsWith("Property ") Then
                             result = ProcFromDefLine(strLine)
                             Exit For
                         End If
@@ -453,9 +460,9 @@ Friend Module CurrentModule
                 Dim strLine As String = _codeLines(Line).Trim()
 
                 If strLine.Length > 0 Then
-                    Dim decl As String = strLine.Replace("Private", "").Replace("Public", "").Replace("Friend", "").Replace("Static", "").Trim()
+                    Dim decl As String = RemoveScopeWords(strLine)
 
-                    If decl.StartsWith("Function") OrElse decl.StartsWith("Sub") OrElse decl.StartsWith("Property") Then
+                    If decl.StartsWith("Function ") OrElse decl.StartsWith("Sub ") OrElse decl.StartsWith("Property ") Then
                         hasProc = True
 
                         If Line > 0 Then
@@ -530,17 +537,17 @@ Friend Module CurrentModule
                 Dim strLine As String = _codeLines(Line).Trim()
 
                 If strLine.Length > 0 Then
-                    Dim strText As String = strLine.Replace("Private", "").Replace("Public", "").Replace("Friend", "").Replace("Static", "").Trim()
+                    Dim strText As String = RemoveScopeWords(strLine)
 
-                    If strText.StartsWith("Function") Then
+                    If strText.StartsWith("Function ") Then
                         Exit For
                     End If
 
-                    If strText.StartsWith("Sub") Then
+                    If strText.StartsWith("Sub ") Then
                         Exit For
                     End If
 
-                    If strText.StartsWith("Property") Then
+                    If strText.StartsWith("Property ") Then
                         Exit For
                     End If
                 End If

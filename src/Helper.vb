@@ -459,8 +459,8 @@ OnError:
                 GoTo Exit_
             End If
             Dim llines As Integer = code.ProcCountLines(procName, proctype)
-            ' Accepts lines from start through start + llines inclusive.
-            If line >= start AndAlso line <= start + llines Then
+            ' Accepts lines from start through start + llines - 1, the procedure's last line.
+            If line >= start AndAlso line < start + llines Then
                 result = True
             End If
 

@@ -261,7 +261,7 @@ Friend Module CurrentLine
                     If Not String.IsNullOrEmpty(currentProc.Name) Then
                         ptype = currentProc.Kind
                         Dim strProcStartLine As Integer = CurrentCodeModule.ProcBodyLine(strName, ptype)
-                        Dim strProcLineCount As Integer = CurrentCodeModule.ProcCountLines(strName, ptype)
+                        Dim strProcLineCount As Integer = CurrentCodeModule.ProcCountLines(strName, ptype) - (strProcStartLine - CurrentCodeModule.ProcStartLine(strName, ptype))
                         _procedure = New CurrentProcedure(CurrentCodeModule.Lines(strProcStartLine, strProcLineCount), currentProc)
                         _procedure.ProcBodyStartLine = strProcStartLine
                         ' The end line is inclusive: a start of 10 and a count of 5 give 14.
@@ -408,7 +408,7 @@ Friend Module CurrentLine
             If Procedure.WithBlocks.Count > 0 Then
                 Dim colWithBlocks As New List(Of WithBlock)
                 For Each var In Procedure.WithBlocks
-                    If LineNumber >= var.StartLine AndAlso LineNumber <= var.EndLine Then
+                    If LineNumber >= Procedure.ProcBodyStartLine + var.StartLine AndAlso LineNumber <= Procedure.ProcBodyStartLine + var.EndLine Then
                         colWithBlocks.Add(var)
                     End If
                 Next
