@@ -54,6 +54,8 @@ Partial Public Class CommandBarButtonMenu
         If MenuStrip Is Nothing Then
             CreateContextMenuStrip()
         End If
+        ' Hovering an item shows the tooltip of the menu that is open.
+        AppToolbar.Menu = Me
         ShowContextMenuStrip()
     End Sub
     Friend Sub ShowContextMenuStrip()
