@@ -87,11 +87,18 @@ Public Class Connect : Implements IDTExtensibility
         _addIn = Nothing
         _addIn = Nothing
 
-        System.GC.WaitForFullGCComplete()
+        ' Mono has no full-GC notification and throws NotImplementedException.
+        Try
+            System.GC.WaitForFullGCComplete()
+        Catch ex As NotImplementedException
+        End Try
 
 
         System.GC.Collect()
-        System.GC.WaitForFullGCComplete()
+        Try
+            System.GC.WaitForFullGCComplete()
+        Catch ex As NotImplementedException
+        End Try
 
         If AppSettings.IsDiagMode Then Helper.WriteDiagText("End of OnDisconnection", True)
 
