@@ -1,3 +1,4 @@
+Imports System.Windows.Forms
 Imports VBIDE
 
 ''' <summary>
@@ -13,6 +14,37 @@ Friend Module TestIde
         Dim addIn As IDTExtensibility = New Connect()
         addIn.OnConnection(vbe, vbext_ConnectMode.vbext_cm_Startup, New AddIn(), Nothing)
         Return vbe
+    End Function
+
+    Private _dataLoaded As Boolean
+
+    ''' <summary>
+    ''' Opens a module as Open does and loads the data that start-up loads (data files, prefixes,
+    ''' default instances, preferences), for the actions that read them.
+    ''' </summary>
+    Friend Function OpenWithData(code As String, Optional type As vbext_ComponentType = vbext_ComponentType.vbext_ct_StdModule) As VBE
+        If Not _dataLoaded Then
+            Helper.TestFiles()
+            Helper.GetPrefixes()
+            Helper.GetDefaultInstances()
+            Preferences.Initialize()
+            _dataLoaded = True
+        End If
+        Return Open(code, type)
+    End Function
+
+    ''' <summary>
+    ''' Builds a popup from its toolbar XML under a top-level menu as the toolbar does, opens it, and
+    ''' runs the action of its item with the given caption, as a click does once the licence gate
+    ''' lets it through. Returns the action.
+    ''' </summary>
+    Friend Function Click(popupXml As String, caption As String) As Object
+        Dim menu As New CommandBarButtonMenu() With {.MenuStrip = New ContextMenuStrip()}
+        Dim popup = CType(New CommandBarControl(Xml.Linq.XElement.Parse(popupXml), menu).Inherited, CommandBarPopup)
+        popup.ParseControls(Nothing)
+        Dim action As Object = CType(popup.Controls.First(Function(c) c.Caption = caption).Inherited, CommandBarButton).Inherited
+        action.GetType().InvokeMember("Execute", Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.InvokeMethod, Nothing, action, Nothing)
+        Return action
     End Function
 
     ''' <summary>Places the caret at a 1-based line and column and refreshes the code context.</summary>
