@@ -861,9 +861,16 @@ Exit_:
         Next
     End Sub
 
+    ''' <summary>
+    ''' The message loop of the thread that started the update check, where the update's news is
+    ''' shown; a message box on another thread freezes the IDE's windows.
+    ''' </summary>
+    Private Shared _checkVersionsContext As System.Threading.SynchronizationContext
+
     Friend Shared Sub CheckVersions()
-        ' Runs on its own thread so the caller does not wait for the network; the update and its
-        ' message boxes also run on that thread.
+        ' Runs on its own thread so the caller does not wait for the network; the update runs on
+        ' that thread too.
+        _checkVersionsContext = System.Threading.SynchronizationContext.Current
         Dim VersionCheckThread As New System.Threading.Thread(AddressOf CheckVersionsBackgroundThread)
         VersionCheckThread.Start()
     End Sub
@@ -1002,7 +1009,12 @@ Exit_:
             vb6diff = Directory.GetFiles(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "VB6 Code"), "*.vb6", SearchOption.AllDirectories).Length - vb6Count
 
             If vb6diff > 0 Then
-                MessageBox.Show(vb6diff.ToString + " new fragments have been added", "Code VB updating", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                Dim news As String = vb6diff.ToString + " new fragments have been added"
+                If _checkVersionsContext Is Nothing Then
+                    MessageBox.Show(news, "Code VB updating", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                Else
+                    _checkVersionsContext.Post(Sub(state) MessageBox.Show(news, "Code VB updating", MessageBoxButtons.OK, MessageBoxIcon.Information), Nothing)
+                End If
             End If
 
 

@@ -1089,6 +1089,8 @@ Namespace VBIDE
             Next
             If found Is Nothing Then Throw New ArgumentException("No class registered as '" & ProgId & "'.")
             DocObj = Activator.CreateInstance(found)
+            ' The IDE sites the object in a live window at once: a control gets its handle now, on the calling thread.
+            If TypeOf DocObj Is System.Windows.Forms.Control Then CType(DocObj, System.Windows.Forms.Control).CreateControl()
             Return Add(New Window(_vbe, vbext_WindowType.vbext_wt_ToolWindow, Caption, DocObj))
         End Function
 
