@@ -20,10 +20,10 @@ Friend Class CommandBarButtonDeclareProcedure
         End If
         Dim returnedCode As String = ""
         Dim currentProcedure As String = ""
-        ' Only when the line is a single word is its whole text passed on as the procedure to
+        ' Only when the line is a single word is its trimmed text passed on as the procedure to
         ' rewrite.
         If CodeContext.CurrentLine.HasSingleWord_ScopeProcedure Then
-            currentProcedure = CodeContext.CurrentLine.Text
+            currentProcedure = CodeContext.CurrentLine.Text.Trim
         End If
         returnedCode = ProcedureDeclarer.DeclareProcedure(Me.VBAType, currentProcedure, Me)
         ' Nothing means no declaration was produced, so the current line is left unchanged.

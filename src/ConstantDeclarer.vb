@@ -145,9 +145,9 @@ Module ConstantDeclarer
             phrase &= " " & name
 
 
-            'if the is content to the right of the cursor added and first char is not a comma need to add one
+            'if the is content to the right of the cursor added and first char is not a comma or a comment need to add one
 
-            If right.Trim.Length > 0 AndAlso Not right.Trim.StartsWith(",") Then
+            If right.Trim.Length > 0 AndAlso Not right.Trim.StartsWith(",") AndAlso Not right.Trim.StartsWith("'") Then
                 phrase &= ","
             End If
 

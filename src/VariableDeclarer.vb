@@ -93,10 +93,10 @@ Module VariableDeclarer
             ' clause is appended.
             If textAfterCursor.Trim.Length = 0 AndAlso codeBeforeCursorTrimmed.EndsWith(")") Then
                 ' The cursor is at the end of the line
-                codeToInsert += " " & TypeNameFormatted & "<cursor>"
                 If DynamicArray IsNot Nothing Then
                     TypeNameFormatted += "()"
                 End If
+                codeToInsert += " " & TypeNameFormatted & "<cursor>"
             Else
                 ' Otherwise a declaration is built only at a blank start or inside a parameter
                 ' list. Anywhere else nothing is inserted.
@@ -107,7 +107,7 @@ Module VariableDeclarer
                         ElseIf codeBeforeCursorTrimmed.EndsWith(",") Then
                             codeToInsert += " "
                         ElseIf codeBeforeCursorTrimmed.Contains("(") AndAlso Not (codeBeforeCursorTrimmed.EndsWith("Optional", StringComparison.OrdinalIgnoreCase) OrElse codeBeforeCursorTrimmed.EndsWith("ByRef", StringComparison.OrdinalIgnoreCase) OrElse codeBeforeCursorTrimmed.EndsWith("ByVal", StringComparison.OrdinalIgnoreCase) OrElse codeBeforeCursorTrimmed.EndsWith("ParamArray", StringComparison.OrdinalIgnoreCase)) Then
-                            codeToInsert += ", "
+                            codeToInsert = ", " & codeToInsert
                         End If
                     End If
                     codeToInsert += Prefix & "<cursor>" & VariableName & TypeNameFormatted
@@ -134,7 +134,7 @@ Module VariableDeclarer
             End If
 
             codeToInsert += " " & Prefix & "<cursor>" & VariableName & TypeNameFormatted
-            If textAfterCursor.Trim.Length > 0 AndAlso Not textAfterCursor.Trim.StartsWith(",") Then
+            If textAfterCursor.Trim.Length > 0 AndAlso Not textAfterCursor.Trim.StartsWith(",") AndAlso Not textAfterCursor.Trim.StartsWith("'") Then
                 codeToInsert += ","
             End If
             If textAfterCursor.Trim.Length > 0 AndAlso Not textAfterCursor.StartsWith(" ") Then
