@@ -13,6 +13,8 @@ Friend Module TestIde
         component.Activate()
         Dim addIn As IDTExtensibility = New Connect()
         addIn.OnConnection(vbe, vbext_ConnectMode.vbext_cm_Startup, New AddIn(), Nothing)
+        ' A toolbar unloaded by an earlier test leaves the menus stopped; a new toolbar clears it.
+        AppToolbar.Terminated = False
         Return vbe
     End Function
 
