@@ -206,6 +206,9 @@ Class CodeInserter
                         GetCursorPosition(strParsedLine)
                         strNewCode += strParsedLine
                         _insertedLines += 1
+                    Else
+                        strNewCode += myPrefix & strParsedLine
+                        _insertedLines += 1
                     End If
                 Else
                     strNewCode += myPrefix & strParsedLine
@@ -319,7 +322,8 @@ Class CodeInserter
         SetCursorPosition(_SetCursorOnLineNumber, _SetPositionInLine)
 
         If _useBackSpace Then
-            System.Windows.Forms.SendKeys.SendWait("{BS}")
+            _CurrentCodeModule.ReplaceLine(_SetCursorOnLineNumber, _CurrentCodeModule.Lines(_SetCursorOnLineNumber, 1).Replace(Microsoft.VisualBasic.Chr(160), ""))
+            SetCursorPosition(_SetCursorOnLineNumber, _SetPositionInLine - 1)
         End If
     End Sub
 
@@ -328,7 +332,7 @@ Class CodeInserter
             If Not String.IsNullOrEmpty(fenrodex.CodeContext.CurrentLine.WithVariableName) Then
                 ' Inside a With block, a member access through the With variable is shortened to
                 ' the leading dot. With rs, "rs.Fields" becomes ".Fields".
-                Dim Search As String = "\b" + fenrodex.CodeContext.CurrentLine.WithVariableName + ".\b"
+                Dim Search As String = "\b" + System.Text.RegularExpressions.Regex.Escape(fenrodex.CodeContext.CurrentLine.WithVariableName) + "\.\b"
                 code = System.Text.RegularExpressions.Regex.Replace(code, Search, ".")
             End If
         End If
@@ -376,7 +380,7 @@ Class CodeInserter
                 _useBackSpace = True
                 ' The space before the marker is followed by a non-breaking space (Chr 160), so
                 ' the ordinary space is never the last character. After the cursor is placed,
-                ' Execute sends one backspace to delete this placeholder, leaving the cursor just
+                ' Execute deletes this placeholder as one backspace would, leaving the cursor just
                 ' after the space.
                 codeLine = codeLine.Replace(" <cursor>", " " & Microsoft.VisualBasic.Chr(160) & "<cursor>")
             Else

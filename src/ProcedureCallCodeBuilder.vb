@@ -106,10 +106,8 @@ Friend Class ProcedureCallCodeBuilder
                     ' If there is more than one argument with this kind of type and there are already two 
                     ' variables above the current line, they should be already chosen for the arguments.
                     ' All arguments of this kind have already been checked for variables.
-                    Exit For
                 Else
                     argumentTypesTwoVariables.Add(Argument.TypeX)
-                    Exit For
                 End If
             End If
         Next

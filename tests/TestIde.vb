@@ -11,6 +11,8 @@ Friend Module TestIde
         Dim component As VBComponent = vbe.VBProjects.Add().VBComponents.Add(type)
         component.CodeModule.InsertLines(1, code)
         component.Activate()
+        ' An earlier unload in this process left the toolbar terminated; a new start-up runs it again.
+        AppToolbar.Terminated = False
         Dim addIn As IDTExtensibility = New Connect()
         addIn.OnConnection(vbe, vbext_ConnectMode.vbext_cm_Startup, New AddIn(), Nothing)
         Return vbe
@@ -36,12 +38,14 @@ Friend Module TestIde
     ''' <summary>
     ''' Builds a popup from its toolbar XML under a top-level menu as the toolbar does, opens it, and
     ''' runs the action of its item with the given caption, as a click does once the licence gate
-    ''' lets it through. Returns the action.
+    ''' lets it through. Returns the action. With reflect, the popup's DropDownOpening handler runs
+    ''' too, which adds the *.vb6 files and *.bas procedures of its fragment folder.
     ''' </summary>
-    Friend Function Click(popupXml As String, caption As String) As Object
+    Friend Function Click(popupXml As String, caption As String, Optional reflect As Boolean = False) As Object
         Dim menu As New CommandBarButtonMenu() With {.MenuStrip = New ContextMenuStrip()}
         Dim popup = CType(New CommandBarControl(Xml.Linq.XElement.Parse(popupXml), menu).Inherited, CommandBarPopup)
         popup.ParseControls(Nothing)
+        If reflect Then GetType(CommandBarPopup).GetMethod("MenuItem_Click", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(popup, {Nothing, EventArgs.Empty})
         Dim action As Object = CType(popup.Controls.First(Function(c) c.Caption = caption).Inherited, CommandBarButton).Inherited
         action.GetType().InvokeMember("Execute", Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.InvokeMethod, Nothing, action, Nothing)
         Return action
