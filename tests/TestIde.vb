@@ -11,8 +11,6 @@ Friend Module TestIde
         Dim component As VBComponent = vbe.VBProjects.Add().VBComponents.Add(type)
         component.CodeModule.InsertLines(1, code)
         component.Activate()
-        ' An earlier unload in this process left the toolbar terminated; a new start-up runs it again.
-        AppToolbar.Terminated = False
         Dim addIn As IDTExtensibility = New Connect()
         addIn.OnConnection(vbe, vbext_ConnectMode.vbext_cm_Startup, New AddIn(), Nothing)
         ' A toolbar unloaded by an earlier test leaves the menus stopped; a new toolbar clears it.
