@@ -227,6 +227,8 @@ Public Class AppToolbar
                     SyncLock _currentProjectHelper
                         _currentProjectHelper.Refresh()
                     End SyncLock
+                    ' The public list leaves out the active module, so it is rebuilt for the new one.
+                    VB6Project.Changed = True
                 End If
             End If
             SyncLock _currentProject

@@ -137,7 +137,8 @@ Public Class CommandBarControlMSO
 
     Private disposed As Boolean = False
     ''' <summary>
-    ''' Disposes the concrete control held in Inherited, then the children and the image. Each
+    ''' Disposes the concrete control held in Inherited, then the children. The image belongs to
+    ''' the icon cache, which hands it out again on the next load, so it is only released. Each
     ''' object is released only once.
     ''' </summary>
     Protected Overridable Overloads Sub Dispose(ByVal disposing As Boolean)
@@ -157,7 +158,6 @@ Public Class CommandBarControlMSO
                     Me.Controls.Clear()
                     Me.Controls = Nothing
                 End If
-                If Me.Image IsNot Nothing Then Me.Image.Dispose()
                 Me.Image = Nothing
                 Me.Inherited = Nothing
                 Me.Parent = Nothing

@@ -295,6 +295,11 @@ Public Class CommandBarPopup
                     End If
                 Next
             End If
+            ' Fragment items put separators beside themselves, and the removed placeholder or
+            ' reflected items can leave them at the top, at the bottom or side by side.
+            For x As Integer = Me.MenuItem.DropDownItems.Count - 1 To 0 Step -1
+                If TypeOf Me.MenuItem.DropDownItems.Item(x) Is System.Windows.Forms.ToolStripSeparator AndAlso (x = 0 OrElse x = Me.MenuItem.DropDownItems.Count - 1 OrElse TypeOf Me.MenuItem.DropDownItems.Item(x - 1) Is System.Windows.Forms.ToolStripSeparator) Then Me.MenuItem.DropDownItems.RemoveAt(x)
+            Next
             ' _dropDown also records that the key handlers are attached, so reopening does not
             ' attach them again.
             If _dropDown Is Nothing Then
@@ -480,6 +485,8 @@ Public Class CommandBarPopup
                 Else
                     AppToolbar.Menu.ExToolTip.Source = "VB"
                 End If
+            Else
+                AppToolbar.Menu.ExToolTip.Source = src
             End If
             AppToolbar.Menu.ExToolTip.Code = ""
             AppToolbar.Menu.ExToolTip.GetData()
