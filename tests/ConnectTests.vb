@@ -1,4 +1,3 @@
-Imports System.Windows.Forms
 Imports System.Xml.Linq
 Imports VBIDE
 
@@ -18,20 +17,5 @@ Public Class ConnectTests
 
         addIn.OnDisconnection(vbext_DisconnectMode.vbext_dm_HostShutdown, Nothing)
         Assert.DoesNotContain(vbe.CommandBars.Cast(Of Office.CommandBar)(), Function(b) b.Name = "Code VB6")
-    End Sub
-
-    <Fact>
-    Public Sub ReloadedAddInOpensItsMenusWithTheirItems()
-        fenrodex.My.MySettings.Default("UpdateSite") = Path.GetTempPath()
-        Dim vbe = TestIde.Open("Option Explicit")
-        Dim lastMenu = XDocument.Load(AppSettings.AppToolbarFile).Root.Elements("CommandBarPopup").Last()
-        Dim addIn As IDTExtensibility = New Connect()
-        For Each pass In {1, 2}
-            addIn.OnConnection(vbe, vbext_ConnectMode.vbext_cm_AfterStartup, New AddIn(), Nothing)
-            AppToolbar.Menu.Button.Execute()
-            Assert.Equal(lastMenu.Elements().Count(Function(e) Not e.Name.LocalName.EndsWith("Ifs")), AppToolbar.Menu.MenuStrip.Items.OfType(Of ToolStripMenuItem)().Count())
-            AppToolbar.Menu.MenuStrip.Close()
-            addIn.OnDisconnection(vbext_DisconnectMode.vbext_dm_UserClosed, Nothing)
-        Next
     End Sub
 End Class

@@ -496,12 +496,13 @@ Module IconSelector
             Else
                 Dim f As String = IconFileFromName(IconName)
                 Dim ex As Boolean = File.Exists(f)
+                ' The Image in the cache is handed to every caller for this name. Disposing it in
+                ' one place affects all later callers.
                 If ex Then img = Image.FromFile(f)
                 ExistingImages.Add(IconName, img)
             End If
         End If
-        ' Each caller gets its own copy of the cached image, since the controls dispose theirs.
-        IconImage = If(img Is Nothing, Nothing, CType(img.Clone(), Image))
+        IconImage = img
     End Function
 
     Private _DefaultIconsFolderName As String
