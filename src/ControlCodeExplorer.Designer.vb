@@ -30,6 +30,7 @@ Partial Class ControlCodeExplorer
         '
         'tvCodeExplorer
         '
+        Me.tvCodeExplorer.AllowDrop = True
         Me.tvCodeExplorer.Dock = System.Windows.Forms.DockStyle.Fill
         Me.tvCodeExplorer.HideSelection = False
         Me.tvCodeExplorer.Location = New System.Drawing.Point(0, 0)

@@ -1251,6 +1251,11 @@ Public Class ControlCodeExplorer
                     key = ProjectFullName(.CodeModule.Parent.Collection.Parent) & KeyDelimiter & .CodeModule.Parent.Name & KeyDelimiter & procName
                     If tvCodeExplorer.SelectedNode Is Nothing OrElse tvCodeExplorer.SelectedNode.Name <> key Then
                         Dim nodes() As TreeNode = tvCodeExplorer.Nodes.Find(key, True)
+                        ' Selecting expands the module, which rebuilds its nodes: expand first, find again.
+                        If nodes IsNot Nothing AndAlso nodes.Length = 1 AndAlso Not nodes(0).Parent.IsExpanded Then
+                            nodes(0).Parent.Expand()
+                            nodes = tvCodeExplorer.Nodes.Find(key, True)
+                        End If
                         ' If no single node matches, the module's procedures have not been loaded
                         ' or are out of date. They are rebuilt, and the selection is made on a
                         ' later tick.
@@ -2364,6 +2369,7 @@ Public Class ControlCodeExplorer
                 ' to its end line before the numbering call.
                 Dim selLine As Integer = proc.ProcBodyStartLine + proc.DeclarationLines
                 Dim selColEnd As Integer = proc.ProcBodyEndLine
+                CodeMod.CodePane.Show()
                 CodeMod.CodePane.SetSelection(selLine, 1, selColEnd, 1000)
                 NumberLines.NumberLinesAdd(0)
             Catch ex As Exception
@@ -2385,6 +2391,7 @@ Public Class ControlCodeExplorer
                 Dim proc As New Procedure(CodeMod, ProcName)
                 Dim selLine As Integer = proc.ProcBodyStartLine + proc.DeclarationLines
                 Dim selColEnd As Integer = proc.ProcBodyEndLine
+                CodeMod.CodePane.Show()
                 CodeMod.CodePane.SetSelection(selLine, 1, selColEnd, 1000)
                 NumberLines.NumberLinesRemove()
             Catch ex As Exception
