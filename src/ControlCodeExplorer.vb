@@ -1261,12 +1261,8 @@ Public Class ControlCodeExplorer
                         ' later tick.
                         If nodes IsNot Nothing AndAlso nodes.Length = 1 Then
                             procTreeNode = CType(nodes(0), TreeNodeEx)
-                            ' Selecting expands a collapsed module; its procedure nodes must not be
-                            ' rebuilt under the node being selected.
-                            _skipExpandProcessing = True
                             tvCodeExplorer.SelectedNode = procTreeNode
                             procTreeNode.EnsureVisible()
-                            _skipExpandProcessing = False
                         Else
                             nodes = tvCodeExplorer.Nodes.Find(ProjectFullName(.CodeModule.Parent.Collection.Parent) & KeyDelimiter & .CodeModule.Parent.Name, True)
                             If nodes IsNot Nothing AndAlso nodes.Length = 1 Then

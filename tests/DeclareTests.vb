@@ -44,6 +44,8 @@ Public Class DeclareTests
         Next
         Dim action As Object = CType(control.Inherited, CommandBarButton).Inherited
         action.GetType().InvokeMember("Execute", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.InvokeMethod, Nothing, action, Nothing)
+        ' The project popup built here belongs to no toolbar; a toolbar's unload would clear it.
+        AppToolbar.CurrentProjectPopup = Nothing
         Return vbe
     End Function
 
