@@ -124,10 +124,7 @@ Public Class ClassCreator
                 ' All declarations come first, then all accessors, separated by one line break.
                 Dim strCodeBlock As String = strDeclarations & vbNewLine & strAccessors
                 If String.IsNullOrEmpty(strCodeBlock) = False Then
-                    Dim insertionLine As Integer = .CodeModule.CountOfLines
-                    ' An empty module has zero lines, but InsertLines needs a line number of at
-                    ' least 1.
-                    If insertionLine = 0 Then insertionLine += 1
+                    Dim insertionLine As Integer = .CodeModule.CountOfLines + 1
                     .CodeModule.InsertLines(insertionLine, strCodeBlock)
                 End If
             End With

@@ -118,7 +118,6 @@ Partial Public Class CommandBarButtonMSO
                         CType(Me.Inherited, CommandBarButtonMSOOpenUrl).Dispose()
                     End If
                 End If
-                If Me.Image IsNot Nothing Then Me.Image.Dispose()
                 Me.Image = Nothing
                 Me.Inherited = Nothing
                 Me.Parent = Nothing

@@ -165,7 +165,6 @@ Partial Public Class CommandBarButtonMenu
                 End If
                 Me.Inherited = Nothing
                 Me.Parent = Nothing
-                If Me.Image IsNot Nothing Then Me.Image.Dispose()
                 Me.Image = Nothing
             End If
         End If

@@ -137,8 +137,8 @@ Public Class CommandBarControlMSO
 
     Private disposed As Boolean = False
     ''' <summary>
-    ''' Disposes the concrete control held in Inherited, then the children and the image. Each
-    ''' object is released only once.
+    ''' Disposes the concrete control held in Inherited, then the children. The image is only let
+    ''' go: IconSelector hands the same image to every load. Each object is released only once.
     ''' </summary>
     Protected Overridable Overloads Sub Dispose(ByVal disposing As Boolean)
         If Not Me.disposed Then
@@ -157,7 +157,6 @@ Public Class CommandBarControlMSO
                     Me.Controls.Clear()
                     Me.Controls = Nothing
                 End If
-                If Me.Image IsNot Nothing Then Me.Image.Dispose()
                 Me.Image = Nothing
                 Me.Inherited = Nothing
                 Me.Parent = Nothing

@@ -136,7 +136,7 @@ Module NumberLines
                                 .ReplaceLine(lngInt, Space(4) & strLineNoSpaces)
                             Else
                                 If Left(.Lines(lngInt, 1), 1) = " " Then
-                                    .ReplaceLine(lngInt, lngInt + lngAddingNumber & strLine)
+                                    .ReplaceLine(lngInt, lngInt + lngAddingNumber & " " & strLine)
                                 Else
                                     .ReplaceLine(lngInt, lngInt + lngAddingNumber & " " & strLineNoSpaces)
                                 End If
@@ -318,7 +318,7 @@ CatchExceptions:
         ' Set the declaration by the enumarated value
         Select Case Declaration
             Case TypeOfDeclaration.declFriend
-                DeclarationString = "PRIVATE "
+                DeclarationString = "FRIEND "
             Case TypeOfDeclaration.declGlobal
                 DeclarationString = "GLOBAL "
             Case TypeOfDeclaration.declPrivate

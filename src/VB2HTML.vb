@@ -128,6 +128,7 @@ Module VB2HTML
                                 lLen_ = lLen_ + 1
                                 i = i + 1
                             Next
+                            sPart = Mid(sBuffer, i, 1)
                             lCol = RGB(0, 127, 0)
                             sHtml = sHtml & "<span style='color:green'>" & Mid(sBuffer, lPos + 1, lLen_) & "</span>"
                             bWasKeyWord = True

@@ -52,7 +52,7 @@ Module VB2RTF
                         l = 1
                         For x = 1 To (lSel - i)
                             If Mid(sBuffer, i + 1, 1) = """" Then
-                                i = i + 2
+                                i = i + 1
                                 l = l + 2
                                 Exit For
                             End If

@@ -81,6 +81,8 @@ Namespace VBIDE
         Public ReadOnly Property Events As New Events()
         Public ReadOnly Property MainWindow As Window
         Public ReadOnly Property ActiveWindow As Window
+        ''' <summary>The editor option Require Variable Declaration: new modules then start with Option Explicit.</summary>
+        Public Property RequireVariableDeclaration As Boolean
         Public Event ActiveCodePaneChanged As EventHandler
 
         Public Sub New()
@@ -405,11 +407,14 @@ Namespace VBIDE
             End Get
         End Property
 
-        ''' <summary>A new empty component named after its type: Module1, Class1, Form1 ...</summary>
+        ''' <summary>A new component named after its type: Module1, Class1, Form1 ...; empty, or holding
+        ''' Option Explicit when the IDE requires variable declaration.</summary>
         Public Function Add(ComponentType As vbext_ComponentType) As VBComponent
             Dim stem As String = Nothing
             If Not BaseNames.TryGetValue(ComponentType, stem) Then stem = "Component"
-            Return AddNew(ComponentType, UniqueName(stem, True), Nothing, Nothing)
+            Dim c = AddNew(ComponentType, UniqueName(stem, True), Nothing, Nothing)
+            If Parent.VBE.RequireVariableDeclaration Then c.CodeModule.InsertLines(1, "Option Explicit")
+            Return c
         End Function
 
         Public Sub Remove(VBComponent As VBComponent)

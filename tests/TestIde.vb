@@ -13,6 +13,9 @@ Friend Module TestIde
         component.Activate()
         Dim addIn As IDTExtensibility = New Connect()
         addIn.OnConnection(vbe, vbext_ConnectMode.vbext_cm_Startup, New AddIn(), Nothing)
+        ' An unload earlier in this process left the toolbar terminated; the toolbar that start-up
+        ' builds clears that, and the menus stop building while it is set.
+        AppToolbar.Terminated = False
         Return vbe
     End Function
 
@@ -50,6 +53,12 @@ Friend Module TestIde
     ''' <summary>Places the caret at a 1-based line and column and refreshes the code context.</summary>
     Friend Sub Caret(vbe As VBE, line As Integer, column As Integer)
         vbe.ActiveCodePane.SetSelection(line, column, line, column)
+        CodeContext.CodeContext.Refresh()
+    End Sub
+
+    ''' <summary>Selects from a 1-based line and column to another and refreshes the code context.</summary>
+    Friend Sub Selection(vbe As VBE, startLine As Integer, startColumn As Integer, endLine As Integer, endColumn As Integer)
+        vbe.ActiveCodePane.SetSelection(startLine, startColumn, endLine, endColumn)
         CodeContext.CodeContext.Refresh()
     End Sub
 
