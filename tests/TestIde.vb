@@ -57,6 +57,12 @@ Friend Module TestIde
         CodeContext.CodeContext.Refresh()
     End Sub
 
+    ''' <summary>Selects from a 1-based line and column to another and refreshes the code context.</summary>
+    Friend Sub Selection(vbe As VBE, startLine As Integer, startColumn As Integer, endLine As Integer, endColumn As Integer)
+        vbe.ActiveCodePane.SetSelection(startLine, startColumn, endLine, endColumn)
+        CodeContext.CodeContext.Refresh()
+    End Sub
+
     Friend Function Text(vbe As VBE) As String
         Dim module1 As CodeModule = vbe.ActiveCodePane.CodeModule
         Return module1.Lines(1, module1.CountOfLines)
