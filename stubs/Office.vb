@@ -40,26 +40,19 @@ Namespace Microsoft.Office.Core
     End Module
 
     Public Class CommandBars
-        Implements IEnumerable
-        Private ReadOnly _bars As New List(Of CommandBar)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _bars.Count
-            End Get
-        End Property
+        Inherits Global.VBIDE.ItemList(Of CommandBar)
 
         ''' <summary>A bar by 1-based number or by name; throws when there is none.</summary>
         Default Public ReadOnly Property Item(Index As Object) As CommandBar
             Get
                 If TypeOf Index Is String Then
-                    Dim bar = _bars.FirstOrDefault(Function(b) String.Equals(b.Name, CStr(Index), StringComparison.OrdinalIgnoreCase))
+                    Dim bar = Items.FirstOrDefault(Function(b) String.Equals(b.Name, CStr(Index), StringComparison.OrdinalIgnoreCase))
                     If bar Is Nothing Then Throw New ArgumentException("No command bar named '" & CStr(Index) & "'.")
                     Return bar
                 End If
                 Dim i = CInt(Index)
-                If i < 1 OrElse i > _bars.Count Then Throw New IndexOutOfRangeException("No command bar number " & i & ".")
-                Return _bars(i - 1)
+                If i < 1 OrElse i > Items.Count Then Throw New IndexOutOfRangeException("No command bar number " & i & ".")
+                Return Items(i - 1)
             End Get
         End Property
 
@@ -70,16 +63,16 @@ Namespace Microsoft.Office.Core
                 barName = CStr(Name)
             Else
                 Dim n = 1
-                While _bars.Any(Function(b) String.Equals(b.Name, "Custom" & n, StringComparison.OrdinalIgnoreCase))
+                While Items.Any(Function(b) String.Equals(b.Name, "Custom" & n, StringComparison.OrdinalIgnoreCase))
                     n += 1
                 End While
                 barName = "Custom" & n
             End If
-            If _bars.Any(Function(b) String.Equals(b.Name, barName, StringComparison.OrdinalIgnoreCase)) Then
+            If Items.Any(Function(b) String.Equals(b.Name, barName, StringComparison.OrdinalIgnoreCase)) Then
                 Throw New ArgumentException("A command bar named '" & barName & "' already exists.")
             End If
             Dim bar As New CommandBar(Me, barName, If(Given(Position), CType(Position, MsoBarPosition), MsoBarPosition.msoBarFloating))
-            _bars.Add(bar)
+            Items.Add(bar)
             Return bar
         End Function
 
@@ -90,12 +83,12 @@ Namespace Microsoft.Office.Core
         End Function
 
         Friend Sub Remove(bar As CommandBar)
-            _bars.Remove(bar)
+            Items.Remove(bar)
         End Sub
 
         ''' <summary>The first control on any bar (popups included) matching every criterion given.</summary>
         Public Function FindControl(Optional Type As Object = Nothing, Optional Id As Object = Nothing, Optional Tag As Object = Nothing, Optional Visible As Object = Nothing) As CommandBarControl
-            For Each bar In _bars.ToList()
+            For Each bar In Items.ToList()
                 Dim found = Find(bar.Controls, Type, Id, Tag, Visible)
                 If found IsNot Nothing Then Return found
             Next
@@ -114,10 +107,6 @@ Namespace Microsoft.Office.Core
                 End If
             Next
             Return Nothing
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return _bars.ToList().GetEnumerator()
         End Function
     End Class
 
@@ -175,19 +164,12 @@ Namespace Microsoft.Office.Core
     End Class
 
     Public Class CommandBarControls
-        Implements IEnumerable
-        Friend ReadOnly Items As New List(Of CommandBarControl)
+        Inherits Global.VBIDE.ItemList(Of CommandBarControl)
         Public ReadOnly Property Parent As CommandBar
 
         Friend Sub New(parent As CommandBar)
             _Parent = parent
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Items.Count
-            End Get
-        End Property
 
         ''' <summary>A control by 1-based number or by caption (accelerator "&amp;" ignored); throws when there is none.</summary>
         Default Public ReadOnly Property Item(Index As Object) As CommandBarControl
@@ -219,10 +201,6 @@ Namespace Microsoft.Office.Core
             Dim at = If(Given(Before), Math.Min(Math.Max(CInt(Before), 1), Items.Count + 1), Items.Count + 1)
             Items.Insert(at - 1, c)
             Return c
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return Items.ToList().GetEnumerator()
         End Function
     End Class
 

@@ -65,6 +65,24 @@ Namespace VBIDE
         Sub OnAddInsUpdate(ByRef custom As Array)
     End Interface
 
+    ''' <summary>The items of an IDE collection, counted and enumerated over a snapshot.</summary>
+    Public MustInherit Class ItemList(Of T)
+        Implements IEnumerable
+        Friend ReadOnly Items As New List(Of T)
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return Items.Count
+            End Get
+        End Property
+
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            SyncLock Items
+                Return Items.ToList().GetEnumerator()
+            End SyncLock
+        End Function
+    End Class
+
     Public Class AddIn
     End Class
 
@@ -247,34 +265,27 @@ Namespace VBIDE
     End Class
 
     Public Class VBProjects
-        Implements IEnumerable
-        Private ReadOnly _items As New List(Of VBProject)
+        Inherits ItemList(Of VBProject)
         Public ReadOnly Property VBE As VBE
 
         Friend Sub New(vbe As VBE)
             _VBE = vbe
         End Sub
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _items.Count
-            End Get
-        End Property
-
         Default Public ReadOnly Property Item(index As Object) As VBProject
             Get
-                Return Lookup(_items, index, Function(p) p.Name, "project")
+                Return Lookup(Items, index, Function(p) p.Name, "project")
             End Get
         End Property
 
         ''' <summary>A new empty project named ProjectN; the first one added becomes the active project.</summary>
         Public Function Add(Optional Type As Object = Nothing, Optional Exclusive As Boolean = False) As VBProject
             Dim n = 1
-            While _items.Any(Function(p) String.Equals(p.Name, "Project" & n, StringComparison.OrdinalIgnoreCase))
+            While Items.Any(Function(p) String.Equals(p.Name, "Project" & n, StringComparison.OrdinalIgnoreCase))
                 n += 1
             End While
             Dim project As New VBProject(Me, "Project" & n)
-            _items.Add(project)
+            Items.Add(project)
             If VBE.ActiveVBProject Is Nothing Then VBE.ActiveVBProject = project
             Return project
         End Function
@@ -283,13 +294,9 @@ Namespace VBIDE
             For Each c As VBComponent In lpc.VBComponents
                 lpc.VBComponents.Remove(c)
             Next
-            _items.Remove(lpc)
-            If VBE.ActiveVBProject Is lpc Then VBE.ActiveVBProject = _items.FirstOrDefault()
+            Items.Remove(lpc)
+            If VBE.ActiveVBProject Is lpc Then VBE.ActiveVBProject = Items.FirstOrDefault()
         End Sub
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return _items.ToList().GetEnumerator()
-        End Function
 
         ' Item by 1-based number or by name (case-insensitive); anything else throws.
         Friend Shared Function Lookup(Of T)(items As List(Of T), index As Object, name As Func(Of T, String), what As String) As T
@@ -356,14 +363,7 @@ Namespace VBIDE
     End Class
 
     Public Class References
-        Implements IEnumerable
-        Friend ReadOnly Items As New List(Of Reference)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Items.Count
-            End Get
-        End Property
+        Inherits ItemList(Of Reference)
 
         Default Public ReadOnly Property Item(index As Object) As Reference
             Get
@@ -380,26 +380,15 @@ Namespace VBIDE
         Public Sub Remove(Reference As Reference)
             Items.Remove(Reference)
         End Sub
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return Items.ToList().GetEnumerator()
-        End Function
     End Class
 
     Public Class _VBComponents
-        Implements IEnumerable
-        Friend ReadOnly Items As New List(Of VBComponent)
+        Inherits ItemList(Of VBComponent)
         Public ReadOnly Property Parent As VBProject
 
         Friend Sub New(parent As VBProject)
             _Parent = parent
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Items.Count
-            End Get
-        End Property
 
         Default Public ReadOnly Property Item(index As Object) As VBComponent
             Get
@@ -472,12 +461,6 @@ Namespace VBIDE
         Public Function AddFile(FileName As String, Optional IsRelatedDocument As Boolean = False) As VBComponent
             If Not IsRelatedDocument Then Return Import(FileName)
             Return AddNew(vbext_ComponentType.vbext_ct_RelatedDocument, UniqueName(Path.GetFileName(FileName), False), Nothing, Nothing)
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            SyncLock Items
-                Return Items.ToList().GetEnumerator()
-            End SyncLock
         End Function
 
         Private Function AddNew(type As vbext_ComponentType, name As String, header As List(Of String), attributes As List(Of String)) As VBComponent
@@ -974,24 +957,13 @@ Namespace VBIDE
     End Class
 
     Public Class CodePanes
-        Implements IEnumerable
-        Friend ReadOnly Items As New List(Of CodePane)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Items.Count
-            End Get
-        End Property
+        Inherits ItemList(Of CodePane)
 
         Default Public ReadOnly Property Item(index As Object) As CodePane
             Get
                 Return VBProjects.Lookup(Items, index, Function(p) p.Window.Caption, "code pane")
             End Get
         End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return Items.ToList().GetEnumerator()
-        End Function
     End Class
 
     Public Class Window
@@ -1055,23 +1027,16 @@ Namespace VBIDE
     End Class
 
     Public Class _Windows
-        Implements IEnumerable
+        Inherits ItemList(Of Window)
         Private ReadOnly _vbe As VBE
-        Private ReadOnly _items As New List(Of Window)
 
         Friend Sub New(vbe As VBE)
             _vbe = vbe
         End Sub
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _items.Count
-            End Get
-        End Property
-
         Default Public ReadOnly Property Item(index As Object) As Window
             Get
-                Return VBProjects.Lookup(_items, index, Function(w) w.Caption, "window")
+                Return VBProjects.Lookup(Items, index, Function(w) w.Caption, "window")
             End Get
         End Property
 
@@ -1099,17 +1064,13 @@ Namespace VBIDE
             Return Add(New Window(_vbe, vbext_WindowType.vbext_wt_ToolWindow, Caption, DocObj))
         End Function
 
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return _items.ToList().GetEnumerator()
-        End Function
-
         Friend Function Add(w As Window) As Window
-            _items.Add(w)
+            Items.Add(w)
             Return w
         End Function
 
         Friend Sub Remove(w As Window)
-            _items.Remove(w)
+            Items.Remove(w)
         End Sub
     End Class
 End Namespace
