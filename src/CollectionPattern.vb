@@ -129,7 +129,11 @@ Class CollectionPatternCodeBuilder
             Case CollectionPattern.ForCount
                 newVariable1.Name = "i"
                 newVariable1.Type = "Long"
-                If Not CodeBuilderHelper.VariableExists(newVariable1, VariablesAboveCurrentLine) Then VariablesToDeclare.Add(newVariable1)
+                If Not CodeBuilderHelper.VariableExists(newVariable1, VariablesAboveCurrentLine) Then
+                    VariablesToDeclare.Add(newVariable1)
+                    ' The loop sets the counter, so it gets no assignment line.
+                    _ReturnVariableName = newVariable1.Name
+                End If
 
                 ' Items are addressed from 0 to Count - 1, so a count of 3 visits 0, 1 and 2.
                 CodeBlock.Add("For i = 0 To " & myBuildString & ".Count - 1")

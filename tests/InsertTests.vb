@@ -85,8 +85,8 @@ Public Class InsertTests
         Assert.Equal(Work("    x = """ & file & """", "    "), TestIde.Text(vbe))
     End Sub
 
-    ' ForCount is left out: it writes "i = " for its counter and leaves its item variable undeclared.
     <Theory>
+    <InlineData("Controls &Loop by Index", "    Dim i As Long|    For i = 0 To f.Controls.Count - 1|        Set ctl = f.Controls.Item(i)|        |    Next i|    ")>
     <InlineData("For &Each Control in parent", "    Dim ctl As Control|    For Each ctl In f.Controls|        |    Next ctl|    ")>
     <InlineData("Controls.&Count", "    Dim iCount As Long|    iCount = f.Controls.Count|    ")>
     <InlineData("Control by &Name", "    Dim strName As String, ctl As Control|    strName = |    Set ctl = f.Controls(strName)|    ")>
