@@ -4,7 +4,7 @@ Imports VBIDE
 Public Class ConnectTests
     <Fact>
     Public Sub LoadBuildsTheBarAndExplorerAndUnloadRemovesTheBar()
-        fenrodex.My.MySettings.Default("UpdateSite") = Path.GetTempPath()
+        fenrodex.My.MySettings.Default("UpdateSite") = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName()) & "/"
         Dim vbe As New VBE()
         vbe.VBProjects.Add().VBComponents.Add(vbext_ComponentType.vbext_ct_StdModule).Activate()
         Dim addIn As IDTExtensibility = New Connect()

@@ -15,7 +15,7 @@ Public Class MenuTests
     Private _strip As ContextMenuStrip
 
     Public Sub New()
-        fenrodex.My.MySettings.Default("UpdateSite") = Path.GetTempPath()
+        fenrodex.My.MySettings.Default("UpdateSite") = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName()) & "/"
         Dim sample = Path.Combine(AppSettings.AppPath, "..", "..", "..", "..", "stubs", "sample")
         Dim project = _vbe.VBProjects.Add()
         _module1 = project.VBComponents.Import(Path.Combine(sample, "Module1.bas"))
