@@ -65,7 +65,7 @@ Friend Class Variable
                 Exit Sub
             End If
             ' As Type?
-            Dim regEx As Regex = New Regex("(?<=As\s)\S+")
+            Dim regEx As Regex = New Regex("(?<=As\s(New\s)?)(?!New\s)\S+")
             Dim matches As MatchCollection = regEx.Matches(variableString)
             ' Only the first As match is used.
             If matches.Count > 0 Then

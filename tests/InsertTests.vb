@@ -64,6 +64,14 @@ Public Class InsertTests
     End Sub
 
     <Fact>
+    Public Sub CallProcedureTakesAnObjectVariableDeclaredAsNew()
+        Dim vbe = TestIde.OpenWithData(String.Join(vbCrLf, "Public Sub Work()", "    Dim names As New Collection", "    ", "End Sub"))
+        TestIde.Caret(vbe, 3, 5)
+        TestIde.Click(Item("&amp;Report", "<CallProcedure Name=""Report"" Kind=""Sub""><Arguments><Items Type=""Collection"" /></Arguments></CallProcedure>"), "&Report")
+        Assert.Equal("    Report names", vbe.ActiveCodePane.CodeModule.Lines(3, 1))
+    End Sub
+
+    <Fact>
     Public Sub InsertNameQuotesTheModuleNameAfterAnEqualSign()
         Dim vbe = OpenWork("    x = ", "    ")
         TestIde.Caret(vbe, 5, 9)
