@@ -1,7 +1,4 @@
 ' The host's part of loading fenrodex: an IDE with the given modules, the add-in connected, the main window run, the add-in unloaded.
-Imports System.IO
-Imports System.Windows.Forms
-Imports VBIDE
 
 Module Program
     Sub Main(args As String())

@@ -1,5 +1,3 @@
-Imports System.Windows.Forms.VisualStyles
-
 ''' <summary>
 ''' A button cell that paints an image for its state instead of a text button. Derived cells set
 ''' the images in LoadImages.
@@ -11,7 +9,7 @@ Public MustInherit Class DataGridViewImageButtonCell
     Protected _buttonImageDisabled As Image
     Protected _buttonImageHot As Image
     Private _enabled As Boolean = True
-    Private _buttonState As PushButtonState = PushButtonState.Normal
+    Private _buttonState As VisualStyles.PushButtonState = VisualStyles.PushButtonState.Normal
 
     Sub New()
         LoadImages()
@@ -26,16 +24,16 @@ Public MustInherit Class DataGridViewImageButtonCell
         End Get
         Set(value As Boolean)
             _enabled = value
-            _buttonState = If(value, PushButtonState.Normal, PushButtonState.Disabled)
+            _buttonState = If(value, VisualStyles.PushButtonState.Normal, VisualStyles.PushButtonState.Disabled)
             If DataGridView IsNot Nothing Then DataGridView.InvalidateCell(Me)
         End Set
     End Property
 
-    Public Property ButtonState As PushButtonState
+    Public Property ButtonState As VisualStyles.PushButtonState
         Get
             Return _buttonState
         End Get
-        Set(value As PushButtonState)
+        Set(value As VisualStyles.PushButtonState)
             If _buttonState <> value Then
                 _buttonState = value
                 If DataGridView IsNot Nothing Then DataGridView.InvalidateCell(Me)
@@ -53,8 +51,8 @@ Public MustInherit Class DataGridViewImageButtonCell
         MyBase.Paint(graphics, clipBounds, cellBounds, rowIndex, elementState, value, formattedValue, errorText, cellStyle, advancedBorderStyle, DataGridViewPaintParts.Background Or DataGridViewPaintParts.Border)
         Dim image As Image
         Select Case _buttonState
-            Case PushButtonState.Disabled : image = _buttonImageDisabled
-            Case PushButtonState.Hot, PushButtonState.Pressed : image = _buttonImageHot
+            Case VisualStyles.PushButtonState.Disabled : image = _buttonImageDisabled
+            Case VisualStyles.PushButtonState.Hot, VisualStyles.PushButtonState.Pressed : image = _buttonImageHot
             Case Else : image = _buttonImageNormal
         End Select
         If image IsNot Nothing Then

@@ -1,8 +1,3 @@
-Imports System.IO
-Imports System.Reflection
-Imports Microsoft.CodeAnalysis
-Imports Microsoft.CodeAnalysis.VisualBasic
-
 ''' <summary>
 ''' Evaluates a Visual Basic expression, such as the one in a fragment's eval tag, by compiling it
 ''' in memory.
@@ -13,15 +8,16 @@ Friend Class EvalProvider
             "Public Module Evaluator" & vbLf & "Public Function Evaluate() As Object" & vbLf &
             "Return " & expression & vbLf & "End Function" & vbLf & "End Module"
         Dim references = {GetType(Object), GetType(Uri), GetType(Enumerable), GetType(Microsoft.VisualBasic.Strings)}.
-            Select(Function(t) CType(MetadataReference.CreateFromFile(t.Assembly.Location), MetadataReference))
-        Dim compilation = VisualBasicCompilation.Create("Eval" & Guid.NewGuid().ToString("N"), {VisualBasicSyntaxTree.ParseText(source)}, references,
-                                                        New VisualBasicCompilationOptions(OutputKind.DynamicallyLinkedLibrary))
-        Using stream As New MemoryStream()
+            Select(Function(t) CType(Microsoft.CodeAnalysis.MetadataReference.CreateFromFile(t.Assembly.Location), Microsoft.CodeAnalysis.MetadataReference))
+        Dim compilation = Microsoft.CodeAnalysis.VisualBasic.VisualBasicCompilation.Create("Eval" & Guid.NewGuid().ToString("N"),
+            {Microsoft.CodeAnalysis.VisualBasic.VisualBasicSyntaxTree.ParseText(source)}, references,
+            New Microsoft.CodeAnalysis.VisualBasic.VisualBasicCompilationOptions(Microsoft.CodeAnalysis.OutputKind.DynamicallyLinkedLibrary))
+        Using stream As New IO.MemoryStream()
             Dim result = compilation.Emit(stream)
             If Not result.Success Then
-                Throw New ArgumentException(String.Join(vbLf, result.Diagnostics.Where(Function(d) d.Severity = DiagnosticSeverity.Error)))
+                Throw New ArgumentException(String.Join(vbLf, result.Diagnostics.Where(Function(d) d.Severity = Microsoft.CodeAnalysis.DiagnosticSeverity.Error)))
             End If
-            Return Assembly.Load(stream.ToArray()).GetType("Evaluator").GetMethod("Evaluate").Invoke(Nothing, Nothing)
+            Return Reflection.Assembly.Load(stream.ToArray()).GetType("Evaluator").GetMethod("Evaluate").Invoke(Nothing, Nothing)
         End Using
     End Function
 End Class

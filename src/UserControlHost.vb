@@ -1,10 +1,8 @@
-Imports System.Runtime.InteropServices
-
 ''' <summary>
 ''' The document object of a tool window: the IDE creates it from its ProgId and the add-in places
 ''' its own control into it.
 ''' </summary>
-<ProgId("fenrodex.UserControlHost"), ComVisible(True)> _
+<Runtime.InteropServices.ProgId("fenrodex.UserControlHost"), Runtime.InteropServices.ComVisible(True)> _
 Public Class UserControlHost
     Inherits UserControl
 

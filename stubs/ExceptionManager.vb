@@ -1,8 +1,5 @@
 ' Stand-in for the ExceptionManager library: it reports an exception to a log file and, where
 ' asked, in a window that does not block the caller.
-Imports System.IO
-Imports System.Reflection
-Imports System.Windows.Forms
 
 Namespace ExceptionManager
     Public Class UnhandledExceptionManager

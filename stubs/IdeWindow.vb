@@ -1,10 +1,5 @@
 ' Stand-in for the VB6 IDE's main window (part of the VBIDE stand-in): the visible command bars as rows of buttons, the active code pane as a text box, and the tool windows docked on the left.
 Option Strict Off
-Imports System.Collections.Generic
-Imports System.Drawing
-Imports System.Linq
-Imports System.Windows.Forms
-Imports Office = Microsoft.Office.Core
 
 Namespace VBIDE
     ''' <summary>The main window of a VBE. Command bars have no events, so a timer re-reads them; the text box and

@@ -1,7 +1,5 @@
 ' Stand-in for Digitalis.GUI.Controls.InteractiveToolTip: shows a control in a borderless window
 ' beside another window for a given time.
-Imports System.Drawing
-Imports System.Windows.Forms
 
 Namespace Digitalis.GUI.Controls
     Public Class InteractiveToolTip

@@ -1,6 +1,5 @@
 ' Stand-in for the Licensing library, whose licence server cannot be had here. It knows one
 ' product, fenrodex, which is never licensed: every validation and activation is refused.
-Imports System.Collections.Generic
 
 Namespace Licensing
     Public Enum LicenseState

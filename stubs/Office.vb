@@ -1,7 +1,5 @@
 ' Stand-in for the Office command bars (Microsoft.Office.Core), which cannot be had here (a COM library of Windows Office): bars and controls kept in memory, written from the add-in's calls; a popup bar shows itself as a Windows Forms context menu.
 Option Strict Off
-Imports System.Collections.Generic
-Imports System.Linq
 
 Namespace Microsoft.Office.Core
     Public Enum MsoControlType

@@ -1,11 +1,5 @@
 ' Stand-in for the VB6 IDE extensibility object model (VBIDE), which cannot be had here (a COM library of the Windows VB6 IDE): an in-memory IDE of projects, components, code modules, panes and windows, written from the add-in's calls.
 Option Strict Off
-Imports System.Collections.Generic
-Imports System.IO
-Imports System.Linq
-Imports System.Text
-Imports System.Text.RegularExpressions
-Imports Office = Microsoft.Office.Core
 
 Namespace VBIDE
     Public Enum vbext_ProcKind

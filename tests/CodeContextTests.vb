@@ -1,6 +1,3 @@
-Imports fenrodex.CodeContext
-Imports VBIDE
-
 Public Class CodeContextTests
     Private Const Sample As String =
         "Option Explicit" & vbCrLf &

@@ -1,7 +1,3 @@
-Imports System.Reflection
-Imports System.Windows.Forms
-Imports VBIDE
-
 ''' <summary>
 ''' The Code Explorer on the sample project (stubs/sample: Class1, Module1), created as start-up
 ''' does (Connect.CodeExplorerToolWindowCreate) and its tool window shown in a form, so that its

@@ -1,8 +1,3 @@
-Imports System.ComponentModel
-Imports System.Drawing
-Imports System.Windows.Forms
-Imports VBIDE
-
 ''' <summary>
 ''' The commands of the Tools and Fragments menus, clicked from their items in toolbar.xml. Where
 ''' no browser, file manager or editor is installed, the start of one fails and a click reports it.

@@ -1,6 +1,3 @@
-Imports System.Xml.Linq
-Imports VBIDE
-
 Public Class ConnectTests
     <Fact>
     Public Sub LoadBuildsTheBarAndExplorerAndUnloadRemovesTheBar()

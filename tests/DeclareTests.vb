@@ -1,7 +1,3 @@
-Imports System.Windows.Forms
-Imports System.Xml.Linq
-Imports VBIDE
-
 ''' <summary>
 ''' The declare actions of the Variable and Procedure menus, clicked through the items of
 ''' toolbar.xml on a module taken from the sample project.

@@ -1,6 +1,3 @@
-Imports System.Windows.Forms
-Imports VBIDE
-
 ''' <summary>
 ''' The insert actions of the toolbar (With, name, collection patterns, fragments, procedure calls,
 ''' arguments, class module), each clicked on a caret in Work and checked by the code it writes.

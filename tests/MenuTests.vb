@@ -1,6 +1,3 @@
-Imports System.Windows.Forms
-Imports VBIDE
-
 ''' <summary>
 ''' The toolbar menus on the sample project (stubs/sample): each test loads fenrodex as the IDE does
 ''' after start-up, opens menus by clicking the Office buttons of the "Code VB6" bar, and unloads it.

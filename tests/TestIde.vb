@@ -1,6 +1,3 @@
-Imports System.Windows.Forms
-Imports VBIDE
-
 ''' <summary>
 ''' Builds an IDE with one project through the VBIDE stand-in and joins fenrodex to it the way the
 ''' IDE does at start-up (OnConnection in Startup mode sets the IDE without building the toolbar).

@@ -1,5 +1,3 @@
-Imports Ionic.Zip
-
 Public Class UpdateTests
     <Fact>
     Public Sub NewerFragmentZipIsDownloadedAndUnpacked()
