@@ -421,7 +421,9 @@ Public Class ControlCodeExplorer
     ''' </summary>
     Private Sub RefreshTree_Tick(sender As Object, e As ElapsedEventArgs)
 
-        If _isBusy Then Exit Sub
+        ' A tick queued before the explorer was disposed finds its timer gone and must not touch
+        ' the shared busy flag or tool window.
+        If _isBusy OrElse IsDisposed Then Exit Sub
 
         ' Initialize sets SynchronizingObject = Me, so Elapsed is already raised on the UI thread
         ' and this branch normally sees InvokeRequired = False.

@@ -290,4 +290,18 @@ Public Class CodeExplorerTests
         Assert.True(WaitFor(Function() Preferences.GetPreferenceValue(Preferences.ShowCodeExplorer) = "0"))
         Assert.Contains("ShowCodeExplorer=0", File.ReadAllText(AppSettings.AppPreferencesFile))
     End Sub
+
+    <Fact>
+    Public Sub ATickLeftByADisposedExplorerDoesNotStopTheNextOne()
+        Dim unloaded As New ControlCodeExplorer()
+        unloaded.Initialize()
+        unloaded.Dispose()
+        Try
+            GetType(ControlCodeExplorer).GetMethod("RefreshTree_Tick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(unloaded, {Nothing, Nothing})
+        Catch ex As TargetInvocationException
+        End Try
+        _vbe.ActiveVBProject.VBComponents.Add(vbext_ComponentType.vbext_ct_VBForm)
+        Assert.True(WaitFor(Function() _explorer.tvCodeExplorer.Nodes.Find("Project1.:.Form1", True).Any()))
+        Assert.True(Connect.CodeExplorerToolWindow.Visible)
+    End Sub
 End Class
