@@ -91,15 +91,19 @@ Public Class AppSettings
 	''' </summary>
 	Friend Shared ReadOnly Property WebVersionFile As String
 		Get
-			Return New Uri(New Uri(AppPath & Path.DirectorySeparatorChar), My.Settings.UpdateSite & "version.txt").AbsoluteUri
+			Return UpdateSiteFile("version.txt")
 		End Get
 	End Property
 
 	Friend Shared ReadOnly Property WebVbaCodeZipFile As String
 		Get
-			Return New Uri(New Uri(AppPath & Path.DirectorySeparatorChar), My.Settings.UpdateSite & "vb6code.zip").AbsoluteUri
+			Return UpdateSiteFile("vb6code.zip")
 		End Get
 	End Property
+
+	Private Shared Function UpdateSiteFile(fileName As String) As String
+		Return New Uri(New Uri(AppPath & Path.DirectorySeparatorChar), My.Settings.UpdateSite & fileName).AbsoluteUri
+	End Function
 
 	Friend Shared ReadOnly Property TraceFile As String
 		Get
