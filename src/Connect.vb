@@ -70,6 +70,9 @@ Public Class Connect : Implements IDTExtensibility
 
         'release all handlers
         If CodeExplorer IsNot Nothing Then CodeExplorer.Dispose()
+        ' The window goes with the explorer, so that a new load builds both again.
+        If CodeExplorerToolWindow IsNot Nothing Then CodeExplorerToolWindow.Close()
+        CodeExplorerToolWindow = Nothing
 
         If _toolbar IsNot Nothing Then
             'release the handlers
@@ -160,7 +163,7 @@ Public Class Connect : Implements IDTExtensibility
 
         Try
 
-            ' The shared window is created only once. Later calls only apply the visibility
+            ' The shared window is created once per load. Later calls only apply the visibility
             ' preference.
             If CodeExplorerToolWindow Is Nothing Then
 

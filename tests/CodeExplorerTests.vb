@@ -10,6 +10,7 @@ Public Class CodeExplorerTests
     Private ReadOnly _explorer As ControlCodeExplorer
     Private ReadOnly _form As New Form() With {.Size = New Drawing.Size(300, 600)}
     Private ReadOnly _answer As New Timer() With {.Interval = 100}
+    Private ReadOnly _addIn As IDTExtensibility
 
     Public Sub New()
         _vbe = TestIde.OpenWithData("")
@@ -20,7 +21,7 @@ Public Class CodeExplorerTests
         Next
         components.Item("Module1").Activate()
         Dim addIn As New Connect()
-        Connect.CodeExplorerToolWindow = Nothing
+        _addIn = addIn
         GetType(Connect).GetMethod("CodeExplorerToolWindowCreate", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(addIn, Nothing)
         _explorer = addIn.CodeExplorer
         _form.Controls.Add(CType(Connect.CodeExplorerToolWindow.HostedObject, Control))
@@ -31,7 +32,7 @@ Public Class CodeExplorerTests
         Preferences.SetPreference(Preferences.ShowCodeExplorer, "-1")
         _answer.Dispose()
         _form.Dispose()
-        Connect.CodeExplorerToolWindow = Nothing
+        _addIn.OnDisconnection(vbext_DisconnectMode.vbext_dm_HostShutdown, Nothing)
     End Sub
 
     ''' <summary>Runs the message loop until the condition holds (at most 3 seconds); returns it.</summary>

@@ -28,8 +28,6 @@ Public Class MenuTests
     Public Sub Dispose() Implements IDisposable.Dispose
         If _strip IsNot Nothing Then _strip.Close()
         _addIn.OnDisconnection(vbext_DisconnectMode.vbext_dm_HostShutdown, Nothing)
-        ' The explorer window is kept for the process; the next test's IDE gets its own.
-        Connect.CodeExplorerToolWindow = Nothing
     End Sub
 
     Private Shared Sub WaitFor(condition As Func(Of Boolean))
