@@ -58,6 +58,9 @@ Namespace Digitalis.GUI.Controls
             _timer.Stop()
             If Not _window.Visible Then Return
             _window.Hide()
+            ' The content leaves the hidden window, so that it is measured on its own until shown again.
+            _window.Controls.Clear()
+            _content = Nothing
             RaiseEvent ToolTipHidden(Me, EventArgs.Empty)
         End Sub
 

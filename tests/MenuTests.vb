@@ -198,6 +198,10 @@ Public Class MenuTests
         Assert.True(tip.Visible)
         Assert.Equal("Leave the For loop", tip.Content.LinkLabelTitle.Text)
         Assert.Equal("Exit For", tip.Content.rtb.Text)
+        Dim size = tip.Content.Size
+        tip.Hide()
+        Raise(exitFor, "OnMouseHover", EventArgs.Empty)
+        Assert.Equal(size, tip.Content.Size)
         tip.Hide()
         exitFor.Select()
         Raise(exitFor.Owner, "OnPreviewKeyDown", New PreviewKeyDownEventArgs(Keys.F1))
