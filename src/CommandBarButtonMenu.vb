@@ -54,11 +54,11 @@ Partial Public Class CommandBarButtonMenu
         If MenuStrip Is Nothing Then
             CreateContextMenuStrip()
         End If
-        ' Hovering an item shows the tooltip of the menu that is open.
-        AppToolbar.Menu = Me
         ShowContextMenuStrip()
     End Sub
     Friend Sub ShowContextMenuStrip()
+        ' Hovering an item shows the tooltip of the menu that is open.
+        AppToolbar.Menu = Me
         Dim x As Integer = AppToolbar.ActionButton.Left
         ' The menu opens at the button's left edge, just below it: Top 40 and Height 22 give y =
         ' 62.
