@@ -202,13 +202,6 @@ Public Class AppToolbar
         BackgroundWorkersCounter = BackgroundWorkersCounter + 1
 
         Try
-            Dim ActiveModuleName As String = String.Empty
-            ' The name is taken up front so the procedures of the module being edited are left out
-            ' of the public list.
-            If _activeModule IsNot Nothing Then
-                ActiveModuleName = _activeModule.Name
-            End If
-
             ' On the first run VB6Project.Changed is set, so the public procedure list is always
             ' built once.
             If _currentProjectHelper Is Nothing Then
@@ -227,8 +220,6 @@ Public Class AppToolbar
                     SyncLock _currentProjectHelper
                         _currentProjectHelper.Refresh()
                     End SyncLock
-                    ' The public list leaves out the active module, so it is rebuilt for the new one.
-                    VB6Project.Changed = True
                 End If
             End If
             SyncLock _currentProject
@@ -252,16 +243,15 @@ Public Class AppToolbar
                             e.Cancel = True
                             Exit Sub
                         ElseIf module1.Type = VBIDE.vbext_ComponentType.vbext_ct_StdModule Then
-                            If module1.Name <> ActiveModuleName Then
-                                For Each proc As Procedure In module1.Procedures
-                                    If Terminated OrElse _bwRefreshCurrentProjectInfo.CancellationPending Then
-                                        e.Cancel = True
-                                        Exit Sub
-                                    ElseIf proc.IsPrivate = False Then
-                                        _projectPublicProcedures.Add(proc)
-                                    End If
-                                Next
-                            End If
+                            ' The active module's procedures are left out when the menu is built.
+                            For Each proc As Procedure In module1.Procedures
+                                If Terminated OrElse _bwRefreshCurrentProjectInfo.CancellationPending Then
+                                    e.Cancel = True
+                                    Exit Sub
+                                ElseIf proc.IsPrivate = False Then
+                                    _projectPublicProcedures.Add(proc)
+                                End If
+                            Next
                         End If
                     Next
                     ' The sorted result is a new list assigned to the field, not the list that was

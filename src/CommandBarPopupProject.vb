@@ -9,6 +9,7 @@ Imports System.Xml.Linq
 ''' </summary>
 Public Class CommandBarPopupProject : Inherits CommandBarPopup
     Private procedures As New Generic.List(Of XElement)
+    Private _listedModule As VBIDE.VBComponent = Nothing
 
     Public Overrides Sub Parse(element As XElement, Optional withControls As Boolean = True)
 
@@ -27,8 +28,8 @@ Public Class CommandBarPopupProject : Inherits CommandBarPopup
     End Sub
 
     ''' <summary>
-    ''' Rebuilds the procedure list. After a project change every control is removed and rebuilt.
-    ''' Otherwise only the active-module entries are replaced.
+    ''' Rebuilds the procedure list. After a project change or a switch of the active module every
+    ''' control is removed and rebuilt. Otherwise only the active-module entries are replaced.
     ''' </summary>
     Public Sub ParseProject()
 
@@ -37,6 +38,10 @@ Public Class CommandBarPopupProject : Inherits CommandBarPopup
 
 
         If AppToolbar.CurrentProject IsNot Nothing Then
+
+            ' The public entries leave out the active module's procedures, so another active
+            ' module rebuilds them.
+            If Connect.CurrentVBE.ActiveCodePane IsNot Nothing AndAlso Connect.CurrentVBE.ActiveCodePane.CodeModule.Parent IsNot _listedModule Then VB6Project.Changed = True
 
             'add the controls to the menu
             If VB6Project.Changed Then 'only parse the project if there has been a change
@@ -87,11 +92,11 @@ Public Class CommandBarPopupProject : Inherits CommandBarPopup
 
 
             'add controls based on module contents
+            Dim procedures As New Generic.List(Of Procedure)
             If Connect.CurrentVBE.ActiveCodePane IsNot Nothing Then
 
                 Dim [module] As VBIDE.VBComponent = Connect.CurrentVBE.ActiveCodePane.CodeModule.Parent
-
-                Dim procedures As New Generic.List(Of Procedure)
+                _listedModule = [module]
 
                 ' Sorted descending because each entry is inserted at index 0, which reverses the
                 ' order. For example Zeta then Alpha ends as Alpha, Zeta.
@@ -107,7 +112,7 @@ Public Class CommandBarPopupProject : Inherits CommandBarPopup
 
                     ' Locked while the shared list is enumerated.
                     SyncLock AppToolbar.ProjectPublicProcedures
-                        ParseProcedures(AppToolbar.ProjectPublicProcedures)
+                        ParseProcedures(AppToolbar.ProjectPublicProcedures.Where(Function(p) Not procedures.Any(Function(a) a.Name = p.Name)).ToList)
                     End SyncLock
 
                 Catch ex As Exception

@@ -121,9 +121,8 @@ Public Class MenuTests
     Public Sub CallMenuListsTheActiveModuleThenThePublicProceduresOfTheOthers()
         Caret(_module1, 16, 5)
         Assert.Equal("Greeting,Main,ShowMessage", Texts(Item("&Procedure/&Call")))
+        ' Right after the switch, before the next background refresh, the module left is listed.
         Caret(_class1, 17, 5)
-        ' The refresh every 5 seconds builds the public list without the module now active.
-        WaitFor(Function() AppToolbar.BackgroundWorkersCounter = 0 AndAlso AppToolbar.ProjectPublicProcedures.ToArray().Any(Function(p) p.Name = "Main"))
         Assert.Equal("Increment,-,Main", Texts(Item("&Procedure/&Call")))
     End Sub
 
