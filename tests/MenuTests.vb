@@ -28,8 +28,6 @@ Public Class MenuTests
     Public Sub Dispose() Implements IDisposable.Dispose
         If _strip IsNot Nothing Then _strip.Close()
         _addIn.OnDisconnection(vbext_DisconnectMode.vbext_dm_HostShutdown, Nothing)
-        ' The explorer window is kept for the process; the next test's IDE gets its own.
-        Connect.CodeExplorerToolWindow = Nothing
     End Sub
 
     Private Shared Sub WaitFor(condition As Func(Of Boolean))
@@ -123,9 +121,8 @@ Public Class MenuTests
     Public Sub CallMenuListsTheActiveModuleThenThePublicProceduresOfTheOthers()
         Caret(_module1, 16, 5)
         Assert.Equal("Greeting,Main,ShowMessage", Texts(Item("&Procedure/&Call")))
+        ' Right after the switch, before the next background refresh, the module left is listed.
         Caret(_class1, 17, 5)
-        ' The refresh every 5 seconds builds the public list without the module now active.
-        WaitFor(Function() AppToolbar.BackgroundWorkersCounter = 0 AndAlso AppToolbar.ProjectPublicProcedures.ToArray().Any(Function(p) p.Name = "Main"))
         Assert.Equal("Increment,-,Main", Texts(Item("&Procedure/&Call")))
     End Sub
 
@@ -200,6 +197,10 @@ Public Class MenuTests
         Assert.True(tip.Visible)
         Assert.Equal("Leave the For loop", tip.Content.LinkLabelTitle.Text)
         Assert.Equal("Exit For", tip.Content.rtb.Text)
+        Dim size = tip.Content.Size
+        tip.Hide()
+        Raise(exitFor, "OnMouseHover", EventArgs.Empty)
+        Assert.Equal(size, tip.Content.Size)
         tip.Hide()
         exitFor.Select()
         Raise(exitFor.Owner, "OnPreviewKeyDown", New PreviewKeyDownEventArgs(Keys.F1))
