@@ -114,7 +114,7 @@ Public Class ClassCreator
                     Dim strTemp As String = ""
                     ' The declaration text comes back in strTemp, and the accessor code is the
                     ' return value.
-                    Dim strTempAccessors As String = PropertyDeclarer.DeclareProperty(f.DataType, strTemp, VB6Helper.NormalizeVBAName(f.Name, 255), True, True, True, False, Nothing)
+                    Dim strTempAccessors As String = PropertyDeclarer.DeclareProperty(f.DataType, strTemp, VB6Helper.NormalizeVBAName(f.Name, 255), True, True, True, False, Nothing, False)
                     If strDeclarations.Length > 0 Then strDeclarations &= vbNewLine
                     strDeclarations &= strTemp
                     If strAccessors.Length > 0 Then strAccessors &= vbNewLine

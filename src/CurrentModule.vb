@@ -150,7 +150,9 @@ Friend Module CurrentModule
                             strResult += ControlChars.CrLf
                         End If
 
-                        If Line = SelectedArea.StartLine Then
+                        If Line = SelectedArea.StartLine AndAlso Line = SelectedArea.EndLine Then
+                            strResult += Lines(Line, 1).Substring(SelectedArea.StartColumn - 1, SelectedArea.EndColumn - SelectedArea.StartColumn)
+                        ElseIf Line = SelectedArea.StartLine Then
                             strResult += Lines(Line, 1).Substring(SelectedArea.StartColumn - 1)
                         ElseIf Line = SelectedArea.EndLine Then
                             strResult += Lines(Line, 1).Substring(0, SelectedArea.EndColumn - 1)

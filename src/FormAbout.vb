@@ -27,12 +27,13 @@ Public NotInheritable Class FormAbout
 #Region "Form Load"
 
     Private Sub FormAbout_Load(sender As Object, e As EventArgs) Handles Me.Load
-        ' Set the title of the form.
+        ' Set the title of the form from fenrodex's own assembly, whatever the host is.
+        Dim info As New ApplicationServices.AssemblyInfo(GetType(FormAbout).Assembly)
         Dim applicationTitle As String
-        If My.Application.Info.Title <> "" Then
-            applicationTitle = My.Application.Info.Title
+        If info.Title <> "" Then
+            applicationTitle = info.Title
         Else
-            applicationTitle = System.IO.Path.GetFileNameWithoutExtension(My.Application.Info.AssemblyName)
+            applicationTitle = System.IO.Path.GetFileNameWithoutExtension(info.AssemblyName)
         End If
         Me.Text = String.Format("About {0}", applicationTitle)
 
@@ -40,8 +41,8 @@ Public NotInheritable Class FormAbout
         Me.LinkLabelSite.Text = "Code VB on the Web"
 
         ' Initialize all of the text displayed on the About Box.
-        Me.LabelVersion.Text = String.Format("Version {0}", My.Application.Info.Version.ToString)
-        Me.LabelCopyright.Text = My.Application.Info.Copyright
+        Me.LabelVersion.Text = String.Format("Version {0}", info.Version.ToString)
+        Me.LabelCopyright.Text = info.Copyright
 
         ShowLicenseStatus()
     End Sub

@@ -79,9 +79,9 @@ Module NumberLines
         With objOR
 
             ''
-            ' Start to set the line number, from the selected line to the
-            ' last line of the selection
-            For lngInt = lngSelStart To intEndProc
+            ' Start to set the line number, from the selected line, or the first line after the
+            ' declarations, to the last line of the selection
+            For lngInt = Math.Max(lngSelStart, .CountOfDeclarationLines + 1) To intEndProc
 
                 ' Get the line
                 strLine = .Lines(lngInt, 1)

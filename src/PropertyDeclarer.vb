@@ -81,7 +81,8 @@ Module PropertyDeclarer
                                     Optional useSet As Boolean = True,
                                     Optional usePublic As Boolean = False,
                                     Optional usePrivate As Boolean = False,
-                                    Optional button As CommandBarButton = Nothing) As String
+                                    Optional button As CommandBarButton = Nothing,
+                                    Optional indent As Boolean = True) As String
 
         Dim ret As String = Nothing
         Dim scope As String = ""
@@ -107,8 +108,8 @@ Module PropertyDeclarer
         End If
         Dim typePrefix As String = GetPrefix(TypeName)
         ' Generated lines copy the current line's indentation, one space per leading whitespace
-        ' character.
-        Dim spaces As String = Space(CodeContext.CurrentLine.Text.Length - CodeContext.CurrentLine.Text.TrimStart.Length)
+        ' character; with indent False (code for a new module) they start at the left margin.
+        Dim spaces As String = If(indent, Space(CodeContext.CurrentLine.Text.Length - CodeContext.CurrentLine.Text.TrimStart.Length), "")
 
         Dim v As New Variable
         ' The backing field is "m" & prefix & name, so a prefix "x" with the name "Count" gives

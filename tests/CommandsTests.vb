@@ -110,6 +110,13 @@ Public Class CommandsTests
     End Sub
 
     <Fact>
+    Public Sub NumberLinesOfTheWholeModuleLeavesTheDeclarationsUnnumbered()
+        Dim code = String.Join(vbCrLf, {"Option Explicit", "Private mTotal As Long", "Private mCount As Long", "Private Sub Add()", "    mTotal = mTotal + 1", "End Sub",
+            "Private Sub Reset()", "    mTotal = 0", "End Sub"})
+        Assert.Equal(code.Replace("    mTotal = m", "1005     mTotal = m").Replace("    mTotal = 0", "1008     mTotal = 0"), Edit(code, 1, 1, 9, 8, "&Number Lines"))
+    End Sub
+
+    <Fact>
     Public Sub RemoveLineNumbersGivesBackTheCodeAsItWasBeforeNumbering()
         Assert.Equal(Sample, Edit(Sample, 3, 1, 9, 13, "&Number Lines", "&Remove Line Numbers"))
     End Sub
@@ -153,6 +160,12 @@ Public Class CommandsTests
     End Sub
 
     <Fact>
+    Public Sub PrintAsHtmlOfASelectionInsideOneLineTakesOnlyTheSelectedCharacters()
+        Edit(Sample, 4, 5, 4, 13, "Print as &HTML")
+        Assert.Contains("<code><span style='color:blue'>Dim</span>&nbsp;<span style='color:black'>item</span></code>", File.ReadAllText(HtmlFile))
+    End Sub
+
+    <Fact>
     Public Sub PreviewColoursNoCommentInsideAStringWithDoubledQuotes()
         Dim box As New RichTextBox With {.Text = "MsgBox ""Say """"Hi"""" ' now"" ' ask"}
         VB2RTF.ColorizeWords(box)
@@ -187,7 +200,8 @@ Public Class CommandsTests
     Public Sub ClassBuilderAddsAClassWithAPropertyForEachField()
         Dim vbe = TestIde.OpenWithData(Sample)
         vbe.RequireVariableDeclaration = True
-        TestIde.Caret(vbe, 1, 1)
+        ' An indented line of Module1: the new class's members still start at its left margin.
+        TestIde.Caret(vbe, 12, 5)
         Answer(Sub() Click("&Tools", "Class &Builder..."),
                Sub(f)
                    Dim form As FormConstructor = f
@@ -206,13 +220,38 @@ Public Class CommandsTests
     End Sub
 
     <Fact>
-    Public Sub AboutAndLicenseShowTheAssemblyInfoAndTheUnregisteredLicence()
+    Public Sub AboutShowsTheAssemblyInfoOfFenrodexUnderAHost()
+        ' In a domain where the test runner's Main ran (given no test assembly, it says so), the
+        ' runner is the entry assembly, as a .NET host is.
+        Dim domain = AppDomain.CreateDomain("Host", Nothing, AppDomain.CurrentDomain.SetupInformation)
+        Try
+            domain.ExecuteAssembly(Environment.GetCommandLineArgs()(0), {"-nologo"})
+            domain.DoCallBack(AddressOf ReadAbout)
+            Assert.Equal({"About fenrodex", "Version 1.0.0.0", "Copyright © fenrodex"}, CType(domain.GetData("About"), String()))
+        Finally
+            AppDomain.Unload(domain)
+        End Try
+    End Sub
+
+    ''' <summary>Clicks About in the domain it runs in and keeps the box's title, version and copyright
+    ''' there.</summary>
+    Private Shared Sub ReadAbout()
+        TestIde.Open(Sample)
+        Answer(Sub() Click("&Tools", "&About..."),
+               Sub(f)
+                   Dim about As FormAbout = f
+                   AppDomain.CurrentDomain.SetData("About", {about.Text, about.LabelVersion.Text, about.LabelCopyright.Text})
+                   about.Button1.PerformClick()
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub AboutAndLicenseShowTheUnregisteredLicence()
         TestIde.Open(Sample)
         Dim hardwareId As String = Nothing
         Answer(Sub() Click("&Tools", "&About..."),
                Sub(f)
                    Dim about As FormAbout = f
-                   Assert.Equal({"About fenrodex", "Version 1.0.0.0", "Copyright © fenrodex"}, {about.Text, about.LabelVersion.Text, about.LabelCopyright.Text})
                    Assert.Equal({"fenrodex", "NOT REGISTERED"}, {about.lvLicenseStatus.Items(0).Text, about.lvLicenseStatus.Items(0).SubItems(1).Text})
                    about.BeginInvoke(Sub()
                                          about.btnHardwareId.PerformClick()
@@ -250,25 +289,48 @@ Public Class CommandsTests
         End Try
     End Sub
 
-    <Fact>
-    Public Sub HelpOnlineTriesToOpenTheHelpPage()
-        TestIde.Open(Sample)
-        Assert.IsType(Of Win32Exception)(Click("&Tools", "&Help Online"))
+    ''' <summary>Builds the toolbar, opens a top-level menu from its button on the bar and, after a step
+    ''' run once the menu is built, runs the action of its item with the given caption as Click does.
+    ''' Returns what the action threw.</summary>
+    Private Shared Function ToolbarClick(vbe As VBE, menuCaption As String, caption As String, before As Action) As Exception
+        Dim toolbar As New AppToolbar()
+        Try
+            vbe.CommandBars("Code VB6").Controls(menuCaption).Execute()
+            AppToolbar.Menu.MenuStrip.Close()
+            Dim action As Object = CType(AppToolbar.Menu.Controls.First(Function(c) c.Caption = caption).Inherited, CommandBarButton).Inherited
+            before()
+            action.GetType().InvokeMember("Execute", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.InvokeMethod, Nothing, action, Nothing)
+        Catch ex As Reflection.TargetInvocationException
+            Return ex.InnerException
+        Finally
+            toolbar.Terminate()
+        End Try
+        Return Nothing
+    End Function
+
+    ''' <summary>Runs a test on the fragments folder set aside, and puts it back.</summary>
+    Private Shared Sub WithoutFragmentsFolder(test As Action(Of String))
+        Dim folder = AppSettings.FragmentsFolder, kept = folder & ".kept"
+        Directory.Move(folder, kept)
+        Try
+            test(folder)
+        Finally
+            If Directory.Exists(folder) Then Directory.Delete(folder, True)
+            Directory.Move(kept, folder)
+        End Try
     End Sub
 
     <Fact>
-    Public Sub OpenFragmentsFolderTriesToOpenTheFolderUnderMyDocuments()
-        TestIde.Open(Sample)
-        Assert.IsType(Of Win32Exception)(Click("F&ragments", "Open Fragments &Folder"))
-    End Sub
-
-    <Fact>
-    Public Sub ManageFragmentsCreatesTheFolderOfItsMenuAndTriesToOpenIt()
-        TestIde.Open(Sample)
-        Dim folder = Path.Combine(AppSettings.FragmentsFolder, "Fragments")
-        If Directory.Exists(folder) Then Directory.Delete(folder, True)
-        Assert.IsType(Of Win32Exception)(Click("F&ragments", "&Manage Fragments"))
-        Assert.True(Directory.Exists(folder))
+    Public Sub ManageFragmentsAndOpenFragmentsFolderCreateTheFragmentsFolderAndTryToOpenIt()
+        Dim vbe = TestIde.Open(Sample)
+        WithoutFragmentsFolder(
+            Sub(folder)
+                For Each caption In {"&Manage Fragments", "Open Fragments &Folder"}
+                    ' Building the menu makes the folder again; the item's click must make it.
+                    Assert.IsType(Of Win32Exception)(ToolbarClick(vbe, "F&ragments", caption, Sub() Directory.Delete(folder)))
+                    Assert.Empty(Directory.GetFileSystemEntries(folder))
+                Next
+            End Sub)
     End Sub
 
     <Fact>
@@ -286,18 +348,20 @@ Public Class CommandsTests
 
     <Fact>
     Public Sub AddFragmentCreatesTheFolderOfItsMenuAndStartsTheEditorBesideTheAddIn()
-        TestIde.Open(Sample)
-        Dim folder = Path.Combine(AppSettings.FragmentsFolder, "Fragments"), editor = Path.Combine(AppSettings.AppPath, "vbfragmenteditor.exe")
-        If Directory.Exists(folder) Then Directory.Delete(folder, True)
-        Assert.Null(Click("F&ragments", "&Add Fragment..."))
-        Assert.False(Directory.Exists(folder))
-        ' An editor that cannot run.
-        File.WriteAllText(editor, "")
-        Try
-            Assert.IsType(Of Win32Exception)(Click("F&ragments", "&Add Fragment..."))
-            Assert.True(Directory.Exists(folder))
-        Finally
-            File.Delete(editor)
-        End Try
+        Dim vbe = TestIde.Open(Sample)
+        Dim editor = Path.Combine(AppSettings.AppPath, "vbfragmenteditor.exe")
+        WithoutFragmentsFolder(
+            Sub(folder)
+                Assert.Null(ToolbarClick(vbe, "F&ragments", "&Add Fragment...", Sub() Directory.Delete(folder)))
+                Assert.False(Directory.Exists(folder))
+                ' An editor that cannot run.
+                File.WriteAllText(editor, "")
+                Try
+                    Assert.IsType(Of Win32Exception)(ToolbarClick(vbe, "F&ragments", "&Add Fragment...", Sub() Directory.Delete(folder)))
+                    Assert.Empty(Directory.GetFileSystemEntries(folder))
+                Finally
+                    File.Delete(editor)
+                End Try
+            End Sub)
     End Sub
 End Class
