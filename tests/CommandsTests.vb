@@ -1,6 +1,7 @@
 ''' <summary>
-''' The commands of the Tools and Fragments menus, clicked from their items in toolbar.xml. Where
-''' no browser, file manager or editor is installed, the start of one fails and a click reports it.
+''' The commands of the Tools and Fragments menus, clicked from their items in toolbar.xml. Mono
+''' cannot hand a page, folder or file to another program, so the start of one throws and a click
+''' reports it.
 ''' </summary>
 Public Class CommandsTests
     Private Const Sample As String =
