@@ -4,7 +4,8 @@ Option Strict Off
 Namespace VBIDE
     ''' <summary>The main window of a VBE. Command bars have no events, so a timer re-reads them; the text box and
     ''' the active code pane follow each other (text and selection), and a tool window's hosted control is shown
-    ''' while its Window is visible.</summary>
+    ''' while its Window is visible. A mouse-down in a tool window or in the text box makes that window (or the code
+    ''' pane's) the VBE's active window.</summary>
     Public Class IdeWindow
         Inherits Form
         Private ReadOnly _vbe As VBE
@@ -28,6 +29,7 @@ Namespace VBIDE
             AddHandler _box.TextChanged, AddressOf BoxTextChanged
             AddHandler _box.KeyUp, Sub() PushSelection()
             AddHandler _box.MouseUp, Sub() PushSelection()
+            AddHandler _box.MouseDown, Sub() If _pane IsNot Nothing Then _pane.Window.SetFocus()
             AddHandler _timer.Tick, AddressOf Tick
             ShowPane(_vbe.ActiveCodePane)
         End Sub
@@ -127,10 +129,19 @@ Namespace VBIDE
                 Dim c = CType(w.HostedObject, Control)
                 c.Dock = DockStyle.Fill
                 page.Controls.Add(c)
+                ActivateOnMouseDown(c, w)
                 _pages.Add(w, page)
                 AddHandler w.VisibleChanged, Sub() OnUi(AddressOf ShowToolWindows)
             Next
             ShowToolWindows()
+        End Sub
+
+        ' A mouse-down in a tool window's control, or in any control inside it, makes that window the active one.
+        Private Sub ActivateOnMouseDown(c As Control, w As Window)
+            AddHandler c.MouseDown, Sub() w.SetFocus()
+            For Each child As Control In c.Controls
+                ActivateOnMouseDown(child, w)
+            Next
         End Sub
 
         ' The visible tool windows, one above the other, each with an equal share of the height.
