@@ -228,8 +228,10 @@ Public Class ControlCodeExplorer
                 End If
 
                 ' A procedure with the same text in the target is replaced after confirmation.
-                ' ProcedureDelete rebuilds targetNode.Nodes, so the loop must exit straight after
-                ' it.
+                ' The target's nodes are built first, as a module never expanded lists only
+                ' (Declarations). ProcedureDelete rebuilds targetNode.Nodes, so the loop must exit
+                ' straight after it.
+                ProceduresToNodes(CType(targetNode, TreeNodeEx))
                 For Each oNode As TreeNode In targetNode.Nodes
                     If oNode.Text = sourceNode.Text Then
                         If (MsgBox("Target module already contains the procedure """ + oNode.Text + """. Replace?", MsgBoxStyle.OkCancel Or MsgBoxStyle.Question) = MsgBoxResult.Cancel) Then
@@ -247,14 +249,18 @@ Public Class ControlCodeExplorer
                     If destNode.Text = WordDeclarations Then
                         insertToLine = targetModule.CodeModule.CountOfDeclarationLines + 1
                     Else
-                        Dim proc As New Procedure(targetModule.CodeModule, destNode.Text.Split(" "c)(0).Trim)
+                        ' The node's kind, "Get" in "Name (Property Get)", picks the property procedure.
+                        Dim procKind As VBIDE.vbext_ProcKind = VBIDE.vbext_ProcKind.vbext_pk_Proc
+                        If destNode.Text.EndsWith(")") Then procKind = [Enum].Parse(GetType(VBIDE.vbext_ProcKind), "vbext_pk_" & destNode.Text.Split(" "c)(2).TrimEnd(")"c))
+                        Dim proc As New Procedure(targetModule.CodeModule, targetModule.CodeModule.ProcBodyLine(destNode.Text.Split(" "c)(0).Trim, procKind))
                         insertToLine = proc.ProcBodyEndLine + 1
                     End If
                 End If
 
-                targetModule.CodeModule.InsertLines(insertToLine, sourceProc.Text)
-                ' The source is deleted only after the insert, so a failing InsertLines leaves the
-                ' original in place.
+                ' The copy takes the lines the delete removes, the comment lines above the header
+                ' included. The source is deleted only after the insert, so a failing InsertLines
+                ' leaves the original in place.
+                targetModule.CodeModule.InsertLines(insertToLine, VBComponentGet(sourceNode).CodeModule.Lines(sourceProc.ProcStartLine, sourceProc.ProcEndLine - sourceProc.ProcStartLine + 1))
                 If e.Effect = DragDropEffects.Move Then
                     ProcedureDelete(sourceNode, True)
                     sourceNode.Remove()
@@ -321,10 +327,10 @@ Public Class ControlCodeExplorer
 
         PositionSet(e.Node, False)
 
-        ' The right-button flag set in MouseDown decides whether the context menu is built and
-        ' shown. MouseClick clears the flag as well, so a stale flag cannot trigger a later left
-        ' click.
-        If RightMouseDown Then
+        ' The right-button flag set in MouseDown, or the click's own button, decides whether the
+        ' context menu is built and shown. MouseClick clears the flag as well, so a stale flag
+        ' cannot trigger a later left click; under Mono it runs before this handler.
+        If RightMouseDown OrElse e.Button = MouseButtons.Right Then
             PopUpMenuCreate()
 
             mnuPopUp.ShowPopup()
@@ -992,15 +998,15 @@ Public Class ControlCodeExplorer
                             ' The node is kept when the text before "(" still equals the project
                             ' name and either there is no file name or the text inside the
                             ' parentheses equals the file name without extension. Otherwise the
-                            ' node is dropped and rebuilt below. Renaming or saving under a new
-                            ' name therefore refreshes the label.
+                            ' node is dropped and rebuilt below. Renaming, saving under a new
+                            ' name or saving for the first time therefore refreshes the label.
                             If ProjectNode.Text.Split("("c)(0).TrimEnd() = vbProject.Name Then
 
                                 If String.IsNullOrEmpty(fileName) Then
                                     Exit For
                                 End If
 
-                                If ProjectNode.Text.Split("("c)(1).TrimEnd().TrimEnd(")"c) = IO.Path.GetFileNameWithoutExtension(fileName) Then
+                                If ProjectNode.Text.Contains("(") AndAlso ProjectNode.Text.Split("("c)(1).TrimEnd().TrimEnd(")"c) = IO.Path.GetFileNameWithoutExtension(fileName) Then
                                     Exit For
                                 End If
 
@@ -1291,7 +1297,9 @@ Public Class ControlCodeExplorer
                     corrNode = tvCodeExplorer.SelectedNode
                 End If
 
-                If corrNode IsNot Nothing Then
+                ' Only the active pane's module is cleaned up: the selection can still be in the
+                ' module selected before, while the caret's module is being rebuilt.
+                If corrNode IsNot Nothing AndAlso corrNode.Name = ProjectFullName(Connect.CurrentVBE.ActiveCodePane.CodeModule.Parent.Collection.Parent) & KeyDelimiter & Connect.CurrentVBE.ActiveCodePane.CodeModule.Parent.Name Then
                     ' remove the nodes of procedures that no longer exist
                     Dim VisProcNames As List(Of String) = GetProceduresNames(Connect.CurrentVBE.ActiveCodePane.CodeModule)
                     If VisProcNames IsNot Nothing AndAlso corrNode IsNot Nothing Then

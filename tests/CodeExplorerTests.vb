@@ -74,14 +74,17 @@ Public Class CodeExplorerTests
     End Sub
 
     ''' <summary>
-    ''' Right-clicks a node, which builds and shows the explorer's popup, then clicks its visible,
-    ''' enabled item with this caption: the shown menu closes, as a click does under Mono, and the
-    ''' item's control is executed, as the menu item does.
+    ''' Right-clicks a node in Mono's order: MouseDown, MouseClick, then MouseUp, in which Mono's
+    ''' tree raises NodeMouseClick before the MouseUp handlers. This builds and shows the explorer's
+    ''' popup; then its visible, enabled item with this caption is clicked: the shown menu closes, as
+    ''' a click does under Mono, and the item's control is executed, as the menu item does.
     ''' </summary>
     Private Sub RightClick(key As String, caption As String)
         Dim target = Node(key)
-        Raise("MouseDown", New MouseEventArgs(MouseButtons.Right, 1, 0, 0, 0))
-        Raise("NodeMouseClick", New TreeNodeMouseClickEventArgs(target, MouseButtons.Right, 1, 0, 0))
+        Dim e As New MouseEventArgs(MouseButtons.Right, 1, target.Bounds.X + 2, target.Bounds.Y + 2, 0)
+        Raise("MouseDown", e)
+        Raise("MouseClick", e)
+        Raise("MouseUp", e)
         Dim items = _vbe.CommandBars("CodeExplorerPopUp").Controls.Cast(Of Office.CommandBarControl)().ToList()
         items.AddRange(items.OfType(Of Office.CommandBarPopup)().Where(Function(p) p.Visible).SelectMany(Function(p) p.Controls.Cast(Of Office.CommandBarControl)()))
         Dim item = items.First(Function(c) c.Visible AndAlso c.Enabled AndAlso c.Caption.Replace("&", "") = caption)
@@ -138,7 +141,7 @@ Public Class CodeExplorerTests
     <Fact>
     Public Sub DraggingAProcedureOntoAnotherModuleMovesItWithinTheProject()
         Drag(Node("Module1.:.ShowMessage"), Node("Class1"))
-        Assert.EndsWith("End Function" & vbCrLf & "Private Sub ShowMessage(ByVal message As String)" & vbCrLf & "    MsgBox message, vbInformation, ""Module1""" & vbCrLf & "End Sub", Code("Class1"))
+        Assert.EndsWith("End Function" & vbCrLf & vbCrLf & "Private Sub ShowMessage(ByVal message As String)" & vbCrLf & "    MsgBox message, vbInformation, ""Module1""" & vbCrLf & "End Sub", Code("Class1"))
         Assert.DoesNotContain("ShowMessage(ByVal", Code("Module1"))
         Assert.Equal("Class1 20,1-20,1", Selection())
     End Sub
@@ -276,7 +279,7 @@ Public Class CodeExplorerTests
         Assert.Equal(Code("Module1"), Code("Module1", 2))
         Assert.True(WaitFor(Function() _explorer.tvCodeExplorer.Nodes.Find("Project2.:.Module1", True).Any()))
         Drag(Node("Class1.:.Increment"), Node("Module1", "Project2"))
-        Assert.EndsWith("End Sub" & vbCrLf & "Public Function Increment(Optional ByVal step As Long = 1) As Long" & vbCrLf & "    mValue = mValue + step" & vbCrLf & "    Increment = mValue" & vbCrLf & "End Function", Code("Module1", 2))
+        Assert.EndsWith("End Sub" & vbCrLf & vbCrLf & "' Adds step to the value and returns the new value." & vbCrLf & "Public Function Increment(Optional ByVal step As Long = 1) As Long" & vbCrLf & "    mValue = mValue + step" & vbCrLf & "    Increment = mValue" & vbCrLf & "End Function", Code("Module1", 2))
         Assert.Contains("Public Function Increment(", Code("Class1"))
     End Sub
 
@@ -303,5 +306,37 @@ Public Class CodeExplorerTests
         _vbe.ActiveVBProject.VBComponents.Add(vbext_ComponentType.vbext_ct_VBForm)
         Assert.True(WaitFor(Function() _explorer.tvCodeExplorer.Nodes.Find("Project1.:.Form1", True).Any()))
         Assert.True(Connect.CodeExplorerToolWindow.Visible)
+    End Sub
+
+    <Fact>
+    Public Sub MovingTheCaretIntoAnUnlistedModuleKeepsTheProceduresOfTheModuleSelectedBefore()
+        _vbe.ActiveCodePane.SetSelection(25, 5, 25, 5)
+        Assert.True(WaitFor(Function() _explorer.tvCodeExplorer.SelectedNode IsNot Nothing AndAlso _explorer.tvCodeExplorer.SelectedNode.Text = "Greeting"))
+        _vbe.ActiveVBProject.VBComponents.Item("Class1").Activate()
+        _vbe.ActiveCodePane.SetSelection(17, 5, 17, 5)
+        Assert.True(WaitFor(Function() _explorer.tvCodeExplorer.SelectedNode?.Text = "Increment"))
+        Assert.Equal({"(Declarations)", "Greeting", "Main", "ShowMessage"}, Texts(Node("Module1")))
+    End Sub
+
+    <Fact>
+    Public Sub AProcedureDroppedOnAnUnexpandedModuleWithThatProcedureAsksBeforeReplacingIt()
+        _vbe.ActiveVBProject.VBComponents.Item("Class1").CodeModule.AddFromString("Public Sub Main()" & vbCrLf & "End Sub")
+        Dim before = Code("Class1")
+        Answer("Cancel")
+        Drag(Node("Module1.:.Main"), Node("Class1"))
+        Assert.Equal(before, Code("Class1"))
+    End Sub
+
+    <Fact>
+    Public Sub AProcedureMovedOntoAPropertyKeepsItsCommentAndLandsBehindThatProperty()
+        Drag(Node("Module1.:.Main"), Node("Class1.:.Name (Property Get)"))
+        Assert.Contains("    Name = mName" & vbCrLf & "End Property" & vbCrLf & vbCrLf & "' Fills the list and shows the greeting." & vbCrLf & "Public Sub Main()", Code("Class1"))
+        Assert.Contains("Public Names As Collection" & vbCrLf & vbCrLf & "' Joins", Code("Module1"))
+    End Sub
+
+    <Fact>
+    Public Sub SavingAProjectForTheFirstTimeShowsItsFileNameInItsLabel()
+        _vbe.ActiveVBProject.FileName = Path.Combine(Path.GetTempPath(), "Tools.vbp")
+        Assert.True(WaitFor(Function() _explorer.tvCodeExplorer.Nodes(0).Text.Trim() = "Project1 (Tools)"))
     End Sub
 End Class
