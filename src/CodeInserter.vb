@@ -72,18 +72,18 @@ Class CodeInserter
         Dim strNewCode As String
         Dim NoNewLine As Boolean = False
 
-        Dim ReturnVariableName As String = String.Empty
+        Dim ReturnVariableNames As New List(Of String)
 
 
         If _ExtraArguments.Count > 0 Then
             For Each arg As String In _ExtraArguments
-                ' Requires at least one character on each side of "=". "ReturnVariable=obj" sets
-                ' ReturnVariableName to "obj", and only the text before a second "=" is kept.
+                ' Requires at least one character on each side of "=". "ReturnVariable=obj" adds
+                ' "obj" to ReturnVariableNames, and only the text before a second "=" is kept.
                 If arg Like "*?=?*" Then
                     Dim args() As String = arg.Split("=")
                     Select Case args.First
                         Case "ReturnVariable"
-                            ReturnVariableName = args(1)
+                            ReturnVariableNames.Add(args(1))
                     End Select
                 Else
                     Select Case arg
@@ -131,12 +131,12 @@ Class CodeInserter
                     Dim includeVariable As Boolean
                     ' The return variable is declared only when the current line is empty. On a
                     ' non-empty line it is left out, and the completed line refers to it.
-                    includeVariable = Not (var.Name = ReturnVariableName AndAlso _CurrentCodeLine.Trim.Length > 0)
+                    includeVariable = Not (ReturnVariableNames.Contains(var.Name) AndAlso _CurrentCodeLine.Trim.Length > 0)
 
                     Dim includeReturnVariableName As Boolean
                     ' The return variable never gets an assignment here, because the generated
                     ' code block assigns it itself.
-                    includeReturnVariableName = Not (var.Name = ReturnVariableName AndAlso _CurrentCodeLine.Trim.Length = 0)
+                    includeReturnVariableName = Not (ReturnVariableNames.Contains(var.Name) AndAlso _CurrentCodeLine.Trim.Length = 0)
 
                     If includeVariable Then
                         strParsedLine = myPrefix & "Dim " & DeclarationMinusDim(var)
@@ -166,7 +166,7 @@ Class CodeInserter
             Else
                 For Each var As Variable In _VariablesToDeclare
                     Dim includeVariable As Boolean
-                    includeVariable = Not (var.Name = ReturnVariableName AndAlso _CurrentCodeLine.Trim.Length > 0)
+                    includeVariable = Not (ReturnVariableNames.Contains(var.Name) AndAlso _CurrentCodeLine.Trim.Length > 0)
 
                     If includeVariable Then
                         If strParsedLine = "" Then
@@ -181,7 +181,7 @@ Class CodeInserter
                 If strNewCode.Length > 0 Then strNewCode += vbCrLf
                 If _VariablesToDeclare.Count = 1 Then
                     Dim includeReturnVariableName As Boolean
-                    includeReturnVariableName = Not (_VariablesToDeclare.First.Name = ReturnVariableName AndAlso _CurrentCodeLine.Trim.Length = 0)
+                    includeReturnVariableName = Not (ReturnVariableNames.Contains(_VariablesToDeclare.First.Name) AndAlso _CurrentCodeLine.Trim.Length = 0)
                     If includeReturnVariableName Then
                         strParsedLine += ": "
                         Dim str As String = String.Empty
@@ -216,7 +216,7 @@ Class CodeInserter
 
                     For Each var As Variable In _VariablesToDeclare
                         Dim includeReturnVariableName As Boolean
-                        includeReturnVariableName = Not (var.Name = ReturnVariableName AndAlso _CurrentCodeLine.Trim.Length = 0)
+                        includeReturnVariableName = Not (ReturnVariableNames.Contains(var.Name) AndAlso _CurrentCodeLine.Trim.Length = 0)
 
                         If includeReturnVariableName Then
                             Dim str As String = String.Empty

@@ -33,7 +33,7 @@ End Class
 Class CollectionPatternCodeBuilder
     Private _CodeBlock As New List(Of String)
     Private _VariablesToDeclare As New List(Of Variable)
-    Private _ReturnVariableName As String
+    Private _ReturnVariableNames As New List(Of String)
     ReadOnly Property CodeBlock As List(Of String)
         Get
             Return _CodeBlock
@@ -44,9 +44,9 @@ Class CollectionPatternCodeBuilder
             Return _VariablesToDeclare
         End Get
     End Property
-    ReadOnly Property ReturnVariableName As String
+    ReadOnly Property ReturnVariableNames As List(Of String)
         Get
-            Return _ReturnVariableName
+            Return _ReturnVariableNames
         End Get
     End Property
 
@@ -120,7 +120,7 @@ Class CollectionPatternCodeBuilder
                     VariablesToDeclare.Add(newVariable1)
                     ' Naming the return variable tells CodeInserter not to add an assignment line
                     ' for it.
-                    _ReturnVariableName = newVariable1.Name
+                    _ReturnVariableNames.Add(newVariable1.Name)
                 End If
                 CodeBlock.Add("For Each " & myItemVar & " In " & myBuildString)
                 ' The tab becomes the indented empty loop body.
@@ -132,7 +132,13 @@ Class CollectionPatternCodeBuilder
                 If Not CodeBuilderHelper.VariableExists(newVariable1, VariablesAboveCurrentLine) Then
                     VariablesToDeclare.Add(newVariable1)
                     ' The loop sets the counter, so it gets no assignment line.
-                    _ReturnVariableName = newVariable1.Name
+                    _ReturnVariableNames.Add(newVariable1.Name)
+                End If
+                ' The loop body sets the item, so it is declared without an assignment line too.
+                Dim itemVariable As New Variable(myItemVar, CollectionPattern.Type)
+                If Not CodeBuilderHelper.VariableExists(itemVariable, VariablesAboveCurrentLine) Then
+                    VariablesToDeclare.Add(itemVariable)
+                    _ReturnVariableNames.Add(itemVariable.Name)
                 End If
 
                 ' Items are addressed from 0 to Count - 1, so a count of 3 visits 0, 1 and 2.
@@ -169,7 +175,6 @@ Class CollectionPatternCodeBuilder
                                 newVariable2.Name = myAdditionalVar
                                 If Not CodeBuilderHelper.VariableExists(newVariable2, VariablesAboveCurrentLine) Then
                                     VariablesToDeclare.Add(newVariable2)
-                                    _ReturnVariableName = newVariable1.Name
                                 End If
                             Case CollectionPattern.ItemByUndecided
                                 ' The marker inside the parentheses makes CodeInserter place the
@@ -209,9 +214,10 @@ Class CollectionPatternCodeBuilder
                 CodeBlock.Add(myBuildString)
 
                 'Variables to add above the current line
-                If Not CodeBuilderHelper.VariableExists(newVariable1, VariablesAboveCurrentLine) Then
+                ' The item or count variable is named only on an empty line.
+                If EmptyLine AndAlso Not CodeBuilderHelper.VariableExists(newVariable1, VariablesAboveCurrentLine) Then
                     VariablesToDeclare.Add(newVariable1)
-                    _ReturnVariableName = newVariable1.Name
+                    _ReturnVariableNames.Add(newVariable1.Name)
                 End If
         End Select
     End Sub

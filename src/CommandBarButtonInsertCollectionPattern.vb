@@ -43,14 +43,8 @@ Friend Class CommandBarButtonInsertCollectionPattern
 
             inserter.VariablesToDeclare = codeBlock.VariablesToDeclare
             inserter.CodeBlock = codeBlock.CodeBlock
-            ' The return variable is handed to the inserter as "ReturnVariable=<name>".
-            If Len(codeBlock.ReturnVariableName) > 0 Then
-                Dim extraArgs As New List(Of String)
-                If Len(codeBlock.ReturnVariableName) > 0 Then
-                    extraArgs.Add("ReturnVariable=" + codeBlock.ReturnVariableName)
-                End If
-                inserter.ExtraArguments = extraArgs
-            End If
+            ' Each return variable is handed to the inserter as "ReturnVariable=<name>".
+            inserter.ExtraArguments = codeBlock.ReturnVariableNames.Select(Function(name) "ReturnVariable=" + name).ToList()
             inserter.Execute()
         End If
 

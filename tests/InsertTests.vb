@@ -91,15 +91,26 @@ Public Class InsertTests
     End Sub
 
     <Theory>
-    <InlineData("Controls &Loop by Index", "    Dim i As Long|    For i = 0 To f.Controls.Count - 1|        Set ctl = f.Controls.Item(i)|        |    Next i|    ")>
+    <InlineData("Controls &Loop by Index", "    Dim i As Long, ctl As Control|    For i = 0 To f.Controls.Count - 1|        Set ctl = f.Controls.Item(i)|        |    Next i|    ")>
     <InlineData("For &Each Control in parent", "    Dim ctl As Control|    For Each ctl In f.Controls|        |    Next ctl|    ")>
     <InlineData("Controls.&Count", "    Dim iCount As Long|    iCount = f.Controls.Count|    ")>
     <InlineData("Control by &Name", "    Dim strName As String, ctl As Control|    strName = |    Set ctl = f.Controls(strName)|    ")>
     <InlineData("Cont&rols(...)", "    Dim ctl As Control|    Set ctl = f.Controls()|    ")>
+    <InlineData("Controls.&Delete", "    f.Controls.Delete()|    ")>
     Public Sub InsertCollectionPatternWritesThePatternWithItsDeclarations(caption As String, code As String)
         Dim vbe = OpenWork("    ")
         TestIde.Click(FormXml, caption)
         Assert.Equal(Work(code.Split("|"c)), TestIde.Text(vbe))
+    End Sub
+
+    <Theory>
+    <InlineData("Controls.&Count", "    Debug.Print f.Controls.Count")>
+    <InlineData("Control by &Name", "    Dim strName As String: strName = |    Debug.Print f.Controls(strName)")>
+    Public Sub InsertCollectionPatternOnACodeLineDeclaresNoItemVariable(caption As String, code As String)
+        Dim vbe = OpenWork("    Debug.Print ", "    ")
+        TestIde.Caret(vbe, 5, 17)
+        TestIde.Click(FormXml, caption)
+        Assert.Equal(Work(code.Split("|"c).Concat({"    "}).ToArray()), TestIde.Text(vbe))
     End Sub
 
     <Fact>
