@@ -155,11 +155,12 @@ Class FragmentCodeBuilder
                 Not Subline.ToLower.Contains(NoTitleMarker.ToLower) Then
                 CodeBlock.Add(Subline)
                 If Len(_ReturnVariable) = 0 Then
-                    ' The first kept line whose text before its first "=" equals a variable name
-                    ' sets ReturnVariable. For example, "total = a + b" gives "total".
+                    ' The first kept line whose text before its first "=", after a leading "For",
+                    ' equals a variable name sets ReturnVariable. For example, "total = a + b" and
+                    ' "For total = 1 To 3" give "total".
                     Dim pos As String = InStr(Subline, "=")
                     If pos > 0 Then
-                        Dim posname As String = Trim(Left(Subline, pos - 1))
+                        Dim posname As String = Regex.Replace(Trim(Left(Subline, pos - 1)), "^For\s+", "", RegexOptions.IgnoreCase)
                         For Each reg As KeyValuePair(Of String, VariableInFragment) In variables
                             Dim vf As VariableInFragment = reg.Value
                             If posname = vf.Name Then

@@ -122,6 +122,15 @@ Public Class InsertTests
     End Sub
 
     <Fact>
+    Public Sub InsertForNextDeclaresItsCounterWithoutAnAssignment()
+        Dim vbe = OpenWork("    ")
+        Dim loops = XDocument.Load(Path.Combine(AppSettings.AppPath, "toolbar.xml")).Descendants("CommandBarPopup").First(Function(e) e.@Caption = "&Loops")
+        TestIde.Click(loops.ToString(), "&For ... Next")
+        Assert.Equal(Work("    Dim lngIndex As Long", "    For lngIndex = 1 To ", "        ", "    Next lngIndex", "    "), TestIde.Text(vbe))
+        AssertCaret(vbe, 6, 25)
+    End Sub
+
+    <Fact>
     Public Sub InsertFragmentFromAFileReplacesItsMarkers()
         Fragment("Count Calls.vb6",
                  "Debug.Print ""<modulename>.<procedurename> <eval: CStr(6 * 7)>""",
