@@ -322,7 +322,7 @@ Class CodeInserter
         SetCursorPosition(_SetCursorOnLineNumber, _SetPositionInLine)
 
         If _useBackSpace Then
-            _CurrentCodeModule.ReplaceLine(_SetCursorOnLineNumber, _CurrentCodeModule.Lines(_SetCursorOnLineNumber, 1).Replace(Microsoft.VisualBasic.Chr(160), ""))
+            _CurrentCodeModule.ReplaceLine(_SetCursorOnLineNumber, _CurrentCodeModule.Lines(_SetCursorOnLineNumber, 1).Remove(_SetPositionInLine - 2, 1))
             SetCursorPosition(_SetCursorOnLineNumber, _SetPositionInLine - 1)
         End If
     End Sub

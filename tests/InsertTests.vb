@@ -131,6 +131,14 @@ Public Class InsertTests
     End Sub
 
     <Fact>
+    Public Sub InsertFragmentRemovesOnlyItsPlaceholderBeforeTheCaret()
+        Dim vbe = OpenWork("    ")
+        TestIde.Click(Item("&amp;Weight", "<InsertFragment><![CDATA[MsgBox ""10" & Chr(160) & "kg"", <cursor>]]></InsertFragment>"), "&Weight")
+        Assert.Equal(Work("    MsgBox ""10" & Chr(160) & "kg"", ", "    "), TestIde.Text(vbe))
+        AssertCaret(vbe, 5, 21)
+    End Sub
+
+    <Fact>
     Public Sub InsertFragmentFromAFileReplacesItsMarkers()
         Fragment("Count Calls.vb6",
                  "Debug.Print ""<modulename>.<procedurename> <eval: CStr(6 * 7)>""",
