@@ -123,57 +123,49 @@ Class CodeInserter
             Next
         End If
 
+        ' On a non-empty line the completed line takes the value, so the return variables get
+        ' neither a declaration nor an assignment.
+        If _CurrentCodeLine.Trim.Length > 0 Then _VariablesToDeclare = _VariablesToDeclare.Where(Function(var) Not ReturnVariableNames.Contains(var.Name)).ToList()
+
         If _VariablesToDeclare.Count > 0 Then
             strParsedLine = ""
             If Preferences.preferenceTable("VariablesSeparateLines") = "-1" Then
                 For Each var As Variable In _VariablesToDeclare
 
-                    Dim includeVariable As Boolean
-                    ' The return variable is declared only when the current line is empty. On a
-                    ' non-empty line it is left out, and the completed line refers to it.
-                    includeVariable = Not (ReturnVariableNames.Contains(var.Name) AndAlso _CurrentCodeLine.Trim.Length > 0)
-
                     Dim includeReturnVariableName As Boolean
                     ' The return variable never gets an assignment here, because the generated
                     ' code block assigns it itself.
-                    includeReturnVariableName = Not (ReturnVariableNames.Contains(var.Name) AndAlso _CurrentCodeLine.Trim.Length = 0)
+                    includeReturnVariableName = Not ReturnVariableNames.Contains(var.Name)
 
-                    If includeVariable Then
-                        strParsedLine = myPrefix & "Dim " & DeclarationMinusDim(var)
-                        If includeReturnVariableName Then
-                            strParsedLine += ": "
-                            Dim str As String = String.Empty
-                            If VB6Helper.IsObjectType(var.Type) Then
-                                str = "Set " & var.Name & " = " & DefaultInstance(var)
-                            Else
-                                str = var.Name & " = "
-                            End If
-                            ' Only the first assignment gets the marker. Once GetCursorPosition
-                            ' has fixed a cursor line, later lines stay plain.
-                            If _SetCursorOnLineNumber = 0 Then
-                                str += "<cursor>"
-                            End If
-                            strParsedLine += str
-                            strParsedLine = ReplaceWithVariableName(strParsedLine)
-                            GetCursorPosition(strParsedLine)
+                    strParsedLine = myPrefix & "Dim " & DeclarationMinusDim(var)
+                    If includeReturnVariableName Then
+                        strParsedLine += ": "
+                        Dim str As String = String.Empty
+                        If VB6Helper.IsObjectType(var.Type) Then
+                            str = "Set " & var.Name & " = " & DefaultInstance(var)
+                        Else
+                            str = var.Name & " = "
                         End If
-                        _insertedLines += 1
-                        If strNewCode.Length > 0 Then strNewCode += vbCrLf
-                        strNewCode += strParsedLine
+                        ' Only the first assignment gets the marker. Once GetCursorPosition
+                        ' has fixed a cursor line, later lines stay plain.
+                        If _SetCursorOnLineNumber = 0 Then
+                            str += "<cursor>"
+                        End If
+                        strParsedLine += str
+                        strParsedLine = ReplaceWithVariableName(strParsedLine)
+                        GetCursorPosition(strParsedLine)
                     End If
+                    _insertedLines += 1
+                    If strNewCode.Length > 0 Then strNewCode += vbCrLf
+                    strNewCode += strParsedLine
 
                 Next var
             Else
                 For Each var As Variable In _VariablesToDeclare
-                    Dim includeVariable As Boolean
-                    includeVariable = Not (ReturnVariableNames.Contains(var.Name) AndAlso _CurrentCodeLine.Trim.Length > 0)
-
-                    If includeVariable Then
-                        If strParsedLine = "" Then
-                            strParsedLine = DeclarationMinusDim(var)
-                        Else
-                            strParsedLine = strParsedLine & ", " & DeclarationMinusDim(var)
-                        End If
+                    If strParsedLine = "" Then
+                        strParsedLine = DeclarationMinusDim(var)
+                    Else
+                        strParsedLine = strParsedLine & ", " & DeclarationMinusDim(var)
                     End If
                 Next var
 
@@ -181,7 +173,7 @@ Class CodeInserter
                 If strNewCode.Length > 0 Then strNewCode += vbCrLf
                 If _VariablesToDeclare.Count = 1 Then
                     Dim includeReturnVariableName As Boolean
-                    includeReturnVariableName = Not (ReturnVariableNames.Contains(_VariablesToDeclare.First.Name) AndAlso _CurrentCodeLine.Trim.Length = 0)
+                    includeReturnVariableName = Not ReturnVariableNames.Contains(_VariablesToDeclare.First.Name)
                     If includeReturnVariableName Then
                         strParsedLine += ": "
                         Dim str As String = String.Empty
@@ -216,7 +208,7 @@ Class CodeInserter
 
                     For Each var As Variable In _VariablesToDeclare
                         Dim includeReturnVariableName As Boolean
-                        includeReturnVariableName = Not (ReturnVariableNames.Contains(var.Name) AndAlso _CurrentCodeLine.Trim.Length = 0)
+                        includeReturnVariableName = Not ReturnVariableNames.Contains(var.Name)
 
                         If includeReturnVariableName Then
                             Dim str As String = String.Empty

@@ -174,6 +174,16 @@ Public Class InsertTests
         AssertCaret(vbe, 6, 15)
     End Sub
 
+    <Theory>
+    <InlineData("<Arguments><Value Type=""Long"" /></Arguments>", "    Dim lngValue As Long: lngValue = |    v = Twice(lngValue)")>
+    <InlineData("", "    v = Twice")>
+    Public Sub CallFunctionOnACodeLineNeitherDeclaresNorAssignsItsResult(arguments As String, code As String)
+        Dim vbe = OpenWork("    v = ", "    ")
+        TestIde.Caret(vbe, 5, 9)
+        TestIde.Click(Item("&amp;Twice", "<CallProcedure Name=""Twice"" Kind=""Function"" ReturnType=""Long"">" & arguments & "</CallProcedure>"), "&Twice")
+        Assert.Equal(Work(code.Split("|"c).Concat({"    "}).ToArray()), TestIde.Text(vbe))
+    End Sub
+
     <Fact>
     Public Sub CallProcedureSetsANewObjectVariableToItsDefaultInstance()
         Dim vbe = TestIde.OpenWithData("Public Sub Work()" & vbCrLf & "    " & vbCrLf & "End Sub")
