@@ -298,8 +298,9 @@ Friend Class ProcedureCallCodeBuilder
                         ' this would result in the variable that holds the object that we need to assign the result
                         ' e.g. in Sub aFriends: set aFriend = ActiveSheet.ListObjects("tblFriends").DataBodyRange.Find(What:=<cursor>)
                         '   we would want to add default objects like Northwind.Suppliers, for now we just create a Dim p AS Person
-                        '   and create a new instance for p
+                        '   for the result, unless p is the name found or new variables are not declared
                         _ReturnVariableName = Helper.GetPrefix(returnValue.Type)
+                        If PreferencesDeclareVariables AndAlso _ReturnVariableName <> foundVariableName Then Me.VariablesToDeclare.Add(New Variable(_ReturnVariableName, returnValue.Type, returnValue.IsArray))
                     Else
                         _ReturnVariableName = foundVariableName
                     End If

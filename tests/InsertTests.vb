@@ -185,6 +185,13 @@ Public Class InsertTests
     End Sub
 
     <Fact>
+    Public Sub CallFunctionDeclaresANewResultVariableWhenTheFoundOneIsItsArgument()
+        Dim vbe = OpenWork("    Dim sum As Currency", "    ")
+        TestIde.Click(Item("&amp;AddTax", "<CallProcedure Name=""AddTax"" Kind=""Function"" ReturnType=""Currency""><Arguments><Amount Type=""Currency"" /></Arguments></CallProcedure>"), "&AddTax")
+        Assert.Equal(Work("    Dim sum As Currency", "    Dim cur As Currency", "    cur = AddTax(sum)", "    "), TestIde.Text(vbe))
+    End Sub
+
+    <Fact>
     Public Sub CallProcedureSetsANewObjectVariableToItsDefaultInstance()
         Dim vbe = TestIde.OpenWithData("Public Sub Work()" & vbCrLf & "    " & vbCrLf & "End Sub")
         TestIde.Caret(vbe, 2, 5)
