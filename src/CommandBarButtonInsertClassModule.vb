@@ -20,16 +20,16 @@ Public Class CommandBarButtonInsertClassModule
                 ' Every failed check is thrown and shown by the catch below, before any component
                 ' is added.
                 Throw New Exception("Not a legal object name")
-            ElseIf (Connect.CurrentVBE.ActiveVBProject.Name = className) Then
+            ElseIf String.Equals(Connect.CurrentVBE.ActiveVBProject.Name, className, StringComparison.OrdinalIgnoreCase) Then
                 Throw New Exception("Name conflicts with VBE Project name")
             End If
             For Each module1 As VBIDE.VBComponent In Connect.CurrentVBE.ActiveVBProject.VBComponents
-                If module1.Name = className Then
+                If String.Equals(module1.Name, className, StringComparison.OrdinalIgnoreCase) Then
                     Throw New Exception("Name conflicts with existing module")
                 End If
             Next
             For Each reference As VBIDE.Reference In Connect.CurrentVBE.ActiveVBProject.References
-                If reference.Name = className Then
+                If String.Equals(reference.Name, className, StringComparison.OrdinalIgnoreCase) Then
                     Throw New Exception("Name conflicts with  object library")
                 End If
             Next

@@ -264,10 +264,15 @@ Public Class InsertTests
         Assert.Equal("Account", vbe.ActiveCodePane.CodeModule.Parent.Name)
     End Sub
 
-    <Fact>
-    Public Sub InsertClassModuleRefusesABadNameWithAMessage()
+    ' Names are compared without case, as VB6 compares them, with the project, modules and references.
+    <Theory>
+    <InlineData("My Class")>
+    <InlineData("project1")>
+    <InlineData("module1")>
+    <InlineData("vba")>
+    Public Sub InsertClassModuleRefusesABadOrTakenNameWithAMessage(name As String)
         Dim vbe = OpenWork("    ")
-        Assert.Equal({"Insert  new class", "Incorrect class name"}, InsertClassModule("My Class"))
+        Assert.Equal({"Insert  new class", "Incorrect class name"}, InsertClassModule(name))
         Assert.Equal(1, vbe.ActiveVBProject.VBComponents.Count)
     End Sub
 End Class
