@@ -90,13 +90,13 @@ Module VariableDeclarer
                 codeToInsert += GetScope(button)
             End If
             ' The cursor follows a closing parenthesis at the end of the line, so only the As
-            ' clause is appended.
+            ' clause is appended, without the scope word.
             If textAfterCursor.Trim.Length = 0 AndAlso codeBeforeCursorTrimmed.EndsWith(")") Then
                 ' The cursor is at the end of the line
                 If DynamicArray IsNot Nothing Then
                     TypeNameFormatted += "()"
                 End If
-                codeToInsert += " " & TypeNameFormatted & "<cursor>"
+                codeToInsert = " " & TypeNameFormatted & "<cursor>"
             Else
                 ' Otherwise a declaration is built only at a blank start or inside a parameter
                 ' list. Anywhere else nothing is inserted.

@@ -122,9 +122,10 @@ Public Class DeclareTests
     End Sub
 
     <Fact>
-    Public Sub ProcedureHeaderTakesArgumentsAndAnArrayReturnType()
+    Public Sub ProcedureHeaderTakesArgumentsAndAReturnTypeWithoutScope()
         Expect(Click(9, 51, Nothing, "&Variable", "A&rgument", "&Long"), 9, "Private Function Greeting(ByVal list As Collection, lng As Long)", "9:56")
         Expect(Click(9, 51, Nothing, "&Variable", "&Optional", "&Long"), 9, "Private Function Greeting(ByVal list As Collection, Optional lng As Long)")
         Expect(Click(9, 52, Nothing, "&Variable", "&Array", "&Dynamic", "&Long"), 9, "Private Function Greeting(ByVal list As Collection) As Long()", "9:62")
+        Expect(Click(9, 52, Nothing, "&Variable", "&Optional", "&Long"), 9, "Private Function Greeting(ByVal list As Collection) As Long")
     End Sub
 End Class
