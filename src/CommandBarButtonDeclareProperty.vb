@@ -49,8 +49,8 @@ Friend Class CommandBarButtonDeclareProperty
             Dim spaces As String = ""
             'add the identifier as a declaration
             'at the end of the declaration block
-            If CurrentModule.CountOfDeclarationLines > 0 Then
-                Dim lastDeclarationLine = CurrentModule.Lines(CurrentModule.CountOfDeclarationLines, 1)
+            If CodeContext.CodeContext.CurrentCodeModule.CountOfDeclarationLines > 0 Then
+                Dim lastDeclarationLine = CurrentModule.Lines(CodeContext.CodeContext.CurrentCodeModule.CountOfDeclarationLines, 1)
                 ' Copies the indentation of the last declaration line, e.g. four leading spaces
                 ' there give four spaces before the new field.
                 spaces = Space(lastDeclarationLine.Length - lastDeclarationLine.TrimStart.Length)
@@ -59,7 +59,7 @@ Friend Class CommandBarButtonDeclareProperty
             CodeContext.CodeContext.Refresh()
             ' The field goes on the line right after the last declaration line, at the end of the
             ' declarations section.
-            CodeContext.CodeContext.CurrentCodeModule.InsertLines(CurrentModule.CountOfDeclarationLines + 1, identifier)
+            CodeContext.CodeContext.CurrentCodeModule.InsertLines(CodeContext.CodeContext.CurrentCodeModule.CountOfDeclarationLines + 1, identifier)
         End If
     End Sub
 

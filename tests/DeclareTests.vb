@@ -79,6 +79,9 @@ Public Class DeclareTests
     <Fact>
     Public Sub PropertyFromTheDialogWritesGetLetAndItsMemberAfterTheDeclarations()
         Dim vbe = At(8, 8, "Private", vbext_ComponentType.vbext_ct_ClassModule)
+        ' A comment above the first procedure belongs to it, so the member goes above the comment.
+        vbe.ActiveCodePane.CodeModule.ReplaceLine(3, "' Starts the work")
+        TestIde.Caret(vbe, 8, 8)
         Dim scopeShown As Boolean
         Dim timer As New Timer() With {.Interval = 200}
         AddHandler timer.Tick, Sub()
@@ -99,7 +102,7 @@ Public Class DeclareTests
             timer.Stop()
         End Try
         Assert.True(scopeShown)
-        Expect(vbe, 4, "Private mlngTotal As Long" & vbCrLf & "Public Sub Main()")
+        Expect(vbe, 2, "Private mCount As Long" & vbCrLf & "Private mlngTotal As Long" & vbCrLf & "' Starts the work" & vbCrLf & "Public Sub Main()")
         Expect(vbe, 8, "End Sub" & vbCrLf &
                "Private Property Get Total() As Long" & vbCrLf & vbTab & "Total = mlngTotal" & vbCrLf & "End Property" & vbCrLf &
                "Private Property Let Total(rData As Long)" & vbCrLf & vbTab & "mlngTotal = rData" & vbCrLf & "End Property" & vbCrLf &
