@@ -91,15 +91,26 @@ Public Class InsertTests
     End Sub
 
     <Theory>
-    <InlineData("Controls &Loop by Index", "    Dim i As Long|    For i = 0 To f.Controls.Count - 1|        Set ctl = f.Controls.Item(i)|        |    Next i|    ")>
+    <InlineData("Controls &Loop by Index", "    Dim i As Long, ctl As Control|    For i = 0 To f.Controls.Count - 1|        Set ctl = f.Controls.Item(i)|        |    Next i|    ")>
     <InlineData("For &Each Control in parent", "    Dim ctl As Control|    For Each ctl In f.Controls|        |    Next ctl|    ")>
     <InlineData("Controls.&Count", "    Dim iCount As Long|    iCount = f.Controls.Count|    ")>
     <InlineData("Control by &Name", "    Dim strName As String, ctl As Control|    strName = |    Set ctl = f.Controls(strName)|    ")>
     <InlineData("Cont&rols(...)", "    Dim ctl As Control|    Set ctl = f.Controls()|    ")>
+    <InlineData("Controls.&Delete", "    f.Controls.Delete()|    ")>
     Public Sub InsertCollectionPatternWritesThePatternWithItsDeclarations(caption As String, code As String)
         Dim vbe = OpenWork("    ")
         TestIde.Click(FormXml, caption)
         Assert.Equal(Work(code.Split("|"c)), TestIde.Text(vbe))
+    End Sub
+
+    <Theory>
+    <InlineData("Controls.&Count", "    Debug.Print f.Controls.Count")>
+    <InlineData("Control by &Name", "    Dim strName As String: strName = |    Debug.Print f.Controls(strName)")>
+    Public Sub InsertCollectionPatternOnACodeLineDeclaresNoItemVariable(caption As String, code As String)
+        Dim vbe = OpenWork("    Debug.Print ", "    ")
+        TestIde.Caret(vbe, 5, 17)
+        TestIde.Click(FormXml, caption)
+        Assert.Equal(Work(code.Split("|"c).Concat({"    "}).ToArray()), TestIde.Text(vbe))
     End Sub
 
     <Fact>
@@ -108,6 +119,23 @@ Public Class InsertTests
         TestIde.Click(Item("&amp;If ... Then", "<InsertFragment><![CDATA[If <cursor> Then" & vbLf & vbTab & vbLf & "End If]]></InsertFragment>"), "&If ... Then")
         Assert.Equal(Work("    If  Then", "        ", "    End If", "    "), TestIde.Text(vbe))
         AssertCaret(vbe, 5, 8)
+    End Sub
+
+    <Fact>
+    Public Sub InsertForNextDeclaresItsCounterWithoutAnAssignment()
+        Dim vbe = OpenWork("    ")
+        Dim loops = XDocument.Load(Path.Combine(AppSettings.AppPath, "toolbar.xml")).Descendants("CommandBarPopup").First(Function(e) e.@Caption = "&Loops")
+        TestIde.Click(loops.ToString(), "&For ... Next")
+        Assert.Equal(Work("    Dim lngIndex As Long", "    For lngIndex = 1 To ", "        ", "    Next lngIndex", "    "), TestIde.Text(vbe))
+        AssertCaret(vbe, 6, 25)
+    End Sub
+
+    <Fact>
+    Public Sub InsertFragmentRemovesOnlyItsPlaceholderBeforeTheCaret()
+        Dim vbe = OpenWork("    ")
+        TestIde.Click(Item("&amp;Weight", "<InsertFragment><![CDATA[MsgBox ""10" & Chr(160) & "kg"", <cursor>]]></InsertFragment>"), "&Weight")
+        Assert.Equal(Work("    MsgBox ""10" & Chr(160) & "kg"", ", "    "), TestIde.Text(vbe))
+        AssertCaret(vbe, 5, 21)
     End Sub
 
     <Fact>
@@ -144,6 +172,23 @@ Public Class InsertTests
         TestIde.Click(FormXml, "&TextWidth")
         Assert.Equal(Work("    Dim strText As String, sngWidth As Single", "    strText = ", "    sngWidth = f.TextWidth(strText)", "    "), TestIde.Text(vbe))
         AssertCaret(vbe, 6, 15)
+    End Sub
+
+    <Theory>
+    <InlineData("<Arguments><Value Type=""Long"" /></Arguments>", "    Dim lngValue As Long: lngValue = |    v = Twice(lngValue)")>
+    <InlineData("", "    v = Twice")>
+    Public Sub CallFunctionOnACodeLineNeitherDeclaresNorAssignsItsResult(arguments As String, code As String)
+        Dim vbe = OpenWork("    v = ", "    ")
+        TestIde.Caret(vbe, 5, 9)
+        TestIde.Click(Item("&amp;Twice", "<CallProcedure Name=""Twice"" Kind=""Function"" ReturnType=""Long"">" & arguments & "</CallProcedure>"), "&Twice")
+        Assert.Equal(Work(code.Split("|"c).Concat({"    "}).ToArray()), TestIde.Text(vbe))
+    End Sub
+
+    <Fact>
+    Public Sub CallFunctionDeclaresANewResultVariableWhenTheFoundOneIsItsArgument()
+        Dim vbe = OpenWork("    Dim sum As Currency", "    ")
+        TestIde.Click(Item("&amp;AddTax", "<CallProcedure Name=""AddTax"" Kind=""Function"" ReturnType=""Currency""><Arguments><Amount Type=""Currency"" /></Arguments></CallProcedure>"), "&AddTax")
+        Assert.Equal(Work("    Dim sum As Currency", "    Dim cur As Currency", "    cur = AddTax(sum)", "    "), TestIde.Text(vbe))
     End Sub
 
     <Fact>
@@ -219,10 +264,15 @@ Public Class InsertTests
         Assert.Equal("Account", vbe.ActiveCodePane.CodeModule.Parent.Name)
     End Sub
 
-    <Fact>
-    Public Sub InsertClassModuleRefusesABadNameWithAMessage()
+    ' Names are compared without case, as VB6 compares them, with the project, modules and references.
+    <Theory>
+    <InlineData("My Class")>
+    <InlineData("project1")>
+    <InlineData("module1")>
+    <InlineData("vba")>
+    Public Sub InsertClassModuleRefusesABadOrTakenNameWithAMessage(name As String)
         Dim vbe = OpenWork("    ")
-        Assert.Equal({"Insert  new class", "Incorrect class name"}, InsertClassModule("My Class"))
+        Assert.Equal({"Insert  new class", "Incorrect class name"}, InsertClassModule(name))
         Assert.Equal(1, vbe.ActiveVBProject.VBComponents.Count)
     End Sub
 End Class
