@@ -202,6 +202,19 @@ Public Class ControlCodeExplorer
 
     End Sub
 
+    ''' <summary>
+    ''' The kind in a procedure node's text: "Foo (Property Get)" gives vbext_pk_Get, and a plain
+    ''' procedure "Foo" gives vbext_pk_Proc.
+    ''' </summary>
+    Private Shared Function ProcKindOf(nodeText As String) As VBIDE.vbext_ProcKind
+        Select Case nodeText.Substring(nodeText.Split(" "c)(0).Length).Trim
+            Case "(Property Get)" : Return VBIDE.vbext_ProcKind.vbext_pk_Get
+            Case "(Property Let)" : Return VBIDE.vbext_ProcKind.vbext_pk_Let
+            Case "(Property Set)" : Return VBIDE.vbext_ProcKind.vbext_pk_Set
+        End Select
+        Return VBIDE.vbext_ProcKind.vbext_pk_Proc
+    End Function
+
     Private Sub tvCodeExplorer_DragDrop(sender As Object, e As DragEventArgs) Handles tvCodeExplorer.DragDrop
         If e.Effect = DragDropEffects.None Then
             Exit Sub
@@ -250,9 +263,7 @@ Public Class ControlCodeExplorer
                         insertToLine = targetModule.CodeModule.CountOfDeclarationLines + 1
                     Else
                         ' The node's kind, "Get" in "Name (Property Get)", picks the property procedure.
-                        Dim procKind As VBIDE.vbext_ProcKind = VBIDE.vbext_ProcKind.vbext_pk_Proc
-                        If destNode.Text.EndsWith(")") Then procKind = [Enum].Parse(GetType(VBIDE.vbext_ProcKind), "vbext_pk_" & destNode.Text.Split(" "c)(2).TrimEnd(")"c))
-                        Dim proc As New Procedure(targetModule.CodeModule, targetModule.CodeModule.ProcBodyLine(destNode.Text.Split(" "c)(0).Trim, procKind))
+                        Dim proc As New Procedure(targetModule.CodeModule, targetModule.CodeModule.ProcBodyLine(destNode.Text.Split(" "c)(0).Trim, ProcKindOf(destNode.Text)))
                         insertToLine = proc.ProcBodyEndLine + 1
                     End If
                 End If
@@ -1522,19 +1533,8 @@ Public Class ControlCodeExplorer
                     .CodePane.Show()
                     If keys.Length > 2 Then
                         ProcName = keys(2)
-                        ' A property node text splits into three words: "Foo", "(Property" and
-                        ' "Get)". Words 1 and 2 rebuild "(Property Get)". A plain procedure leaves
-                        ' ProcType at vbext_pk_Proc, the default value of the enum.
-                        keys = ProcName.Split(New String() {" "}, StringSplitOptions.None)
-                        ProcName = keys(0)
-                        If keys.Length > 1 Then
-                            Dim procKindText As String = keys(1) & " " & keys(2)
-                            Select Case procKindText
-                                Case "(Property Get)" : ProcType = VBIDE.vbext_ProcKind.vbext_pk_Get
-                                Case "(Property Let)" : ProcType = VBIDE.vbext_ProcKind.vbext_pk_Let
-                                Case "(Property Set)" : ProcType = VBIDE.vbext_ProcKind.vbext_pk_Set
-                            End Select
-                        End If
+                        ProcType = ProcKindOf(ProcName)
+                        ProcName = ProcName.Split(" "c)(0)
                         If ProcName Like WordDeclarations Then
                             selLine = 1
                             selColEnd = .CountOfDeclarationLines
