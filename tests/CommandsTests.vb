@@ -298,9 +298,8 @@ Public Class CommandsTests
         Try
             vbe.CommandBars("Code VB6").Controls(menuCaption).Execute()
             AppToolbar.Menu.MenuStrip.Close()
-            Dim action As Object = CType(AppToolbar.Menu.Controls.First(Function(c) c.Caption = caption).Inherited, CommandBarButton).Inherited
             before()
-            action.GetType().InvokeMember("Execute", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.InvokeMethod, Nothing, action, Nothing)
+            TestIde.Execute(AppToolbar.Menu.Controls.First(Function(c) c.Caption = caption))
         Catch ex As Reflection.TargetInvocationException
             Return ex.InnerException
         Finally

@@ -38,8 +38,7 @@ Public Class DeclareTests
             popup.ParseControls(Nothing)
             control = popup.Controls.First(Function(c) c.Caption = caption)
         Next
-        Dim action As Object = CType(control.Inherited, CommandBarButton).Inherited
-        action.GetType().InvokeMember("Execute", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.InvokeMethod, Nothing, action, Nothing)
+        TestIde.Execute(control)
         ' The project popup built here belongs to no toolbar; a toolbar's unload would clear it.
         AppToolbar.CurrentProjectPopup = Nothing
         Return vbe

@@ -43,7 +43,13 @@ Friend Module TestIde
         Dim popup = CType(New CommandBarControl(Xml.Linq.XElement.Parse(popupXml), menu).Inherited, CommandBarPopup)
         popup.ParseControls(Nothing)
         If reflect Then GetType(CommandBarPopup).GetMethod("MenuItem_Click", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(popup, {Nothing, EventArgs.Empty})
-        Dim action As Object = CType(popup.Controls.First(Function(c) c.Caption = caption).Inherited, CommandBarButton).Inherited
+        Return Execute(popup.Controls.First(Function(c) c.Caption = caption))
+    End Function
+
+    ''' <summary>Runs the action of a menu item's control, as a click does once the licence gate lets
+    ''' it through. Returns the action.</summary>
+    Friend Function Execute(control As CommandBarControl) As Object
+        Dim action As Object = CType(control.Inherited, CommandBarButton).Inherited
         action.GetType().InvokeMember("Execute", Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.InvokeMethod, Nothing, action, Nothing)
         Return action
     End Function
