@@ -45,7 +45,8 @@ Class CommandBarButtonDeclareArray
     End Sub
 
     Friend Function GetCode() As String
-        ' The cursor marker only matters on insert, so it is removed from the tooltip text.
-        Return VariableDeclarer.DeclareVariable(VBAType, Dynamic, Me).Replace("<cursor>", "")
+        ' The cursor marker only matters on insert, so it is removed from the tooltip text. Where no
+        ' declaration fits, the tooltip shows no code.
+        Return If(VariableDeclarer.DeclareVariable(VBAType, Dynamic, Me), "").Replace("<cursor>", "")
     End Function
 End Class

@@ -34,8 +34,9 @@ Class CommandBarButtonDeclareConstant
     End Sub
 
     Friend Function GetCode() As String
-        ' The cursor marker is removed because this text is only shown.
-        Return ConstantDeclarer.DeclareConstant(VBAType, Me).Replace("<cursor>", "")
+        ' The cursor marker is removed because this text is only shown. Where no constant fits, the
+        ' tooltip shows no code.
+        Return If(ConstantDeclarer.DeclareConstant(VBAType, Me), "").Replace("<cursor>", "")
     End Function
 
 End Class

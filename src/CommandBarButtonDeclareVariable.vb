@@ -26,7 +26,7 @@ Friend Class CommandBarButtonDeclareVariable
     End Sub
 
     Friend Overloads Function GetCode() As String
-        Return VariableDeclarer.DeclareVariable(Me.VBAType, Me).Replace("<cursor>", "")
+        Return If(VariableDeclarer.DeclareVariable(Me.VBAType, Me), "").Replace("<cursor>", "")
     End Function
 
 End Class

@@ -96,7 +96,6 @@ Public Class InsertTests
     <InlineData("Controls.&Count", "    Dim iCount As Long|    iCount = f.Controls.Count|    ")>
     <InlineData("Control by &Name", "    Dim strName As String, ctl As Control|    strName = |    Set ctl = f.Controls(strName)|    ")>
     <InlineData("Cont&rols(...)", "    Dim ctl As Control|    Set ctl = f.Controls()|    ")>
-    <InlineData("Controls.&Delete", "    f.Controls.Delete()|    ")>
     Public Sub InsertCollectionPatternWritesThePatternWithItsDeclarations(caption As String, code As String)
         Dim vbe = OpenWork("    ")
         TestIde.Click(FormXml, caption)

@@ -209,6 +209,19 @@ Public Class MenuTests
     End Sub
 
     <Fact>
+    Public Sub HoverWithTheCaretOnAProcedureNameShowsTheDeclarationTooltipWithNoCode()
+        Caret(_module1, 9, 13)
+        For Each itemPath In {"&Variable/&Dim/&String", "&Variable/&Dim/&Boolean", "&Variable/&Array/&Dynamic/&String", "&Variable/&Constant/&String"}
+            Raise(Item(itemPath), "OnMouseHover", EventArgs.Empty)
+            Dim tip = AppToolbar.Menu.ExToolTip
+            Assert.Equal("", tip.Code)
+            ' Only the Dim items have tooltip lines (tooltipsandhelpDim.txt).
+            Assert.Equal(itemPath.Contains("&Dim"), tip.Visible)
+            tip.Hide()
+        Next
+    End Sub
+
+    <Fact>
     Public Sub PropertyPopupTooltipReadsTheSourceOfItsCalls()
         Caret(_module1, 16, 5)
         Raise(Item("&Insert/&Loops/Exit F&or"), "OnMouseHover", EventArgs.Empty)
