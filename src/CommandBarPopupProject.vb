@@ -40,11 +40,11 @@ Public Class CommandBarPopupProject : Inherits CommandBarPopup
         If AppToolbar.CurrentProject IsNot Nothing Then
 
             ' The public entries leave out the active module's procedures, so another active
-            ' module rebuilds them.
-            If Connect.CurrentVBE.ActiveCodePane IsNot Nothing AndAlso Connect.CurrentVBE.ActiveCodePane.CodeModule.Parent IsNot _listedModule Then VB6Project.Changed = True
+            ' module rebuilds them as a project change does.
+            Dim rebuild As Boolean = VB6Project.Changed OrElse (Connect.CurrentVBE.ActiveCodePane IsNot Nothing AndAlso Connect.CurrentVBE.ActiveCodePane.CodeModule.Parent IsNot _listedModule)
 
             'add the controls to the menu
-            If VB6Project.Changed Then 'only parse the project if there has been a change
+            If rebuild Then 'only parse the project if there has been a change
                 'remove the old ones
                 If Me.Controls IsNot Nothing AndAlso Me.Controls.Count > 0 Then
 
@@ -106,7 +106,7 @@ Public Class CommandBarPopupProject : Inherits CommandBarPopup
             End If
 
             'add all public procedures not defined in the current module
-            If VB6Project.Changed Then
+            If rebuild Then
 
                 Try
 
