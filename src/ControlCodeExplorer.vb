@@ -162,7 +162,7 @@ Public Class ControlCodeExplorer
 
             e.Effect = DragDropEffects.None
             ' Mouse is on a node other than itself.
-            If destNode IsNot Nothing AndAlso destNode IsNot sourceNode Then
+            If destNode IsNot Nothing AndAlso sourceNode IsNot Nothing AndAlso destNode IsNot sourceNode Then
                 ' A drop onto the source's own module, a sibling, a folder, or a project node (for
                 ' a procedure) leaves Effect as None. A module cannot be dropped onto a module or
                 ' a procedure.

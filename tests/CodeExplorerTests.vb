@@ -329,6 +329,14 @@ Public Class CodeExplorerTests
     End Sub
 
     <Fact>
+    Public Sub FilesDraggedOverTheTreeGetNoDropEffect()
+        Dim at = _explorer.tvCodeExplorer.PointToScreen(New Drawing.Point(Node("Class1").Bounds.X + 2, Node("Class1").Bounds.Y + 2))
+        Dim e As New DragEventArgs(New DataObject(DataFormats.FileDrop, {"Module2.bas"}), 1, at.X, at.Y, DragDropEffects.Copy, DragDropEffects.Copy)
+        Raise("DragOver", e)
+        Assert.Equal(DragDropEffects.None, e.Effect)
+    End Sub
+
+    <Fact>
     Public Sub AProcedureMovedOntoAPropertyKeepsItsCommentAndLandsBehindThatProperty()
         Drag(Node("Module1.:.Main"), Node("Class1.:.Name (Property Get)"))
         Assert.Contains("    Name = mName" & vbCrLf & "End Property" & vbCrLf & vbCrLf & "' Fills the list and shows the greeting." & vbCrLf & "Public Sub Main()", Code("Class1"))
