@@ -243,13 +243,15 @@ Public Class ControlCodeExplorer
                 ' A procedure with the same text in the target is replaced after confirmation.
                 ' The target's nodes are built first, as a module never expanded lists only
                 ' (Declarations). ProcedureDelete rebuilds targetNode.Nodes, so the loop must exit
-                ' straight after it.
+                ' straight after it. The replaced procedure's first line is kept for a drop onto it.
                 ProceduresToNodes(CType(targetNode, TreeNodeEx))
+                Dim replacedLine As Integer = 0
                 For Each oNode As TreeNode In targetNode.Nodes
                     If oNode.Text = sourceNode.Text Then
                         If (MsgBox("Target module already contains the procedure """ + oNode.Text + """. Replace?", MsgBoxStyle.OkCancel Or MsgBoxStyle.Question) = MsgBoxResult.Cancel) Then
                             Exit Sub
                         End If
+                        replacedLine = targetModule.CodeModule.ProcStartLine(procName, VBIDE.vbext_ProcKind.vbext_pk_Proc)
                         ProcedureDelete(oNode, True)
                         Exit For
                     End If
@@ -261,6 +263,9 @@ Public Class ControlCodeExplorer
                 ElseIf TypeOf destNode.Tag Is String AndAlso destNode.Tag = WordCodeItem Then
                     If destNode.Text = WordDeclarations Then
                         insertToLine = targetModule.CodeModule.CountOfDeclarationLines + 1
+                    ElseIf destNode.Text = sourceNode.Text Then
+                        ' The copy takes the place of the procedure it replaced.
+                        insertToLine = replacedLine
                     Else
                         ' The node's kind, "Get" in "Name (Property Get)", picks the property procedure.
                         Dim proc As New Procedure(targetModule.CodeModule, targetModule.CodeModule.ProcBodyLine(destNode.Text.Split(" "c)(0).Trim, ProcKindOf(destNode.Text)))

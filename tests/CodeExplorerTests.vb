@@ -329,6 +329,15 @@ Public Class CodeExplorerTests
     End Sub
 
     <Fact>
+    Public Sub AProcedureDroppedOnTheTargetsProcedureOfThatNameReplacesItInItsPlace()
+        _vbe.ActiveVBProject.VBComponents.Item("Class1").CodeModule.AddFromString("Public Sub Main()" & vbCrLf & "End Sub")
+        Answer("OK")
+        Drag(Node("Module1.:.Main"), Node("Class1.:.Main"))
+        Assert.Contains("Private mValue As Long" & vbCrLf & vbCrLf & "' Fills the list and shows the greeting." & vbCrLf & "Public Sub Main()" & vbCrLf & "    Dim message As String", Code("Class1"))
+        Assert.DoesNotContain("Public Sub Main()" & vbCrLf & "End Sub", Code("Class1"))
+    End Sub
+
+    <Fact>
     Public Sub FilesDraggedOverTheTreeGetNoDropEffect()
         Dim at = _explorer.tvCodeExplorer.PointToScreen(New Drawing.Point(Node("Class1").Bounds.X + 2, Node("Class1").Bounds.Y + 2))
         Dim e As New DragEventArgs(New DataObject(DataFormats.FileDrop, {"Module2.bas"}), 1, at.X, at.Y, DragDropEffects.Copy, DragDropEffects.Copy)
