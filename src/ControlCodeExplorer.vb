@@ -1107,9 +1107,10 @@ Public Class ControlCodeExplorer
             Dim nodeKey As String = ""
             Dim ComponentNode As TreeNodeEx = Nothing
 
-            ' The key searched for must equal the Name set in AddComponentNode. That holds only
-            ' while the project node's Name equals ProjectFullName for this project.
-            Dim foundNodes As TreeNode() = projectNode.Nodes.Find(ProjectFullName(vbProject) + KeyDelimiter + vbComponent.Name, True)
+            ' The key searched for must equal the Name set in AddComponentNode, which is built from
+            ' the project node's Name. ProjectFullName can differ from it, as a project's key
+            ' takes the caption part only when the project was active as its node was added.
+            Dim foundNodes As TreeNode() = projectNode.Nodes.Find(projectNode.Name + KeyDelimiter + vbComponent.Name, True)
             If foundNodes IsNot Nothing AndAlso foundNodes.Length > 0 Then
                 ComponentNode = CType(foundNodes(0), TreeNodeEx)
             Else

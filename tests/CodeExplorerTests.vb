@@ -353,6 +353,13 @@ Public Class CodeExplorerTests
     End Sub
 
     <Fact>
+    Public Sub AnOpenModuleStaysExpandedWhenTheProjectsKeyNoLongerMatchesTheCaption()
+        _vbe.MainWindow.Caption = "Project1 - Microsoft Visual Basic [design]"
+        Dim main = Node("Module1.:.Main")
+        Assert.False(WaitFor(Function() main.TreeView Is Nothing))
+    End Sub
+
+    <Fact>
     Public Sub SavingAProjectForTheFirstTimeShowsItsFileNameInItsLabel()
         _vbe.ActiveVBProject.FileName = Path.Combine(Path.GetTempPath(), "Tools.vbp")
         Assert.True(WaitFor(Function() _explorer.tvCodeExplorer.Nodes(0).Text.Trim() = "Project1 (Tools)"))
