@@ -30,8 +30,18 @@ Public Class CodeContextTests
         Dim vbe = TestIde.Open(Sample)
         TestIde.Caret(vbe, 2, 1)
         Assert.Equal(cpimCursorPositionInModule.cpimModuleDeclarationSection, CurrentLine.PositionInModule)
+        TestIde.Caret(vbe, 4, 1)
+        Assert.True(CurrentLine.CursorPositionLastModuleDeclarationLine)
         TestIde.Caret(vbe, 12, 1)
         Assert.Equal(cpimCursorPositionInModule.cpimBetweenProcedures, CurrentLine.PositionInModule)
+        Assert.False(CurrentLine.CursorPositionLastModuleDeclarationLine)
+    End Sub
+
+    <Fact>
+    Public Sub CommentAfterCodeIsSeenWhateverItHolds()
+        Dim vbe = TestIde.Open("Sub A()" & vbCrLf & "    If s = ""a"" Then ' it's ""b""" & vbCrLf & "End Sub")
+        TestIde.Caret(vbe, 2, 20)
+        Assert.False(RuleAllow.CurrentLineIsNewLine)
     End Sub
 
     <Fact>

@@ -326,6 +326,7 @@ Friend Module CurrentLine
         PositionInModuleDeclarationSection = cpimdsCursorPositionInModuleDeclarationSection.cpimdsNA
         PositionInProcedure = cpipCursorPositionInProcedure.cpipNA
         WithVariableName = ""
+        CursorPositionLastModuleDeclarationLine = False
         _lineNumber = 0
         _strText = Nothing
         _strModuleText = CurrentModule.Text
@@ -369,13 +370,12 @@ Friend Module CurrentLine
             Dim strline As String = line.Trim
             If strline.Length = 0 Then
                 result = False
-            ElseIf (strline.StartsWith("'") Or strline.StartsWith("REM ")) Then
+            ElseIf (strline.StartsWith("'") Or strline.ToUpper.StartsWith("REM ")) Then
                 result = True
             Else
-                ' Bracketed, quoted and parenthesized spans, and text between two apostrophes, are
-                ' removed greedily before the search. An apostrophe inside a string literal does
-                ' not count.
-                Dim strPattern As String = "(\[.*\])|("".*"")|('.*')|(\(.*\))"
+                ' Bracketed, quoted and parenthesized spans, each up to its first closing mark, are
+                ' removed before the search. An apostrophe inside a string literal does not count.
+                Dim strPattern As String = "(\[.*?\])|("".*?"")|(\(.*?\))"
                 strline = Regex.Replace(strline, strPattern, "")
                 result = strline.Contains("'")
             End If
