@@ -29,7 +29,7 @@ Namespace CodeContext
                 IsInComment = False
                 If CurrentLine.IsComment Then
                     IsInComment = True
-                ElseIf CurrentLine.HasOnlySpaces Then
+                ElseIf CurrentLine.HasOnlySpaces OrElse Position = 0 Then
                     IsInComment = False
                 Else
                     ' Clamp a cursor beyond the line end so Substring stays in range; this also
@@ -40,7 +40,7 @@ Namespace CodeContext
                     Dim textUntilCursor As String = CurrentLine.Text.Substring(0, Position - 1).Trim
                     If textUntilCursor.Length > 0 Then
                         ' Quick and dirty trick: replace matches of regular expression by empty lines. If remaining maybe it's a comment.
-                        Dim regexpr = "(\[.*\])|("".*"")|('.*')|(\(.*\))"
+                        Dim regexpr = "(\[.*?\])|("".*?"")|(\(.*?\))"
                         textUntilCursor = System.Text.RegularExpressions.Regex.Replace(textUntilCursor, regexpr, "")
                         IsInComment = textUntilCursor.Contains("'")
                     End If
@@ -53,7 +53,7 @@ Namespace CodeContext
                 BetweenQuotes = False
                 If CurrentLine.HasOnlySpaces Then
                     BetweenQuotes = False
-                ElseIf Position < CurrentLine.Text.Length + 2 Then
+                ElseIf Position > 0 AndAlso Position < CurrentLine.Text.Length + 2 Then
                     If CurrentLine.Text.Contains("""") Then
                         Dim quotesBeforeCursor = CountCharacter(CurrentLine.Text.Substring(0, Position - 1), """")
                         ' An odd count of quotes before the cursor means a string literal is still
@@ -106,7 +106,7 @@ Namespace CodeContext
 
                         'textUntilCursor does not include the character on which the cursor is positioned
                         If Position > 1 Then
-                            textUntilCursor = CurrentLine.Text.Substring(0, Position - 1)
+                            textUntilCursor = CurrentLine.Text.Substring(0, Math.Min(Position - 1, CurrentLine.Text.Length))
                             textTrimmedFromRight = textUntilCursor.TrimEnd()
                             If textTrimmedFromRight.Length > 0 Then
                                 ' Last non-space character left of the cursor.
