@@ -18,6 +18,9 @@ Module RuleAllow
         CurrentLineIsEmpty = False
         CurrentLineIsNewLine = False
         CurrentLineIsComment = False
+        CurrentLineHasSingleWord_ScopeConst = False
+        CurrentLineHasSingleWord_ScopeVar = False
+        CurrentLineHasSingleWord_ScopeProcedure = False
         CurrentLineIsVariableDeclarationLine = False
         CurrentLineIsConstantDeclarationLine = False
         CurrentLineIsInProcedure = False
@@ -35,6 +38,9 @@ Module RuleAllow
         InsertFragment = False
         InsertCodeBlock = False
         InsertCodeLine = False
+        InsertExitDo = False
+        InsertExitFor = False
+        InsertExitProc = False
         InsertFor = False
         InsertWith = False
         InsertGet = False
