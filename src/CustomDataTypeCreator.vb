@@ -36,12 +36,12 @@ Public Class CustomDataTypeCreator
                     If c.CodeModule.CountOfDeclarationLines = 0 Then
                         c.CodeModule.InsertLines(1, strType)
                     Else
-                        ' Looping to one past the declaration count means that, when every
-                        ' declaration line is an Option statement, the type still goes directly
-                        ' after them.
-                        For i As Integer = 1 To c.CodeModule.CountOfDeclarationLines + 1
-                            If c.CodeModule(i, 1).TrimStart.StartsWith("Option ") = False Then
-                                c.CodeModule.InsertLines(i, strType)
+                        ' Looping back from the last declaration line means that the type goes
+                        ' directly after the last Option statement, below any comment above them,
+                        ' or at line 1 when there is none.
+                        For i As Integer = c.CodeModule.CountOfDeclarationLines To 0 Step -1
+                            If i = 0 OrElse c.CodeModule(i, 1).TrimStart.StartsWith("Option ") Then
+                                c.CodeModule.InsertLines(i + 1, strType)
                                 Exit For
                             End If
                         Next
@@ -119,11 +119,12 @@ Public Class CustomDataTypeCreator
 
         For i As Integer = 1 To mdl.CodeModule.CountOfDeclarationLines - 1
 
-            Dim strDeclLine As String = mdl.CodeModule(i, 1)
+            ' The space added after the line and the name makes only the whole name match.
+            Dim strDeclLine As String = mdl.CodeModule(i, 1) & " "
 
-            If strDeclLine.TrimStart.StartsWith("Public Type " & typeName) OrElse _
-                strDeclLine.TrimStart.StartsWith("Type " & typeName) OrElse _
-                strDeclLine.TrimStart.StartsWith("Private Type " & typeName) Then
+            If strDeclLine.TrimStart.StartsWith("Public Type " & typeName & " ") OrElse _
+                strDeclLine.TrimStart.StartsWith("Type " & typeName & " ") OrElse _
+                strDeclLine.TrimStart.StartsWith("Private Type " & typeName & " ") Then
                 System.Windows.Forms.MessageBox.Show("Type " & typeName & " already exist in module " & mdl.Name & "!", "fenrodex", _
                   System.Windows.Forms.MessageBoxButtons.OK, _
                   System.Windows.Forms.MessageBoxIcon.Exclamation)

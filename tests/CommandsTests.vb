@@ -177,6 +177,21 @@ Public Class CommandsTests
     End Sub
 
     <Fact>
+    Public Sub TypeBuilderWritesBelowTheOptionsBesideATypeWhoseNameBeginsWithTheNewName()
+        Dim code = String.Join(vbCrLf, {"' Shapes", "Option Explicit", "Public Type PointEx", vbTab & "X As Long", "End Type"})
+        Dim vbe = TestIde.Open(code)
+        TestIde.Caret(vbe, 4, 1)
+        Answer(Sub() Click("&Tools", "&Type Builder..."),
+               Sub(f)
+                   Dim form As FormConstructor = f
+                   form.txtObjectName.Text = "Point"
+                   form.grdControls.Rows.Add("X", "Long")
+                   form.OK_Button.PerformClick()
+               End Sub)
+        Assert.Equal(code.Replace("Explicit" & vbCrLf, "Explicit" & vbCrLf & "Public Type Point" & vbCrLf & vbTab & "X As Long" & vbCrLf & "End Type" & vbCrLf), TestIde.Text(vbe))
+    End Sub
+
+    <Fact>
     Public Sub TypeBuilderWritesATypeOfTheFieldsLeftInTheGrid()
         Dim vbe = TestIde.Open(Sample)
         TestIde.Caret(vbe, 12, 5)
