@@ -88,7 +88,7 @@ Module VB2RTF
                         ' covers both braces.
                         l = 1
                         For x = 1 To (lSel - i)
-                            If sBuffer.Substring(i - 1, 1) = vbCr OrElse sBuffer.Substring(i, 1) = vbLf Then
+                            If Mid(sBuffer, i, 1) = vbCr OrElse Mid(sBuffer, i, 1) = vbLf Then
                                 ' If the line ends before a "}", i goes back to the "{" (when
                                 ' no quote was skipped, i - x + 1 is that start). The rest of
                                 ' the line is then scanned normally and stays uncoloured.
@@ -150,12 +150,12 @@ Module VB2RTF
                                 .SelectionStart = i - 4
                                 ' i sits on the delimiter after "REM", so i - 4 is the
                                 ' zero-based start of the word. The selection then grows until
-                                ' a CR at i or an LF at i + 1.
+                                ' a CR or LF at i or an LF at i + 1.
                                 .SelectionLength = 3
 
                                 For x = 1 To (lSel - i)
                                     .SelectionLength = .SelectionLength + 1
-                                    If sBuffer.Substring(i - 1, 1) = vbCr Then Exit For
+                                    If sBuffer.Substring(i - 1, 1) = vbCr OrElse sBuffer.Substring(i - 1, 1) = vbLf Then Exit For
                                     If sBuffer.Substring(i, 1) = vbLf Then Exit For
                                     i = i + 1
                                 Next

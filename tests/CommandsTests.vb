@@ -177,6 +177,19 @@ Public Class CommandsTests
     End Sub
 
     <Fact>
+    Public Sub PreviewColoursABraceGroupEndingItsLineTheLineAfterABareRemAndAnOpenStringInABrace()
+        Dim box As New RichTextBox With {.Text = "x = {ab}" & vbLf & "Rem" & vbLf & "Dim y"}
+        VB2RTF.ColorizeWords(box)
+        box.Select(box.Text.IndexOf("{"), 1)
+        Assert.Equal(Color.FromArgb(128, 0, 0).ToArgb(), box.SelectionColor.ToArgb())
+        box.Select(box.Text.IndexOf("Dim"), 1)
+        Assert.Equal(Color.Blue.ToArgb(), box.SelectionColor.ToArgb())
+        box.Text = "x = {""a"""
+        VB2RTF.ColorizeWords(box)
+        Assert.Equal("x = {""a""", box.Text)
+    End Sub
+
+    <Fact>
     Public Sub TypeBuilderWritesBelowTheOptionsBesideATypeWhoseNameBeginsWithTheNewName()
         Dim code = String.Join(vbCrLf, {"' Shapes", "Option Explicit", "Public Type PointEx", vbTab & "X As Long", "End Type"})
         Dim vbe = TestIde.Open(code)
