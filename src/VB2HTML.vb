@@ -41,6 +41,9 @@ Module VB2HTML
         Dim x As Integer
         For i = 1 To Len(sBuffer)
             sChar = Mid(sBuffer, i, 1)
+            ' A quote or apostrophe right after a word ends that word first, as any delimiter
+            ' does (Case Else), and is then read again.
+            If sWord <> "" AndAlso (sChar = """" Or sChar = "'") Then sChar = ""
             Select Case sChar
                 ' "#" counts as a word character so that directives such as "#If" can match
                 ' their "*#If*" entries. Digits are delimiters and end a word.
@@ -150,6 +153,8 @@ Module VB2HTML
                         ' collapsing.
                         Case " "
                             sHtml = sHtml & "&nbsp;"
+                        Case """", "'"
+                            i = i - 1
                         Case Else
                             sHtml = sHtml & sPart
                     End Select

@@ -152,12 +152,13 @@ Public Class CommandsTests
     End Sub
 
     <Fact>
-    Public Sub PrintAsHtmlColoursWordsAndCommentsEscapesTagsAndKeepsEachLine()
-        Edit("If a < b Then MsgBox ""Say """"If"""" now"" ' ask" & vbCrLf & "Rem note" & vbCrLf & "Len x", 1, 1, 3, 6, "Print as &HTML")
+    Public Sub PrintAsHtmlColoursWordsAndCommentsEscapesTagsAndKeepsEachLineInOrder()
+        Edit("If a < b Then MsgBox ""Say """"If"""" now"" ' ask" & vbCrLf & "Rem note" & vbCrLf & "Len x" & vbCrLf & "Len""a"" & x' b", 1, 1, 4, 14, "Print as &HTML")
         Dim body = File.ReadAllText(HtmlFile).Split({"<code>", "</code>"}, StringSplitOptions.None)(1)
         Assert.Equal("<span style='color:blue'>If</span>&nbsp;a&nbsp;&lt;&nbsp;b&nbsp;<span style='color:blue'>Then</span>&nbsp;MsgBox&nbsp;""Say """"If"""" now""&nbsp;<span style='color:green'>' ask</span>" & vbCrLf &
                      "<span style='color:green'>Rem note</span>" & vbCrLf &
-                     "<span style='color:black'>Len</span>&nbsp;x", body)
+                     "<span style='color:black'>Len</span>&nbsp;x" & vbCrLf &
+                     "<span style='color:black'>Len</span>""a""&nbsp;&&nbsp;x<span style='color:green'>' b</span>" & vbCrLf, body)
     End Sub
 
     <Fact>
