@@ -339,14 +339,15 @@ CatchExceptions:
             If Len(DeclarationString) > 0 Then FindISFunction = Types.tpVariable
 
             ''
-            ' Check for a function line
-            If InStr(Line, DeclarationString & UCase(fnstrTypeOfProcedure(TypeOfProcs.procFunction))) = 1 Then
+            ' Check for a function line; the keyword is followed by a space, so "SUBTOTAL = 1"
+            ' is no header
+            If InStr(Line, DeclarationString & UCase(fnstrTypeOfProcedure(TypeOfProcs.procFunction)) & " ") = 1 Then
                 FindISFunction = Types.tpProcedure
                 Exit Function
-            ElseIf InStr(Line, DeclarationString & UCase(fnstrTypeOfProcedure(TypeOfProcs.procProperty))) = 1 Then
+            ElseIf InStr(Line, DeclarationString & UCase(fnstrTypeOfProcedure(TypeOfProcs.procProperty)) & " ") = 1 Then
                 FindISFunction = Types.tpProcedure
                 Exit Function
-            ElseIf InStr(Line, DeclarationString & UCase(fnstrTypeOfProcedure(TypeOfProcs.procSub))) = 1 Then
+            ElseIf InStr(Line, DeclarationString & UCase(fnstrTypeOfProcedure(TypeOfProcs.procSub)) & " ") = 1 Then
                 FindISFunction = Types.tpProcedure
                 Exit Function
             End If
