@@ -43,6 +43,8 @@ Public Class ClassBuilder
                 .Fields = Me.Fields
                 .Project = p
                 .Execute()
+                ' No class was added when the IDE refused it; the error was reported.
+                If .VBComponent Is Nothing Then Exit Sub
                 .VBComponent.Activate()
                 .VBComponent.CodeModule.CodePane.Window.SetFocus()
             End With
@@ -129,7 +131,7 @@ Public Class ClassCreator
                 End If
             End With
         Catch ex As Exception
-
+            Helper.ReportError(ex)
         End Try
     End Sub
 
