@@ -220,6 +220,10 @@ Public Class FormConstructor
         End If
     End Sub
 
+    Private Sub FormConstructor_Disposed(sender As Object, e As EventArgs) Handles Me.Disposed
+        _timer.Dispose()
+    End Sub
+
     Private Sub Help_Button_Click(sender As Object, e As EventArgs) Handles Help_Button.Click
         Process.Start(HelpUrl)
     End Sub
