@@ -65,6 +65,7 @@ Class CommandBarButtonAddFragment
         startInfo.Arguments = Args
         proc.StartInfo = startInfo
         proc.Start()
+        proc.Dispose()
 
     End Sub
 End Class
