@@ -152,12 +152,13 @@ Public Class CommandsTests
     End Sub
 
     <Fact>
-    Public Sub PrintAsHtmlColoursWordsAndCommentsEscapesTagsAndKeepsEachLine()
-        Edit("If a < b Then MsgBox ""Say """"If"""" now"" ' ask" & vbCrLf & "Rem note" & vbCrLf & "Len x", 1, 1, 3, 6, "Print as &HTML")
+    Public Sub PrintAsHtmlColoursWordsAndCommentsEscapesTagsAndKeepsEachLineInOrder()
+        Edit("If a < b Then MsgBox ""Say """"If"""" now"" ' ask" & vbCrLf & "Rem note" & vbCrLf & "Len x" & vbCrLf & "Len""a"" & x' b", 1, 1, 4, 14, "Print as &HTML")
         Dim body = File.ReadAllText(HtmlFile).Split({"<code>", "</code>"}, StringSplitOptions.None)(1)
         Assert.Equal("<span style='color:blue'>If</span>&nbsp;a&nbsp;&lt;&nbsp;b&nbsp;<span style='color:blue'>Then</span>&nbsp;MsgBox&nbsp;""Say """"If"""" now""&nbsp;<span style='color:green'>' ask</span>" & vbCrLf &
                      "<span style='color:green'>Rem note</span>" & vbCrLf &
-                     "<span style='color:black'>Len</span>&nbsp;x", body)
+                     "<span style='color:black'>Len</span>&nbsp;x" & vbCrLf &
+                     "<span style='color:black'>Len</span>""a""&nbsp;&&nbsp;x<span style='color:green'>' b</span>" & vbCrLf, body)
     End Sub
 
     <Fact>
@@ -174,6 +175,34 @@ Public Class CommandsTests
         Assert.Equal(Color.Black.ToArgb(), box.SelectionColor.ToArgb())
         box.Select(box.Text.IndexOf("' ask"), 1)
         Assert.Equal(Color.FromArgb(0, 127, 0).ToArgb(), box.SelectionColor.ToArgb())
+    End Sub
+
+    <Fact>
+    Public Sub PreviewColoursABraceGroupEndingItsLineTheLineAfterABareRemAndAnOpenStringInABrace()
+        Dim box As New RichTextBox With {.Text = "x = {ab}" & vbLf & "Rem" & vbLf & "Dim y"}
+        VB2RTF.ColorizeWords(box)
+        box.Select(box.Text.IndexOf("{"), 1)
+        Assert.Equal(Color.FromArgb(128, 0, 0).ToArgb(), box.SelectionColor.ToArgb())
+        box.Select(box.Text.IndexOf("Dim"), 1)
+        Assert.Equal(Color.Blue.ToArgb(), box.SelectionColor.ToArgb())
+        box.Text = "x = {""a"""
+        VB2RTF.ColorizeWords(box)
+        Assert.Equal("x = {""a""", box.Text)
+    End Sub
+
+    <Fact>
+    Public Sub TypeBuilderWritesBelowTheOptionsBesideATypeWhoseNameBeginsWithTheNewName()
+        Dim code = String.Join(vbCrLf, {"' Shapes", "Option Explicit", "Public Type PointEx", vbTab & "X As Long", "End Type"})
+        Dim vbe = TestIde.Open(code)
+        TestIde.Caret(vbe, 4, 1)
+        Answer(Sub() Click("&Tools", "&Type Builder..."),
+               Sub(f)
+                   Dim form As FormConstructor = f
+                   form.txtObjectName.Text = "Point"
+                   form.grdControls.Rows.Add("X", "Long")
+                   form.OK_Button.PerformClick()
+               End Sub)
+        Assert.Equal(code.Replace("Explicit" & vbCrLf, "Explicit" & vbCrLf & "Public Type Point" & vbCrLf & vbTab & "X As Long" & vbCrLf & "End Type" & vbCrLf), TestIde.Text(vbe))
     End Sub
 
     <Fact>
