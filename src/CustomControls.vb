@@ -63,6 +63,8 @@ Public Class TypeBuilder
                 .Fields = Fields
                 .ActiveModule = objModule
                 .Execute()
+                ' No type was inserted when it exists already; the message said so.
+                If .VBComponent Is Nothing Then Exit Sub
                 .VBComponent.Activate()
                 .VBComponent.CodeModule.CodePane.Window.SetFocus()
             End With
