@@ -91,8 +91,10 @@ Friend Class CommandBarButtonInsertFragment
         Dim tempvars As New List(Of Variable)
         ' Lazy match from "<" to the first ">" with no other "<" inside, e.g. "<eval: 1+1>".
         Const openPattern = "<[^<]+?>"
-        ' The matches come from the text before any replacement, so changing CodeFragment inside
-        ' the loop does not change the list.
+        ' Eval results go into a copy, so CodeFragment keeps its tags for the next insert. The
+        ' matches come from the text before any replacement, so changing the copy inside the loop
+        ' does not change the list.
+        Dim fragment As String = Me.CodeFragment
         Dim matchCol = System.Text.RegularExpressions.Regex.Matches(Me.CodeFragment, openPattern)
         For Each reMatch As System.Text.RegularExpressions.Match In matchCol
             If reMatch.Value.ToLower().StartsWith(CommandBarButtonInsertFragment.IncludeLabel) Then
@@ -105,16 +107,16 @@ Friend Class CommandBarButtonInsertFragment
                 End If
             ElseIf reMatch.Value.ToLower().StartsWith(CommandBarButtonInsertFragment.EvalLabel) Then
                 ' Replace swaps every occurrence of an identical tag at once.
-                Me.CodeFragment = Me.CodeFragment.Replace(reMatch.Value, Me.EvaluateExpression(reMatch.Value))
+                fragment = fragment.Replace(reMatch.Value, Me.EvaluateExpression(reMatch.Value))
             End If
         Next
 
-        If String.IsNullOrEmpty(Me.CodeFragment) Then
+        If String.IsNullOrEmpty(fragment) Then
             Return Nothing
         End If
 
         Dim builder = New FragmentCodeBuilder
-        builder.Execute(Me.CodeFragment, _
+        builder.Execute(fragment, _
                         currentProcedure, currentProcedureKind, variables, _
                          Preferences.preferenceTable("DeclareVariables"), _
                          Preferences.preferenceTable("AddFragmentTitle"), fileFragmentName)
@@ -129,9 +131,8 @@ Friend Class CommandBarButtonInsertFragment
         Try
             Dim value = EvalProvider.Eval(expression)
             If value IsNot Nothing Then
-                ' DirectCast throws for any value that is not a String; that is caught, and the
-                ' tag becomes an empty string.
-                retval = DirectCast(value, String)
+                ' A number or date becomes its text, e.g. "<eval: 6 * 7>" gives "42".
+                retval = CStr(value)
             End If
         Catch ex As Exception
         End Try

@@ -156,6 +156,18 @@ Public Class InsertTests
     End Sub
 
     <Fact>
+    Public Sub InsertFragmentEvaluatesItsEvalTagsAnewAtEachInsert()
+        Dim vbe = OpenWork("    ", "    ")
+        Dim action = TestIde.Click(Item("&amp;Id", "<InsertFragment><![CDATA[Debug.Print <eval: 6 * 7>, ""<eval: Guid.NewGuid().ToString()>""]]></InsertFragment>"), "&Id")
+        TestIde.Caret(vbe, 6, 5)
+        CType(action, CommandBarButtonInsertFragment).Execute()
+        Dim lines = TestIde.Text(vbe).Split({vbCrLf}, StringSplitOptions.None)
+        Assert.StartsWith("    Debug.Print 42, """, lines(4))
+        Assert.StartsWith("    Debug.Print 42, """, lines(5))
+        Assert.NotEqual(lines(4), lines(5))
+    End Sub
+
+    <Fact>
     Public Sub InsertFragmentImportsItsIncludeFirst()
         Fragment("textutil.bas", "Attribute VB_Name = ""textutil""", "Public Function Shout(ByVal Text As String) As String", "    Shout = UCase(Text)", "End Function")
         Fragment("Shout Name.vb6", "<include textutil.bas>", "<String:Loud> = Shout(""<procedurename>"")")
