@@ -66,8 +66,8 @@ Public Class Code
             With currentPane
                 If replaceCurrentLine = True Then
                     .CodeModule.DeleteLines(line, 1)
-                    ' Stepping back one line makes the later increment insert where the deleted
-                    ' line was.
+                    ' Stepping back one line makes each branch's later increment insert where the
+                    ' deleted line was.
                     line -= 1
                 End If
                 For i = 0 To strCodeLines.Length - 1
@@ -80,16 +80,18 @@ Public Class Code
                     .CodeModule.InsertLines(line, strText)
                 ElseIf strCurrentLine.Trim.Length > 0 And useNewLine = False Then
                     If replaceCurrentLine = True Then
+                        line += 1
                         .CodeModule.InsertLines(line, strText)
                     Else
                         ' textPosition is 1-based, so index textPosition - 2 is the character left
-                        ' of the caret. An added space moves the caret one column right.
-                        If strCurrentLine.Substring(textPosition - 2, 1) <> " " Then
+                        ' of the caret and textPosition - 1 the one right of it. An added space
+                        ' moves the caret one column right.
+                        If textPosition > 1 AndAlso strCurrentLine.Substring(textPosition - 2, 1) <> " " Then
                             strText = " " & strText
                             cursorPosition += 1
                         End If
-                        If strCurrentLine.Substring(textPosition - 1, 1) <> " " Then strText = strText & " "
-                        strText = strCurrentLine.Substring(0, textPosition) & strText & strCurrentLine.Substring(textPosition)
+                        If textPosition <= strCurrentLine.Length AndAlso strCurrentLine.Substring(textPosition - 1, 1) <> " " Then strText = strText & " "
+                        strText = strCurrentLine.Substring(0, textPosition - 1) & strText & strCurrentLine.Substring(textPosition - 1)
                         ' The spliced line already holds its indentation, and cursorPosition
                         ' already includes the caret column.
                         intIndentation = 0
@@ -98,7 +100,8 @@ Public Class Code
                     End If
                 Else
                     ' ReplaceLine needs an existing line, so a caret past the last line first gets
-                    ' an empty one.
+                    ' an empty one, as does the place of a deleted current line.
+                    If replaceCurrentLine = True Then line += 1 : .CodeModule.InsertLines(line, "")
                     If line > .CodeModule.CountOfLines Then .CodeModule.InsertLines(line, "")
                     .CodeModule.ReplaceLine(line, strText)
                 End If
