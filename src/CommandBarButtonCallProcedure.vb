@@ -60,10 +60,10 @@ Class CommandBarButtonCallProcedure
                             item.Visible = True
                         End If
                         item.SetFocus()
-                        ' SendKeys reads parentheses as grouping, so they are wrapped in braces to
-                        ' be typed literally. Each braced pair still types one character, so the
-                        ' offset stays valid.
-                        lineOfCode = lineOfCode.Replace("(", "{(}").Replace(")", "{)}")
+                        ' SendKeys reads + ^ % ~ ( ) { } [ ] as commands, so each is wrapped in
+                        ' braces to be typed literally. Each braced pair still types one character,
+                        ' so the offset stays valid.
+                        lineOfCode = System.Text.RegularExpressions.Regex.Replace(lineOfCode, "[+^%~(){}\[\]]", "{$0}")
                         ' Ctrl+End moves to the end of the window's text before typing.
                         SendKeys.Send("^{END}" + lineOfCode)
                         For i As Integer = 1 To offset
