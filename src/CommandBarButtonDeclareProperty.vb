@@ -60,6 +60,8 @@ Friend Class CommandBarButtonDeclareProperty
             ' The field goes on the line right after the last declaration line, at the end of the
             ' declarations section.
             CodeContext.CodeContext.CurrentCodeModule.InsertLines(CodeContext.CodeContext.CurrentCodeModule.CountOfDeclarationLines + 1, identifier)
+            ' The field line above moves the property down one line, and the caret with it.
+            CodeContext.CodeContext.CurrentCodePane.SetSelection(rowIndex + 1, columnIndex, rowIndex + 1, columnIndex)
         End If
     End Sub
 
