@@ -255,7 +255,7 @@ Friend Class CommandBarButtonInsertName
         Using dlg As New OpenFileDialog
             dlg.Multiselect = True
 
-            If filename.Length > 0 AndAlso CInt(File.Exists(filename)) > 0 Then
+            If filename.Length > 0 AndAlso File.Exists(filename) Then
                 dlg.InitialDirectory = Path.GetDirectoryName(filename)
             End If
 
@@ -287,7 +287,7 @@ Friend Class CommandBarButtonInsertName
 
         Using dlg As New FolderBrowserDialog
             If Directory.Exists(initFolder) Then
-                dlg.SelectedPath = Path.GetDirectoryName(initFolder)
+                dlg.SelectedPath = initFolder
             End If
 
             If dlg.ShowDialog() = DialogResult.OK Then
