@@ -199,7 +199,7 @@ Class FragmentCodeBuilder
                 Else
                     Type = tag
                 End If
-                Dim IsArray As Boolean = Type.Contains("Array")
+                Dim IsArray As Boolean = Type.EndsWith("Array")
                 If IsArray Then
                     If Type = "Array" Then
                         Type = ""
