@@ -112,7 +112,7 @@ Class CodeInserter
                     defMyPrefix = Space(defLine.Length - defLine.TrimStart().Length)
                     strParsedLine += defMyPrefix
                 End If
-                strParsedLine = "Dim " + DeclarationMinusDim(var)
+                strParsedLine = defMyPrefix + "Dim " + DeclarationMinusDim(var)
 
                 ' Each line inserted above shifts the current line down, so its number follows it.
                 ' The declaration count is re-read for every variable, so each new Dim lands after
