@@ -180,7 +180,7 @@ Friend Class Procedure
         line = _codeModule(lineNumber, 1)
         ' continue to get all of the lines of the declaration
         While line.EndsWith("_")
-            line = line.Replace("_", " ")
+            line = line.Substring(0, line.Length - 1) & " "
             Me.Declaration = Me.Declaration & line
             lineNumber += 1
             line = _codeModule(lineNumber, 1)
@@ -201,7 +201,7 @@ Friend Class Procedure
             line = _codeModule(lineNumber, 1).Trim()
             ' reconstruct splitted line
             While line.EndsWith("_")
-                line = line.Replace("_", " ")
+                line = line.Substring(0, line.Length - 1) & " "
                 strippedLine = strippedLine & line
                 lineNumber += 1
                 line = _codeModule(lineNumber, 1)
@@ -269,7 +269,7 @@ Friend Class Procedure
         line = linesOfProc(lineNumber)
         ' continue to get all of the lines of the declaration
         While line.EndsWith("_")
-            line = line.Replace("_", " ")
+            line = line.Substring(0, line.Length - 1) & " "
             Me.Declaration = Me.Declaration & line
             lineNumber += 1
             line = linesOfProc(lineNumber)
@@ -288,7 +288,7 @@ Friend Class Procedure
             line = linesOfProc(lineNumber).Trim()
             ' reconstruct splitted line
             While line.EndsWith("_")
-                line = line.Replace("_", " ")
+                line = line.Substring(0, line.Length - 1) & " "
                 strippedLine = strippedLine & line
                 lineNumber += 1
                 line = linesOfProc(lineNumber)

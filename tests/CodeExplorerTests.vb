@@ -259,6 +259,15 @@ Public Class CodeExplorerTests
     End Sub
 
     <Fact>
+    Public Sub InsertWritesACallOfAContinuedHeaderWithItsArgumentNames()
+        _vbe.ActiveCodePane.CodeModule.AddFromString("Private Sub Scale_It(ByVal the_rate As Double, _" & vbCrLf & "    ByVal the_size As Double)" & vbCrLf & "End Sub")
+        _vbe.ActiveCodePane.CodeModule.InsertLines(28, "    ")
+        _vbe.ActiveCodePane.SetSelection(28, 5, 28, 5)
+        RightClick("Module1.:.Scale_It", "Insert")
+        Assert.Equal("Scale_It dblthe_rate, dblthe_size", _vbe.ActiveCodePane.CodeModule.Lines(31, 1).Trim())
+    End Sub
+
+    <Fact>
     Public Sub InsertItemsAddAProcedureAModuleAClassAndAForm()
         RightClick("Module1", "Procedure...")
         Assert.EndsWith("End Sub" & vbCrLf & vbCrLf & "Public Sub Procedure1()" & vbCrLf & vbCrLf & "End Sub", Code("Module1"))

@@ -61,6 +61,17 @@ Public Class InsertTests
     End Sub
 
     <Fact>
+    Public Sub InsertWithKeepsTheUnderscoresOfContinuedDeclarations()
+        Dim vbe = OpenWork("    Dim the_form As Form, _", "        n As Long", "    ")
+        TestIde.Click(Item("&amp;With", "<InsertWith />"), "&With")
+        Assert.Equal("    With the_form", vbe.ActiveCodePane.CodeModule.Lines(7, 1))
+        vbe = TestIde.OpenWithData(String.Join(vbCrLf, "Public Sub Work(ByVal the_form As Form, _", "    ByVal n As Long)", "    ", "End Sub"))
+        TestIde.Caret(vbe, 3, 5)
+        TestIde.Click(Item("&amp;With", "<InsertWith />"), "&With")
+        Assert.Equal("    With the_form", vbe.ActiveCodePane.CodeModule.Lines(3, 1))
+    End Sub
+
+    <Fact>
     Public Sub CallProcedureTakesAnObjectVariableDeclaredAsNew()
         Dim vbe = TestIde.OpenWithData(String.Join(vbCrLf, "Public Sub Work()", "    Dim names As New Collection", "    ", "End Sub"))
         TestIde.Caret(vbe, 3, 5)
