@@ -8,8 +8,8 @@ Imports System.Runtime.InteropServices
 Module ConstantDeclarer
     ''' <summary>
     ''' Returns the current line rebuilt with a constant declaration inserted at the cursor or in
-    ''' place of the selection. Returns Nothing without a module or current line, or when the line
-    ''' is neither new nor a constant declaration.
+    ''' place of the selection. Returns Nothing without a module or current line, when the line
+    ''' is neither new nor a constant declaration, or when nothing of a declaration precedes the cursor.
     ''' </summary>
     Friend Function DeclareConstant(TypeName As String, Optional button As CommandBarButton = Nothing) As String
         'if the current line is empty or an empty line then add normally
@@ -110,7 +110,7 @@ Module ConstantDeclarer
 
             phrase &= constKeyword & name
 
-        ElseIf CodeContext.CurrentLine.IsConstantDeclarationLine Then
+        ElseIf CodeContext.CurrentLine.IsConstantDeclarationLine AndAlso leftcontext.Length > 0 Then
 
 
             'if the left context already does not end in a comma, then add one

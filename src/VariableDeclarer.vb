@@ -121,7 +121,7 @@ Module VariableDeclarer
                     End If
                 End If
             End If
-        ElseIf CodeContext.CurrentLine.IsVariableDeclarationLine Then
+        ElseIf CodeContext.CurrentLine.IsVariableDeclarationLine AndAlso codeBeforeCursorTrimmed.Length > 0 Then
             ' A comma is needed unless one is already there or only a bare keyword such as "Dim"
             ' precedes the cursor.
             If Not codeBeforeCursorTrimmed.EndsWith(",") AndAlso Not KeywordsWhichCanBeFollowedByAnotherVariableInTheSameDeclarationStatement.Contains(codeBeforeCursorTrimmed.Trim, StringComparer.OrdinalIgnoreCase) Then

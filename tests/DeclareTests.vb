@@ -124,6 +124,12 @@ Public Class DeclareTests
     End Sub
 
     <Fact>
+    Public Sub DeclarationLinesTakeNoNameBeforeTheirKeyword()
+        Expect(Click(2, 1, "Private Const cA As Long = 1", "&Variable", "&Constant", "&Private", "&Long"), 2, "Private Const cA As Long = 1")
+        Expect(Click(2, 1, Nothing, "&Variable", "&Private", "&String"), 2, "Private mCount As Long")
+    End Sub
+
+    <Fact>
     Public Sub ProcedureHeaderTakesArgumentsAndAReturnTypeWithoutScope()
         Expect(Click(9, 51, Nothing, "&Variable", "A&rgument", "&Long"), 9, "Private Function Greeting(ByVal list As Collection, lng As Long)", "9:56")
         Expect(Click(9, 51, Nothing, "&Variable", "&Optional", "&Long"), 9, "Private Function Greeting(ByVal list As Collection, Optional lng As Long)")
