@@ -130,7 +130,7 @@ Module VariableDeclarer
             Dim firstWord As String = String.Join("", codeBeforeCursorTrimmed.TakeWhile(Function(x As Char) x <> " "c))
             ' Only a keyword typed in the wrong case is recased, for example "dim" becomes "Dim".
             If KeywordsWhichCanBeFollowedByAnotherVariableInTheSameDeclarationStatement.Contains(firstWord, StringComparer.OrdinalIgnoreCase) AndAlso Not KeywordsWhichCanBeFollowedByAnotherVariableInTheSameDeclarationStatement.Contains(firstWord) Then
-                codeBeforeCursor = codeBeforeCursor.Replace(firstWord, Threading.Thread.CurrentThread.CurrentUICulture.TextInfo.ToTitleCase(firstWord))
+                codeBeforeCursor = Threading.Thread.CurrentThread.CurrentUICulture.TextInfo.ToTitleCase(firstWord) & codeBeforeCursor.Substring(firstWord.Length)
             End If
 
             codeToInsert += " " & Prefix & "<cursor>" & VariableName & TypeNameFormatted
