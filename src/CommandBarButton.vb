@@ -214,9 +214,9 @@ Public Class CommandBarButton
 
                 AppToolbar.Menu.ExToolTip.Source = itemSource
             End If
-            ' Only action types that define GetCode supply preview code. For others the code stays
-            ' empty.
-            If Inherited.GetType.GetMethod("GetCode", Reflection.BindingFlags.Public + Reflection.BindingFlags.NonPublic + Reflection.BindingFlags.Instance + Reflection.BindingFlags.InvokeMethod) IsNot Nothing Then
+            ' Only action types that define GetCode supply preview code. For others, or with no
+            ' action, the code stays empty.
+            If Inherited IsNot Nothing AndAlso Inherited.GetType.GetMethod("GetCode", Reflection.BindingFlags.Public + Reflection.BindingFlags.NonPublic + Reflection.BindingFlags.Instance + Reflection.BindingFlags.InvokeMethod) IsNot Nothing Then
                 code = Inherited.GetType.InvokeMember("GetCode", Reflection.BindingFlags.Public + Reflection.BindingFlags.NonPublic + Reflection.BindingFlags.Instance + Reflection.BindingFlags.InvokeMethod, Nothing, Inherited, Nothing)
             End If
             AppToolbar.Menu.ExToolTip.Code = code

@@ -739,10 +739,10 @@ Public Class CommandBarPopup
                                 Case "DeclareProperty"
                                     .Inherited = Helper.Construct(Of CommandBarButton, CommandBarButtonDeclareProperty)(cbb)
                             End Select
-                            ' The child element's Type attribute is overwritten with the item's
-                            ' name before the element is parsed, so each button gets its own type.
-                            ' Only the first child that yields a button class is used.
-                            e.Attribute(XName.Get("Type")).Value = item.Name
+                            ' The child element's Type attribute is set to the item's name before
+                            ' the element is parsed, so each button gets its own type. Only the
+                            ' first child that yields a button class is used.
+                            If .Inherited IsNot Nothing Then e.SetAttributeValue(XName.Get("Type"), item.Name)
                             If .Inherited IsNot Nothing Then
                                 Dim args() As Object = {e}
                                 .Inherited.GetType.InvokeMember("Parse", BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.InvokeMethod, Nothing, .Inherited, args)
