@@ -244,7 +244,7 @@ Friend Class ToolTipContent
         If Me.Content IsNot Nothing Then
             Me.Content.rtb.Text = ""
             Me.Content.LinkLabelTitle.Text = ""
-            Me.Content.LinkLabelHelp.Text = ""
+            Me.Content.LinkLabelHelp.Text = HelpLinkLabelText
         End If
         If _interactiveToolTip IsNot Nothing Then
             _interactiveToolTip.Hide()
