@@ -209,6 +209,33 @@ Public Class MenuTests
     End Sub
 
     <Fact>
+    Public Sub HoverOverAnItemWithHelpButNoTextShowsTheHelpLink()
+        Dim loops = Path.Combine(AppSettings.AppDataFolder, "tooltipsandhelpLoops.txt")
+        Dim lines = File.ReadAllLines(loops)
+        Try
+            File.WriteAllLines(loops, lines.Select(Function(l) If(l.StartsWith("Exit Do|"), "Exit Do|https://www.fenrodex.com/help/loops|", l)))
+            Caret(_module1, 16, 5)
+            Raise(Item("&Insert/&Loops/Exit &Do"), "OnMouseHover", EventArgs.Empty)
+            Dim tip = AppToolbar.Menu.ExToolTip
+            Assert.True(tip.Content.LinkLabelHelp.Visible)
+            Assert.Equal("Help", tip.Content.LinkLabelHelp.Text)
+        Finally
+            File.WriteAllLines(loops, lines)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ListWithARuleBeforeItsActionFillsAndAnItemWithNoActionHoversWithNoTooltip()
+        Caret(_module1, 16, 5)
+        Item("&Insert/&Loops")
+        Dim popup = CType(New CommandBarControl(Xml.Linq.XElement.Parse("<CommandBarPopup Caption=""&amp;Types""><CommandBarButtonList List=""VbaTypes""><EnabledIfs><EnabledIf>AllowDeclareVariable</EnabledIf></EnabledIfs>" &
+                                                                        "<DeclareVariable Type="""" /></CommandBarButtonList><CommandBarButton Caption=""&amp;Note"" BeginGroup=""True"" /></CommandBarPopup>"), AppToolbar.Menu).Inherited, CommandBarPopup)
+        Assert.Equal("&String,B&yte,&Boolean,&Integer,&Long,Sin&gle,&Double,&Currency,Da&te,&Variant,-,&Note", Texts(popup.MenuItem))
+        Raise(popup.MenuItem.DropDownItems.OfType(Of ToolStripMenuItem).Last(), "OnMouseHover", EventArgs.Empty)
+        Assert.False(AppToolbar.Menu.ExToolTip.Visible)
+    End Sub
+
+    <Fact>
     Public Sub HoverWithTheCaretOnAProcedureNameShowsTheDeclarationTooltipWithNoCode()
         Caret(_module1, 9, 13)
         For Each itemPath In {"&Variable/&Dim/&String", "&Variable/&Dim/&Boolean", "&Variable/&Array/&Dynamic/&String", "&Variable/&Constant/&String"}
