@@ -248,7 +248,6 @@ Public Class CommandBarPopup
                         End While
                         Me.Controls = New List(Of CommandBarControl)
                     End If
-                    Me.XmlElement = Nothing
                     If Me.XmlElement IsNot Nothing Then ParseControls(Me.XmlElement)
                 End If
             Else
