@@ -70,7 +70,7 @@ Partial Public Class CommandBarButtonMenu
             ReportError(ex, "There was an error in CodeVBA. This may be due to a programming bug.", "", "The action you requested was not performed.")
         End Try
         ' A separator in the first position would draw a line above the first real item.
-        If TypeOf MenuStrip.Items(0) Is ToolStripSeparator Then
+        If MenuStrip.Items.Count > 0 AndAlso TypeOf MenuStrip.Items(0) Is ToolStripSeparator Then
             DirectCast(MenuStrip.Items(0), ToolStripSeparator).Visible = False
         End If
         MenuStrip.Show(x, y)
@@ -96,9 +96,9 @@ Partial Public Class CommandBarButtonMenu
                 Controls.Add(control)
                 MenuStrip.Items.Add(control.MenuItem)
             Catch ex As Exception
-                ' The first failure stops the build: the remaining nodes are skipped and ExToolTip
-                ' is not created.
-                Exit Sub
+                ' The first failure stops the build: the remaining nodes are skipped, and ExToolTip
+                ' is still created.
+                Exit For
             End Try
         Next
         ExToolTip = New ToolTipContent
@@ -155,6 +155,7 @@ Partial Public Class CommandBarButtonMenu
                     ExToolTip = Nothing
                 End If
                 _xElement = Nothing
+                If Not MenuStrip Is Nothing Then MenuStrip.Dispose()
                 MenuStrip = Nothing
                 If Not Me.Controls Is Nothing Then
                     For Each item In Me.Controls
