@@ -73,11 +73,11 @@ Public Class CommandBarCheckbox
 #Region "Private Methods"
 
     Friend Sub AddHandlerButtonClick()
-        AddHandler MenuItem.Click, AddressOf MenuItem_Click
+        If MenuItem IsNot Nothing Then AddHandler MenuItem.Click, AddressOf MenuItem_Click
     End Sub
 
     Friend Sub RemoveHandlerButtonClick()
-        RemoveHandler MenuItem.Click, AddressOf MenuItem_Click
+        If MenuItem IsNot Nothing Then RemoveHandler MenuItem.Click, AddressOf MenuItem_Click
     End Sub
 
     Private Sub MenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
@@ -110,7 +110,7 @@ Public Class CommandBarCheckbox
             If disposing Then
                 ' The handler is removed before MenuItem is disposed, while the item still exists.
                 RemoveHandlerButtonClick()
-                MenuItem.Dispose()
+                If MenuItem IsNot Nothing Then MenuItem.Dispose()
             End If
         End If
 
