@@ -91,7 +91,7 @@ Public Class CommandBarButton
                          DeclareProperty, _
                          InsertClassModule, InsertCollectionPattern, InsertFragment, InsertName, InsertWith, _
                          ExecuteCommand, CallProcedure, OpenUrl, OpenFolder, OpenTextFile, _
-                         ManageFragments, AddFragment, GenerateClass
+                         ManageFragments, AddFragment, GenerateClass, InsertArgument
                         ActionName = elementKind
                         If elementKind = CallProcedure Then
                             ' True only when ReturnType exists and is not empty.
