@@ -119,8 +119,10 @@ Public Class CommandBarControlMSO
     ''' </summary>
     Friend Shared Sub SetImage(button As Office.CommandBarButton, image As System.Drawing.Image)
         Try
-            Windows.Forms.Clipboard.SetImage(New Bitmap(image))
-            button.PasteFace()
+            Using copy As New Bitmap(image)
+                Windows.Forms.Clipboard.SetImage(copy)
+                button.PasteFace()
+            End Using
         Catch ex As Exception
             ReportError(ex, "There was an error in CodeVBA. This may be due to a programming bug.", "", "The action you requested was not performed.")
         End Try
