@@ -54,7 +54,7 @@ Public Class ToolTipContentControl
         End Property
 
         Public Function ShouldSerializeBackColor() As Boolean
-            Return BackColor = DefaultBackground
+            Return BackColor <> DefaultBackground
         End Function
 
         Public Sub ResetBackground()
