@@ -85,11 +85,14 @@ Public Class ArgumentsMenu
 
     ''' <summary>
     ''' Closing disposes the buttons and drops the strip, so each instance can be shown only once.
+    ''' The strip itself is disposed once the clicked item has run.
     ''' </summary>
     Private Sub _argumentsMenuStrip_Closed(ByVal sender As System.Object, ByVal e As System.Windows.Forms.ToolStripDropDownClosedEventArgs) Handles _argumentsMenuStrip.Closed
         For Each btn As CommandBarButtonInsertArgument In _buttons
             btn.Dispose()
         Next
+        Dim strip As ContextMenuStrip = _argumentsMenuStrip
+        strip.BeginInvoke(New MethodInvoker(AddressOf strip.Dispose))
         _argumentsMenuStrip = Nothing
         RaiseEvent Closed(Me, EventArgs.Empty)
     End Sub
