@@ -150,12 +150,12 @@ Partial Public Class CommandBarButtonMenu
                     End Try
                     Me.Button = Nothing
                 End If
+                If Not MenuStrip Is Nothing Then MenuStrip.Dispose()
                 If Not ExToolTip Is Nothing Then
                     ExToolTip.Close()
                     ExToolTip = Nothing
                 End If
                 _xElement = Nothing
-                If Not MenuStrip Is Nothing Then MenuStrip.Dispose()
                 MenuStrip = Nothing
                 If Not Me.Controls Is Nothing Then
                     For Each item In Me.Controls
