@@ -284,10 +284,11 @@ Namespace Microsoft.Office.Core
             MyBase.New(type)
         End Sub
 
-        ''' <summary>Takes the clipboard's image, if any, as the face; does nothing otherwise.</summary>
+        ''' <summary>Takes a copy of the clipboard's image, if any, as the face, as the host keeps its
+        ''' own; does nothing otherwise.</summary>
         Public Sub PasteFace()
             Try
-                If System.Windows.Forms.Clipboard.ContainsImage() Then Picture = System.Windows.Forms.Clipboard.GetImage()
+                If System.Windows.Forms.Clipboard.ContainsImage() Then Picture = New System.Drawing.Bitmap(System.Windows.Forms.Clipboard.GetImage())
             Catch ex As Exception
             End Try
         End Sub
