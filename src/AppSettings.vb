@@ -333,15 +333,17 @@ Class Constant
 
 			Name = System.Text.RegularExpressions.Regex.Match(constantString, "\w+").Value
 
-			constantString = constantString.Substring(Name.Length).Trim()
+			' Not trimmed: the type pattern needs the space before "As".
+			constantString = constantString.Substring(Name.Length)
 			Dim regTypes As New System.Text.RegularExpressions.Regex("(?<= As )\S+")
 			Dim matches As System.Text.RegularExpressions.MatchCollection = regTypes.Matches(constantString)
 			If matches.Count > 0 Then
 				Type = matches(0).Value
 			End If
 
-			' If there is no "=", index 1 throws and the error is reported.
-			Value = constantString.Split(New [Char]() {"="c})(1).Trim()
+			' Split at the first "=" only, so an "=" inside the value stays. If there is no "=",
+			' index 1 throws and the error is reported.
+			Value = constantString.Split(New [Char]() {"="c}, 2)(1).Trim()
 		Catch ex As Exception
 			Helper.ReportError(ex, "There was an error in CodeVBA. This may be due to a programming bug.", "", "The action you requested was not performed.")
 		End Try

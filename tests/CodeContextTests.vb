@@ -43,6 +43,13 @@ Public Class CodeContextTests
     End Sub
 
     <Fact>
+    Public Sub TypedConstantInProcedureKeepsItsType()
+        Dim vbe = TestIde.Open("Public Sub Work()" & vbCrLf & "    Const Rate As Double = 1.5" & vbCrLf & "End Sub")
+        TestIde.Caret(vbe, 2, 5)
+        Assert.Equal("Double", CurrentLine.Procedure.Constants.Single().Type)
+    End Sub
+
+    <Fact>
     Public Sub ClassModuleIsToldFromStandardModule()
         Dim vbe = TestIde.Open(Sample, vbext_ComponentType.vbext_ct_ClassModule)
         TestIde.Caret(vbe, 7, 5)
