@@ -193,7 +193,8 @@ Public Class Helper
             Else
                 prevIndex = index
             End If
-            index = codeLine.IndexOf(":")
+            ' The search goes on after a colon inside quotes, or from the start of the remainder.
+            index = codeLine.IndexOf(":", prevIndex + 1)
         End While
 
         ' The remainder is always appended, so a line without a colon comes back as a one-item
@@ -880,6 +881,7 @@ Exit_:
         Dim localVersion As String = ""
         Dim DictRemote As Dictionary(Of String, String)
         Dim DictLocal As Dictionary(Of String, String)
+        Dim fragmentsUpdated As Boolean = True
 
         Dim client As New Net.WebClient
 
@@ -909,11 +911,11 @@ Exit_:
                 Dim dateLocalVersion As Decimal
 
                 Try
-                    ' Every line of both texts must be key=value. A line without '=' (including an
-                    ' empty trailing line) or a repeated key throws. The empty Catch then skips
-                    ' both the fragment update and the install prompt.
-                    DictRemote = webVersion.Replace(vbCr, "").Split(New Char() {vbLf}).Select(Function(item) item.Split(New Char() {"="c})).ToDictionary(Function(item) item(0).Trim, Function(item) item(1).Trim)
-                    DictLocal = localVersion.Replace(vbCr, "").Split(New Char() {vbLf}).Select(Function(item) item.Split(New Char() {"="c})).ToDictionary(Function(item) item(0).Trim, Function(item) item(1).Trim)
+                    ' Lines without '=' (an empty trailing line, for one) are skipped. A repeated
+                    ' key throws. The empty Catch then skips both the fragment update and the
+                    ' install prompt.
+                    DictRemote = webVersion.Replace(vbCr, "").Split(New Char() {vbLf}).Where(Function(item) item.Contains("=")).Select(Function(item) item.Split(New Char() {"="c})).ToDictionary(Function(item) item(0).Trim, Function(item) item(1).Trim)
+                    DictLocal = localVersion.Replace(vbCr, "").Split(New Char() {vbLf}).Where(Function(item) item.Contains("=")).Select(Function(item) item.Split(New Char() {"="c})).ToDictionary(Function(item) item(0).Trim, Function(item) item(1).Trim)
                     Int32.TryParse(DictRemote("vb6code.zip"), Globalization.NumberStyles.Any, New Globalization.CultureInfo("en-US"), dateVersion)
                     Int32.TryParse(DictLocal("vb6code.zip"), Globalization.NumberStyles.Any, New Globalization.CultureInfo("en-US"), dateLocalVersion)
                     If DictRemote("fenrodex").Contains(".") Then
@@ -931,18 +933,18 @@ Exit_:
                     End If
 
 
-                    ' The major number is compared first; otherwise a higher remote minor number
-                    ' also triggers the prompt.
+                    ' The major number is compared first; under the same major number a higher
+                    ' remote minor number also triggers the prompt.
                     If verMajor > verLocalMajor Then
                         update = True
-                    ElseIf verMinor > verLocalMinor Then
+                    ElseIf verMajor = verLocalMajor AndAlso verMinor > verLocalMinor Then
                         update = True
                     End If
 
                     ' The fragment archive has its own number and is updated independently of the
                     ' program version.
                     If dateVersion > dateLocalVersion Then
-                        UpdateVbaCode()
+                        fragmentsUpdated = UpdateVbaCode()
                     End If
 
                     If update Then
@@ -958,9 +960,9 @@ Exit_:
 
             End If
             ' This also runs when no local file existed, so the first run only records the remote
-            ' text and triggers nothing. The file is rewritten whenever the texts differ, whether
-            ' or not the comparison above succeeded.
-            If webVersion <> localVersion Then
+            ' text and triggers nothing. The file is rewritten whenever the texts differ, unless
+            ' the fragment update failed, so that the next check tries it again.
+            If fragmentsUpdated AndAlso webVersion <> localVersion Then
                 Using sw As New StreamWriter(AppSettings.LocalVersionFile)
                     sw.Write(webVersion)
                     sw.Flush()
@@ -972,7 +974,8 @@ Exit_:
 
     End Sub
 
-    Friend Shared Sub UpdateVbaCode()
+    ''' <returns>False when the archive could not be downloaded or extracted.</returns>
+    Friend Shared Function UpdateVbaCode() As Boolean
         Dim client As New Net.WebClient
         Dim zipFilePath = Path.Combine(AppSettings.AppDataFolder(), "vb6code.zip")
         Dim vb6Count As Integer = 0
@@ -1016,15 +1019,15 @@ Exit_:
                     _checkVersionsContext.Post(Sub(state) MessageBox.Show(news, "Code VB updating", MessageBoxButtons.OK, MessageBoxIcon.Information), Nothing)
                 End If
             End If
-
+            Return True
 
         Catch ex As Exception
-
+            Return False
         End Try
 
 
 
-    End Sub
+    End Function
 
 
     'Determines whether a relative path resolves to a location within the given folder

@@ -61,6 +61,13 @@ Public Class InsertTests
     End Sub
 
     <Fact>
+    Public Sub InsertWithTakesAVariableDeclaredAfterAColonInAString()
+        Dim vbe = OpenWork("    Debug.Print ""a:b"": Dim frm As Form", "    ")
+        TestIde.Click(Item("&amp;With", "<InsertWith />"), "&With")
+        Assert.Equal("    With frm", vbe.ActiveCodePane.CodeModule.Lines(6, 1))
+    End Sub
+
+    <Fact>
     Public Sub CallProcedureTakesAnObjectVariableDeclaredAsNew()
         Dim vbe = TestIde.OpenWithData(String.Join(vbCrLf, "Public Sub Work()", "    Dim names As New Collection", "    ", "End Sub"))
         TestIde.Caret(vbe, 3, 5)

@@ -18,4 +18,16 @@ Public Class UpdateTests
         Assert.Equal("new", File.ReadAllText(fragment))
         Assert.Equal("fenrodex=1.0" & vbLf & "vb6code.zip=2", File.ReadAllText(AppSettings.LocalVersionFile))
     End Sub
+
+    <Fact>
+    Public Sub FailedFragmentDownloadLeavesTheLocalVersionForTheNextCheck()
+        Dim site = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName
+        File.WriteAllText(Path.Combine(site, "version.txt"), "fenrodex=1.0" & vbLf & "vb6code.zip=2")
+        File.WriteAllText(AppSettings.LocalVersionFile, "fenrodex=1.0" & vbLf & "vb6code.zip=1")
+        fenrodex.My.MySettings.Default("UpdateSite") = New Uri(site & "/").AbsoluteUri
+
+        Helper.CheckVersionsBackgroundThread()
+
+        Assert.Equal("fenrodex=1.0" & vbLf & "vb6code.zip=1", File.ReadAllText(AppSettings.LocalVersionFile))
+    End Sub
 End Class
