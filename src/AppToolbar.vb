@@ -182,6 +182,9 @@ Public Class AppToolbar
             _bwRefreshCurrentProjectInfo.WorkerSupportsCancellation = True
             AddHandler _bwRefreshCurrentProjectInfo.DoWork, AddressOf RefreshCurrentProjectInfo_DoWork
             AddHandler _bwRefreshCurrentProjectInfo.RunWorkerCompleted, AddressOf RefreshCurrentProjectInfo_Completed
+            ' Terminate waits for this count to drop to zero. Completed decrements it. It is counted
+            ' before the start, so Terminate also waits for a worker whose DoWork has not run yet.
+            BackgroundWorkersCounter = BackgroundWorkersCounter + 1
             Try
                 _bwRefreshCurrentProjectInfo.RunWorkerAsync()
             Catch ex As Exception
@@ -197,9 +200,6 @@ Public Class AppToolbar
 
     Private Sub RefreshCurrentProjectInfo_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs)
         If AppSettings.IsDiagMode Then Helper.WriteDiagText("Start RefreshCurrentProjectInfo_DoWork", True)
-
-        ' Terminate waits for this count to drop to zero. Completed decrements it.
-        BackgroundWorkersCounter = BackgroundWorkersCounter + 1
 
         Try
             ' On the first run VB6Project.Changed is set, so the public procedure list is always
@@ -236,28 +236,26 @@ Public Class AppToolbar
                 Exit Sub
             ElseIf VB6Project.Changed Then
                 'Let's launch all the stdmodule procedures loading in the background
-                _projectPublicProcedures = New List(Of Procedure)
-                SyncLock _projectPublicProcedures
-                    For Each module1 As VB6Module In _currentProject.Modules
-                        If Terminated OrElse _bwRefreshCurrentProjectInfo.CancellationPending Then
-                            e.Cancel = True
-                            Exit Sub
-                        ElseIf module1.Type = VBIDE.vbext_ComponentType.vbext_ct_StdModule Then
-                            ' The active module's procedures are left out when the menu is built.
-                            For Each proc As Procedure In module1.Procedures
-                                If Terminated OrElse _bwRefreshCurrentProjectInfo.CancellationPending Then
-                                    e.Cancel = True
-                                    Exit Sub
-                                ElseIf proc.IsPrivate = False Then
-                                    _projectPublicProcedures.Add(proc)
-                                End If
-                            Next
-                        End If
-                    Next
-                    ' The sorted result is a new list assigned to the field, not the list that was
-                    ' locked.
-                    _projectPublicProcedures = (From p In _projectPublicProcedures Order By p.Name Select p).ToList
-                End SyncLock
+                ' The list is built apart and published only once complete and sorted, so a menu
+                ' reading it never finds it empty, partial or changing.
+                Dim publicProcedures As New List(Of Procedure)
+                For Each module1 As VB6Module In _currentProject.Modules
+                    If Terminated OrElse _bwRefreshCurrentProjectInfo.CancellationPending Then
+                        e.Cancel = True
+                        Exit Sub
+                    ElseIf module1.Type = VBIDE.vbext_ComponentType.vbext_ct_StdModule Then
+                        ' The active module's procedures are left out when the menu is built.
+                        For Each proc As Procedure In module1.Procedures
+                            If Terminated OrElse _bwRefreshCurrentProjectInfo.CancellationPending Then
+                                e.Cancel = True
+                                Exit Sub
+                            ElseIf proc.IsPrivate = False Then
+                                publicProcedures.Add(proc)
+                            End If
+                        Next
+                    End If
+                Next
+                _projectPublicProcedures = (From p In publicProcedures Order By p.Name Select p).ToList
             End If
 
         Catch ex As Exception

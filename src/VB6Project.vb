@@ -78,10 +78,10 @@ Public Class VB6Project
             End If
         Else
             ' With no active project the name and modules are emptied and the list is flagged as
-            ' changed.
+            ' changed. The list is emptied in place, so it stays the object that others lock.
             Me.Name = String.Empty
             SyncLock Modules
-                Modules = New List(Of VB6Module)
+                Modules.Clear()
             End SyncLock
             Changed = True
         End If
@@ -95,7 +95,8 @@ Public Class VB6Project
     ''' <remarks></remarks>
     Friend Sub GetModules()
         ' Requires an active project, because ActiveVBProject is used without a Nothing check.
-        Me.Modules = New List(Of VB6Module)
+        ' The list is emptied in place, so it stays the object that Refresh locks.
+        Me.Modules.Clear()
         For Each component As VBIDE.VBComponent In Connect.CurrentVBE.ActiveVBProject.VBComponents
             If component.Type = VBIDE.vbext_ComponentType.vbext_ct_StdModule Then
                 Dim Module6 As New VB6Module(component)
