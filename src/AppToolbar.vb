@@ -37,7 +37,7 @@ Public Class AppToolbar
     Private Shared _bwRefreshCurrentProjectInfo As BackgroundWorker = Nothing
     Private _activeModule As VBIDE.VBComponent = Nothing
     Private _activeModuleReplaced As Boolean = False
-    Private Shared _projectPublicProcedures As List(Of Procedure)
+    Private Shared _projectPublicProcedures As New List(Of Procedure)
 
     Friend Shared CurrentProjectPopup As CommandBarPopupProject = Nothing
     Friend Shared Terminated As Boolean = False
@@ -327,7 +327,7 @@ Public Class AppToolbar
 
         LastPopup = Nothing
 
-        _projectPublicProcedures = Nothing
+        _projectPublicProcedures = New List(Of Procedure)
 
         If _bwRefreshCurrentProjectInfo IsNot Nothing Then
             _bwRefreshCurrentProjectInfo.CancelAsync()

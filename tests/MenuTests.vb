@@ -21,7 +21,7 @@ Public Class MenuTests
         _addIn.OnConnection(_vbe, vbext_ConnectMode.vbext_cm_AfterStartup, New AddIn(), Nothing)
         ' The project's procedures and the tooltip indexes are read in the background at load.
         Dim tooltipFiles = Directory.GetFiles(AppSettings.AppDataFolder, "tooltipsandhelp*.txt").Length
-        WaitFor(Function() AppToolbar.ProjectPublicProcedures IsNot Nothing AndAlso AppToolbar.BackgroundWorkersCounter = 0 AndAlso
+        WaitFor(Function() AppToolbar.ProjectPublicProcedures.Count > 0 AndAlso AppToolbar.BackgroundWorkersCounter = 0 AndAlso
                     AppToolbar.ToolTipsIndexes IsNot Nothing AndAlso AppToolbar.ToolTipsIndexes.Count = tooltipFiles)
     End Sub
 
