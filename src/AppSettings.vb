@@ -303,8 +303,8 @@ Friend Class Argument
 				End If
 
 				If IsOptional AndAlso Not String.IsNullOrEmpty(argumentString) AndAlso argumentString.Contains("=") Then
-					' Only the text between the first and second "=" is taken.
-					DefaultValue = argumentString.Split(New [Char]() {"="c})(1).Trim()
+					' Everything after the first "=" is taken, so an "=" inside the value stays.
+					DefaultValue = argumentString.Split(New [Char]() {"="c}, 2)(1).Trim()
 				End If
 
 			End If
