@@ -300,6 +300,7 @@ Module IconSelector
         "Reference",
         "AddRecord",
         "Address",
+        "AddIn",
         "Add",
         "Array",
         "Axis",
@@ -313,6 +314,7 @@ Module IconSelector
         "Protect",
         "Collection",
         "ThemeColors",
+        "FontColor",
         "Color",
         "Count",
         "Zoom",
@@ -347,7 +349,6 @@ Module IconSelector
         "Loop",
         "Filter",
         "Find",
-        "FontColor",
         "FontSize",
         "Font",
         "Formula",
@@ -429,7 +430,6 @@ Module IconSelector
         "Class",
         "Picture",
         "Data",
-        "AddIn",
         "Application",
         "AccessProject"
     }
