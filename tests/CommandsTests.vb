@@ -195,25 +195,19 @@ Public Class CommandsTests
         Dim code = String.Join(vbCrLf, {"' Shapes", "Option Explicit", "Public Type PointEx", vbTab & "X As Long", "End Type"})
         Dim vbe = TestIde.Open(code)
         TestIde.Caret(vbe, 4, 1)
-        Answer(Sub() Click("&Tools", "&Type Builder..."),
-               Sub(f)
-                   Dim form As FormConstructor = f
-                   form.txtObjectName.Text = "Point"
-                   form.grdControls.Rows.Add("X", "Long")
-                   form.OK_Button.PerformClick()
-               End Sub)
+        Dim typePoint As Action(Of Form) =
+            Sub(f)
+                Dim form As FormConstructor = f
+                form.txtObjectName.Text = "Point"
+                form.grdControls.Rows.Add("X", "Long")
+                form.OK_Button.PerformClick()
+            End Sub
+        Answer(Sub() Click("&Tools", "&Type Builder..."), typePoint)
         Dim built = code.Replace("Explicit" & vbCrLf, "Explicit" & vbCrLf & "Public Type Point" & vbCrLf & vbTab & "X As Long" & vbCrLf & "End Type" & vbCrLf)
         Assert.Equal(built, TestIde.Text(vbe))
         ' The same name again is refused with a message, and the click throws nothing.
         Dim thrown As Exception = Nothing
-        Answer(Sub() thrown = Click("&Tools", "&Type Builder..."),
-               Sub(f)
-                   Dim form As FormConstructor = f
-                   form.txtObjectName.Text = "Point"
-                   form.grdControls.Rows.Add("X", "Long")
-                   form.OK_Button.PerformClick()
-               End Sub,
-               Sub(message) message.Close())
+        Answer(Sub() thrown = Click("&Tools", "&Type Builder..."), typePoint, Sub(message) message.Close())
         Assert.Null(thrown)
         Assert.Equal(built, TestIde.Text(vbe))
     End Sub
