@@ -741,8 +741,8 @@ Public Class CommandBarPopup
                             ' The child element's Type attribute is set to the item's name before
                             ' the element is parsed, so each button gets its own type. Only the
                             ' first child that yields a button class is used.
-                            If .Inherited IsNot Nothing Then e.SetAttributeValue(XName.Get("Type"), item.Name)
                             If .Inherited IsNot Nothing Then
+                                e.SetAttributeValue(XName.Get("Type"), item.Name)
                                 Dim args() As Object = {e}
                                 .Inherited.GetType.InvokeMember("Parse", BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.InvokeMethod, Nothing, .Inherited, args)
                                 Exit For
