@@ -18,6 +18,8 @@ Public Class MenuTests
         _module1 = project.VBComponents.Import(Path.Combine(sample, "Module1.bas"))
         _class1 = project.VBComponents.Import(Path.Combine(sample, "Class1.cls"))
         _module1.Activate()
+        ' A call clicked in an earlier test would enable the Call rules everywhere.
+        AppToolbar.LastMenuClickCalledProcedure = Nothing
         _addIn.OnConnection(_vbe, vbext_ConnectMode.vbext_cm_AfterStartup, New AddIn(), Nothing)
         ' The project's procedures and the tooltip indexes are read in the background at load.
         Dim tooltipFiles = Directory.GetFiles(AppSettings.AppDataFolder, "tooltipsandhelp*.txt").Length
