@@ -60,8 +60,8 @@ Module VB6Helper
     Friend Function IsEnum(typename As String) As Boolean
         Dim posDot As Integer
         Dim typenameWithoutScope As String
-        Dim len3 As String
-        Dim len2 As String
+        Dim rawPrefix2 As String
+        Dim rawPrefix3 As String
         Dim type2 As String
         Dim type3 As String
         posDot = InStr(typename, ".")
@@ -84,10 +84,10 @@ Module VB6Helper
         ' e.g. if typename is 'vb...' -> vb name schema -> true
         type3 = Left(typenameWithoutScope, 3)
         type2 = Left(type3, 2)
-        ' len2 and len3 come from the name as passed, before the scope is removed and before
+        ' rawPrefix3 and rawPrefix2 come from the name as passed, before the scope is removed and before
         ' lower-casing.
-        len2 = Left(typename, 3)
-        len3 = Left(len2, 2)
+        rawPrefix3 = Left(typename, 3)
+        rawPrefix2 = Left(rawPrefix3, 2)
 
         ' Every prefix branch returns at once. The exact names further down are reached only
         ' by names without an "mso", "vb", "xl", "ad" or "ac" prefix.
@@ -116,7 +116,7 @@ Module VB6Helper
                 ' StrComp without a compare argument follows Option Compare. With binary
                 ' comparison, only a name written with a lower-case "ad" qualifies, so
                 ' "adLockType" gives True and "Address" gives False.
-                If (StrComp(len3, "ad") = 0) Then
+                If (StrComp(rawPrefix2, "ad") = 0) Then
                     'adCommands, adLockTypes, adConnectOptions, adEditModes, adCursorOptions
                     Return True
                 Else
