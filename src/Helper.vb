@@ -374,11 +374,11 @@ Public Class Helper
                     ' Whichever keyword comes first decides. Public Function SubTotal() gives True
                     ' and Sub FunctionList() gives False. Without "Function", isFunction keeps its
                     ' passed value.
-                    Dim i0 As Integer = procDeclaration.IndexOf("Function")
-                    Dim i1 As Integer = procDeclaration.IndexOf("Sub")
-                    If i0 > -1 Then
-                        If i1 > -1 Then
-                            isFunction = i0 < i1
+                    Dim functionIndex As Integer = procDeclaration.IndexOf("Function")
+                    Dim subIndex As Integer = procDeclaration.IndexOf("Sub")
+                    If functionIndex > -1 Then
+                        If subIndex > -1 Then
+                            isFunction = functionIndex < subIndex
                         Else
                             isFunction = True
 
@@ -628,23 +628,23 @@ Exit_:
     'Determines position where the subst first comes in the codeLine being not quoted
     'If no such unquoted substring, the returning value is -1
     Friend Shared Function FindFirstUnquotedSubstringPosition(codeLine As String, substr As String) As Integer
-        Dim i0 As Integer = codeLine.IndexOf(substr)
+        Dim position As Integer = codeLine.IndexOf(substr)
         Dim prevIndex As Integer = -1
-        While (i0 > prevIndex)
-            Dim left As String = codeLine.Substring(0, i0)
+        While (position > prevIndex)
+            Dim left As String = codeLine.Substring(0, position)
 
             Dim quoteComponents = left.Split(New Char(0) {""""c})
 
             ' The substring counts as unquoted only when an even number of double quotes precedes
             ' it. Splitting on the quote character then gives an odd number of pieces.
             If quoteComponents.Length = 1 Or quoteComponents.Length Mod 2 = 1 Then
-                Return i0
+                Return position
             Else
-                prevIndex = i0
-                If i0 < codeLine.Length - 1 Then
-                    ' When no further match exists, IndexOf returns -1, so i0 becomes i0 + 1 - 1 =
-                    ' i0. That equals prevIndex, which ends the loop and returns -1.
-                    i0 = i0 + 1 + codeLine.Substring(i0 + 1).IndexOf(substr)
+                prevIndex = position
+                If position < codeLine.Length - 1 Then
+                    ' When no further match exists, IndexOf returns -1, so position becomes position + 1 - 1 = position.
+                    ' That equals prevIndex, which ends the loop and returns -1.
+                    position = position + 1 + codeLine.Substring(position + 1).IndexOf(substr)
                 End If
             End If
         End While
