@@ -232,31 +232,31 @@ Public Class Helper
 
     'Removes a comment from a line of code
     Friend Shared Function RemoveComment(codeLine As String) As String
-        Dim index As Integer = 0
+        Dim searchStart As Integer = 0
         ' Only an apostrophe preceded by a space is looked for, so a comment at column one or
         ' directly after code stays in the line.
-        Dim indx = codeLine.IndexOf(" '", index)
+        Dim candidateIndex = codeLine.IndexOf(" '", searchStart)
 
-        Dim prevIndex = -1
+        Dim commentStart = -1
 
         'Let us find the comment position. There must be no double quote before it
-        While indx > -1
+        While candidateIndex > -1
             'find the counter of double quotes
-            Dim left = codeLine.Substring(0, indx)
+            Dim left = codeLine.Substring(0, candidateIndex)
             Dim quoteComponents = left.Split(New Char(0) {""""c})
             ' The first " '" preceded by an even number of quotes starts the comment. For x = "a
             ' 'b" 'c, the first candidate has one quote before it and is skipped, so the result is
             ' x = "a 'b".
             If quoteComponents.Length = 1 Or quoteComponents.Length Mod 2 = 1 Then
-                prevIndex = indx
+                commentStart = candidateIndex
                 Exit While
             End If
-            index = indx + 1
-            indx = codeLine.IndexOf(" '", index)
+            searchStart = candidateIndex + 1
+            candidateIndex = codeLine.IndexOf(" '", searchStart)
         End While
 
-        If prevIndex > -1 Then
-            codeLine = codeLine.Substring(0, indx).Trim
+        If commentStart > -1 Then
+            codeLine = codeLine.Substring(0, candidateIndex).Trim
         End If
         Return codeLine
     End Function
