@@ -268,7 +268,7 @@ Public Class Helper
         Dim startCol As Integer
         Dim endLine As Integer
         Dim endCol As Integer
-        Dim module1 As VBIDE.CodeModule = Nothing
+        Dim activeModule As VBIDE.CodeModule = Nothing
         Dim decLines As Integer
 
         Dim VBEnv = Connect.CurrentVBE
@@ -281,13 +281,13 @@ Public Class Helper
         'get starting and ending lines of selection
         VBEnv.ActiveCodePane.GetSelection(startLine, startCol, endLine, endCol)
         'get module for active code pane
-        module1 = VBEnv.ActiveCodePane.CodeModule
+        activeModule = VBEnv.ActiveCodePane.CodeModule
         'I never seem to need VBEnv after this so I can set it to nothing
         VBEnv = Nothing
 
         'Determine the number of lines in module declaration section
-        If Not module1 Is Nothing Then
-            decLines = module1.CountOfDeclarationLines
+        If Not activeModule Is Nothing Then
+            decLines = activeModule.CountOfDeclarationLines
         End If
         'see if start line of selection is less than or equal to lines in declaration
         If startLine <= decLines Then
@@ -298,7 +298,7 @@ Public Class Helper
         ' within the module returns True.
         While Not IsCaretInProc()
             decLines += 1
-            If decLines > module1.CountOfLines Then Exit While
+            If decLines > activeModule.CountOfLines Then Exit While
             If startLine <= decLines Then Return True
         End While
         Return False
@@ -996,8 +996,8 @@ Exit_:
 
             client.DownloadFile(AppSettings.WebVbaCodeZipFile, zipFilePath)
             Dim extractFolder = Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments)
-            Using zip1 As ZipFile = ZipFile.Read(zipFilePath)
-                For Each entry As ZipEntry In zip1
+            Using archive As ZipFile = ZipFile.Read(zipFilePath)
+                For Each entry As ZipEntry In archive
                     ' Entries whose names resolve outside Documents, through ".." segments or an
                     ' absolute path, are not extracted.
                     If IsPathInsideFolder(extractFolder, entry.FileName) Then
@@ -1071,7 +1071,7 @@ Exit_:
         Try
             ' The 1-byte buffer and DeleteOnClose leave no file behind. Any failure to create the
             ' file counts as not writable.
-            Using fs1 As FileStream = File.Create(
+            Using probe As FileStream = File.Create(
                 System.IO.Path.Combine(dirPath, System.IO.Path.GetRandomFileName()),
                 1, FileOptions.DeleteOnClose)
             End Using
