@@ -239,13 +239,13 @@ Public Class AppToolbar
                 ' The list is built apart and published only once complete and sorted, so a menu
                 ' reading it never finds it empty, partial or changing.
                 Dim publicProcedures As New List(Of Procedure)
-                For Each module1 As VB6Module In _currentProject.Modules
+                For Each projectModule As VB6Module In _currentProject.Modules
                     If Terminated OrElse _bwRefreshCurrentProjectInfo.CancellationPending Then
                         e.Cancel = True
                         Exit Sub
-                    ElseIf module1.Type = VBIDE.vbext_ComponentType.vbext_ct_StdModule Then
+                    ElseIf projectModule.Type = VBIDE.vbext_ComponentType.vbext_ct_StdModule Then
                         ' The active module's procedures are left out when the menu is built.
-                        For Each proc As Procedure In module1.Procedures
+                        For Each proc As Procedure In projectModule.Procedures
                             If Terminated OrElse _bwRefreshCurrentProjectInfo.CancellationPending Then
                                 e.Cancel = True
                                 Exit Sub

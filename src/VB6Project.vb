@@ -40,20 +40,20 @@ Public Class VB6Project
                     ' Runs backwards because items are removed inside the loop, and that keeps the
                     ' remaining indexes valid.
                     For index As Integer = Modules.Count - 1 To 0 Step -1
-                        Dim Module6 As VB6Module = Modules(index)
+                        Dim projectModule As VB6Module = Modules(index)
                         Dim component As VBIDE.VBComponent = Nothing
                         Try
                             ' Item throws when no component has that name. The empty catch leaves
                             ' component as Nothing, so the module counts as removed.
-                            component = activeProject.VBComponents.Item(Module6.Name)
+                            component = activeProject.VBComponents.Item(projectModule.Name)
                         Catch ex As Exception
 
                         End Try
                         If component Is Nothing Then
-                            Modules.Remove(Module6)
+                            Modules.Remove(projectModule)
                             Changed = True
                         ElseIf CObj(component).Saved = False Then
-                            Module6.GetProcedures(component.CodeModule)
+                            projectModule.GetProcedures(component.CodeModule)
                             Changed = True
                         End If
                     Next
@@ -62,8 +62,8 @@ Public Class VB6Project
                         If component.Type = VBIDE.vbext_ComponentType.vbext_ct_StdModule Then
                             Dim componentName As String = component.Name
                             If Modules.Any(Function(TempModule As VB6Module) TempModule.Name = componentName) = False Then
-                                Dim Module6 As New VB6Module(component)
-                                Me.Modules.Add(Module6)
+                                Dim projectModule As New VB6Module(component)
+                                Me.Modules.Add(projectModule)
                                 Changed = True
                             End If
                         End If
@@ -99,8 +99,8 @@ Public Class VB6Project
         Me.Modules.Clear()
         For Each component As VBIDE.VBComponent In Connect.CurrentVBE.ActiveVBProject.VBComponents
             If component.Type = VBIDE.vbext_ComponentType.vbext_ct_StdModule Then
-                Dim Module6 As New VB6Module(component)
-                Me.Modules.Add(Module6)
+                Dim projectModule As New VB6Module(component)
+                Me.Modules.Add(projectModule)
             End If
         Next
     End Sub
