@@ -119,12 +119,10 @@ Public Class Connect : Implements IDTExtensibility
     Private Sub InitializeAddIn()
         ' lpvParam 1 turns keyboard cues on. Flags 0 means the setting is neither saved to the
         ' profile nor broadcast.
-        Dim dwAct As Integer = SPI_SETKEYBOARDCUES
-        Dim dwParam As Integer = 0
-        Dim dviEx4 As Integer = 1
+        Dim keyboardCuesOn As Integer = 1
 
         'show keyboard shortcut letters always
-        SystemParametersInfo(dwAct, dwParam, dviEx4, 0)
+        SystemParametersInfo(SPI_SETKEYBOARDCUES, 0, keyboardCuesOn, 0)
 
 
         ' Order matters: licensing, helper data and preferences load before the toolbar, and the
