@@ -82,12 +82,6 @@ Public Class Connect : Implements IDTExtensibility
         End If
 
 
-        Try
-        Catch ex As Exception
-            'may not be a class module connection in this instance
-        End Try
-
-        _addIn = Nothing
         _addIn = Nothing
 
         ' Mono has no full-GC notification and throws NotImplementedException.
