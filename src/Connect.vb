@@ -166,7 +166,7 @@ Public Class Connect : Implements IDTExtensibility
             End If
 
             ' Only the value "-1" shows the window. Any other value, missing included, hides it.
-            CodeExplorerToolWindow.Visible = (Preferences.GetPreferenceValue("ShowCodeExplorer") = "-1")
+            CodeExplorerToolWindow.Visible = (Preferences.GetPreferenceValue(Preferences.ShowCodeExplorer) = "-1")
 
         Catch ex As Exception
             Helper.ReportError(ex, "There was an error in CodeVBA. This may be due to a programming bug.", "", "The action you requested was not performed.")
