@@ -14,7 +14,7 @@ Imports System.Runtime.CompilerServices
 <Guid("AC081E3E-FCAD-4281-9656-22851C000A69"), ComVisible(True)> _
 Public Class Connect : Implements IDTExtensibility
     ''' <summary>
-    ''' Shared so that CurrentVBE and SwitchCodeEplorer work without an instance.
+    ''' Shared so that CurrentVBE and SwitchCodeExplorer work without an instance.
     ''' </summary>
     Private Shared _VBE As VBIDE.VBE
     Private _addIn As VBIDE.AddIn
@@ -197,7 +197,7 @@ Public Class Connect : Implements IDTExtensibility
     ''' <summary>
     ''' Precondition: the tool window must already exist, or this throws.
     ''' </summary>
-    Friend Shared Sub SwitchCodeEplorer()
+    Friend Shared Sub SwitchCodeExplorer()
 
         CodeExplorerToolWindow.Visible = Not CodeExplorerToolWindow.Visible
 
