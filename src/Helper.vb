@@ -1223,7 +1223,7 @@ Exit_:
         End Try
         ' A component already present under this name is left as is, and the file is not added.
         If vbmodule Is Nothing Then
-            DirectCast(Connect.CurrentVBE.ActiveVBProject.VBComponents, VBIDE._VBComponents).AddFile(filename, False)
+            Connect.CurrentVBE.ActiveVBProject.VBComponents.AddFile(filename, False)
         End If
     End Sub
 
