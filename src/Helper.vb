@@ -763,7 +763,7 @@ Exit_:
 
                 ' A comma separates items only when the quotes up to it are even and the brackets
                 ' balance. For a, f(b, c), "x,y" this gives a, f(b, c) and "x,y".
-                Dim inOpenBracket As Integer = If(((qCounter And 1) = 0) AndAlso (lCounter = rCounter), False, True)
+                Dim inOpenBracket As Boolean = If(((qCounter And 1) = 0) AndAlso (lCounter = rCounter), False, True)
 
                 If Not inOpenBracket Then
                     result.Add(text.Substring(prevIndexStartNewText, index - prevIndexStartNewText).Trim)
