@@ -185,7 +185,6 @@ Public Class Preferences
 	''' Read all preferences from file
 	''' </summary>
 	Friend Shared Sub Initialize()
-		Dim settingsFileName As String = AppSettings.AppPreferencesFile()
 		Using sr As New System.IO.StreamReader(AppSettings.AppPreferencesFile())
 			' The table is replaced only after the file has opened, so a failed open leaves the
 			' previous preferences in place.

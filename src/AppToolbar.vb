@@ -267,8 +267,6 @@ Public Class AppToolbar
     End Sub
 
     Private Sub RefreshCurrentProjectInfo_Completed(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
-        Dim bw As BackgroundWorker = DirectCast(sender, BackgroundWorker)
-
         If AppSettings.IsDiagMode Then Helper.WriteDiagText("End RefreshCurrentProjectInfo_DoWork", True)
 
         BackgroundWorkersCounter = BackgroundWorkersCounter - 1

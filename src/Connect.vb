@@ -151,8 +151,6 @@ Public Class Connect : Implements IDTExtensibility
 #Region "Code Explorer"
 
     Private Sub CodeExplorerToolWindowCreate()
-        Dim tabWindow As Object = Nothing
-
         Try
 
             ' The shared window is created once per load. Later calls only apply the visibility
