@@ -3,7 +3,6 @@ Imports System.Reflection
 Imports System.Runtime.InteropServices
 Imports Licensing
 Imports VBIDE
-Imports fenrodex.Extensions
 Imports System.Runtime.CompilerServices
 
 ''' <summary>

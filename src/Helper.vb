@@ -4,7 +4,6 @@ Imports System.Text.RegularExpressions
 Imports System.Reflection
 Imports System.ComponentModel
 Imports System.Runtime.InteropServices
-Imports InteractiveToolTip
 Imports VB = Microsoft.VisualBasic
 Imports Ionic.Zip
 Public Class Helper
