@@ -174,14 +174,14 @@ Public Class Connect : Implements IDTExtensibility
         Dim ProgID As String
         Dim ToolWindow As Window
         Dim UserControlHost As UserControlHost
-        Dim o As Object = Nothing
+        Dim docObject As Object = Nothing
 
         ProgID = "fenrodex.UserControlHost"
-        ' The host control is created from ProgID and returned through o. The explorer control is
+        ' The host control is created from ProgID and returned through docObject. The explorer control is
         ' placed into it afterwards.
-        ToolWindow = _VBE.Windows.CreateToolWindow(_addIn, ProgID, toolWindowCaption, toolWindowGuid, o)
+        ToolWindow = _VBE.Windows.CreateToolWindow(_addIn, ProgID, toolWindowCaption, toolWindowGuid, docObject)
 
-        UserControlHost = CType(o, UserControlHost)
+        UserControlHost = CType(docObject, UserControlHost)
         ToolWindow.Visible = True
 
         UserControlHost.AddUserControl(toolWindowUserControl)
