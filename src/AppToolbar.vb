@@ -74,8 +74,7 @@ Public Class AppToolbar
 
             Try
                 Using reader As New StreamReader(AppSettings.AppToolbarFile(), System.Text.Encoding.UTF8)
-                    Dim xmlDocContent As String = reader.ReadToEnd
-                    Parse(xmlDocContent)
+                    Parse(reader.ReadToEnd)
                 End Using
             Catch ex As Exception
                 MessageBox.Show("The file could not be read:" & vbCrLf & ex.Message, AppSettings.AppProduct, MessageBoxButtons.OK, MessageBoxIcon.Error)
