@@ -159,7 +159,7 @@ Public Class Helper
     End Sub
     Friend Shared Sub ReportError(ex As Exception, Optional strWhatHappened As String = "There was an error in CodeVBA. This may be due to a programming bug.", Optional strWhatUserCanDo As String = "", Optional strHowUserAffected As String = "The action you requested was not performed.")
         ' These settings are applied on every call, before the exception is handed over.
-        ExceptionManager.UnhandledExceptionManager.ParentProduct = "fenrodex"
+        ExceptionManager.UnhandledExceptionManager.ParentProduct = AppSettings.AppProduct
         ExceptionManager.UnhandledExceptionManager.LogToFile = True
         ExceptionManager.UnhandledExceptionManager.DisplayDialog = True
         'Set the ParentAssembly in which the
