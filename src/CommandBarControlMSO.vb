@@ -79,7 +79,7 @@ Public Class CommandBarControlMSO
                 ' back to caption only.
                 Me.Style = CInt(element.Attribute("Style").Value)
             Catch ex As Exception
-                Me.Style = 2 ' mso.msoButtonCaption
+                Me.Style = MsoButtonStyle.msoButtonCaption
             End Try
         End If
         If Not element.Attribute("Help") Is Nothing Then
@@ -89,7 +89,7 @@ Public Class CommandBarControlMSO
             Try
                 Me.Style = CInt(element.Attribute("Style").Value)
             Catch ex As Exception
-                Me.Style = 2 ' mso.msoButtonCaption
+                Me.Style = MsoButtonStyle.msoButtonCaption
             End Try
         End If
         If Not element.Attribute("IconFile") Is Nothing Then
