@@ -254,7 +254,7 @@ Public Class CommandBarPopup
                 ' SourceFile is resolved against AppSettings.AppPath and read only when no element
                 ' was supplied and nothing has been built yet. A missing file leaves XmlElement as
                 ' Nothing, so no children are parsed.
-                If ParseControlsOnClick AndAlso CType(Me.XmlElement, XElement) Is Nothing AndAlso (_buildCompleted = False) AndAlso Me.SourceFile IsNot Nothing Then
+                If ParseControlsOnClick AndAlso Me.XmlElement Is Nothing AndAlso (_buildCompleted = False) AndAlso Me.SourceFile IsNot Nothing Then
                     If System.IO.File.Exists(System.IO.Path.Combine(AppSettings.AppPath, Me.SourceFile)) Then
                         Dim settings As New System.Xml.XmlReaderSettings()
                         settings.DtdProcessing = System.Xml.DtdProcessing.Ignore
@@ -267,7 +267,7 @@ Public Class CommandBarPopup
                         End Using
                     End If
                 End If
-                If ParseControlsOnClick AndAlso (_buildcompleted = False) AndAlso CType(Me.XmlElement, XElement) IsNot Nothing Then ParseControls(Me.XmlElement)
+                If ParseControlsOnClick AndAlso (_buildCompleted = False) AndAlso Me.XmlElement IsNot Nothing Then ParseControls(Me.XmlElement)
                 ' Deferred lists are recreated on every opening so they show the list's current
                 ' content.
                 If _prepareListOnClick Then
@@ -719,7 +719,7 @@ Public Class CommandBarPopup
                 Dim itm As New System.Windows.Forms.ToolStripMenuItem()
                 itm.Text = cbc.Caption
                 itm.AutoToolTip = False
-                itm.Image = IconHandling.IconSelector.Icon(CType(item, fenrodex.CommandBarButtonList.PopListItem).IconFile, cbc.Caption)
+                itm.Image = IconHandling.IconSelector.Icon(item.IconFile, cbc.Caption)
                 cbc.MenuItem = itm
 
                 Dim cbb As CommandBarButton = Helper.Construct(Of CommandBarControl, CommandBarButton)(cbc)
@@ -794,7 +794,7 @@ Public Class CommandBarPopup
                     Case "Worksheets", "NamedRanges", "Tables", "Queries", "Classes", "Forms", "Reports", "Labels"
 
                     Case Else
-                        itm.Image = IconHandling.IconSelector.Icon(CType(item, fenrodex.CommandBarButtonList.PopListItem).IconFile, cbc.Caption)
+                        itm.Image = IconHandling.IconSelector.Icon(item.IconFile, cbc.Caption)
                 End Select
 
                 cbc.MenuItem = itm
