@@ -101,9 +101,9 @@ Public Class CommandBarPopup
                 PrepareButtonList(x)
             Else
                 ' An index of -1 makes Parse append the child after the existing items.
-                Dim x1 As New CommandBarControl(x, Me, -1)
+                Dim control As New CommandBarControl(x, Me, -1)
                 Try
-                    Me.Controls.Add(x1)
+                    Me.Controls.Add(control)
                 Catch e As Exception
                     ' If adding a child fails, the remaining elements are skipped and
                     ' _buildCompleted stays False, so the next opening tries again.
@@ -144,10 +144,10 @@ Public Class CommandBarPopup
         ' When children are not built on click, nested popups are built here, once and
         ' recursively, so the whole tree exists before the first opening.
         If ParseControlsOnClick=False AndAlso _buildCompleted = False Then
-            For Each x2 As CommandBarControl In Me.Controls
-                If x2.Inherited IsNot Nothing AndAlso TypeOf x2.Inherited Is CommandBarPopup Then
-                    Dim x3 As CommandBarPopup = CType(x2.Inherited, CommandBarPopup)
-                    If x3.XmlElement IsNot Nothing Then x3.ParseControls(x3.XmlElement)
+            For Each control As CommandBarControl In Me.Controls
+                If control.Inherited IsNot Nothing AndAlso TypeOf control.Inherited Is CommandBarPopup Then
+                    Dim popup As CommandBarPopup = CType(control.Inherited, CommandBarPopup)
+                    If popup.XmlElement IsNot Nothing Then popup.ParseControls(popup.XmlElement)
                 End If
             Next
         End If
@@ -285,10 +285,10 @@ Public Class CommandBarPopup
             If Me.MenuItem.DropDownItems.Count = 0 Then
                 Me.MenuItem.DropDownItems.Add(New System.Windows.Forms.ToolStripMenuItem(""))
             Else
-                For Each x3 In Me.MenuItem.DropDownItems
-                    If TypeOf x3 Is System.Windows.Forms.ToolStripMenuItem Then
-                        If CType(x3, System.Windows.Forms.ToolStripMenuItem).Text = "" Then
-                            Me.MenuItem.DropDownItems.Remove(x3)
+                For Each item In Me.MenuItem.DropDownItems
+                    If TypeOf item Is System.Windows.Forms.ToolStripMenuItem Then
+                        If CType(item, System.Windows.Forms.ToolStripMenuItem).Text = "" Then
+                            Me.MenuItem.DropDownItems.Remove(item)
                             Exit For
                         End If
                     End If
@@ -382,12 +382,12 @@ Public Class CommandBarPopup
 
                         For Each item As CommandBarControl In Me.Controls
                             If item.MenuItem Is sel AndAlso TypeOf item.Inherited Is CommandBarButton Then
-                                Dim x As CommandBarButton = CType(item.Inherited, CommandBarButton)
-                                If TypeOf x.Inherited Is CommandBarButtonCallProcedure Then
-                                    Dim y As CommandBarButtonCallProcedure = CType(x.Inherited, CommandBarButtonCallProcedure)
-                                    Dim frm As New ArgumentsMenu()
-                                    frm.Procedure = y.Procedure
-                                    frm.Show()
+                                Dim button As CommandBarButton = CType(item.Inherited, CommandBarButton)
+                                If TypeOf button.Inherited Is CommandBarButtonCallProcedure Then
+                                    Dim callProcedure As CommandBarButtonCallProcedure = CType(button.Inherited, CommandBarButtonCallProcedure)
+                                    Dim menu As New ArgumentsMenu()
+                                    menu.Procedure = callProcedure.Procedure
+                                    menu.Show()
                                 Else
                                     MsgBox("This menu item is not a procedure")
                                 End If
