@@ -590,12 +590,12 @@ Public Class CommandBarPopup
             lstProcsAll = (From f In lstProcsAll Order By f.Name).ToList
 
             Dim insertCnt As Integer = 0
-            Dim posInsertProc As Integer = 0
+            Dim separators As Integer = 0
 
             For Each proc In lstProcsAll
                 ' The last two arguments are True for the first and the last procedure in the list
                 ' respectively.
-                Dim cbc As New CommandBarControl(proc, Me, insertPos, posInsertProc, insertCnt = 0, insertCnt = lstProcsAll.Count - 1)
+                Dim cbc As New CommandBarControl(proc, Me, insertPos, separators, insertCnt = 0, insertCnt = lstProcsAll.Count - 1)
                 Me.Controls.Insert(insertPos, cbc)
                 insertPos += 1
                 insertCnt += 1
