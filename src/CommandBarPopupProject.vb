@@ -134,20 +134,20 @@ Public Class CommandBarPopupProject : Inherits CommandBarPopup
         ' listed.
         Dim iCount As Integer = 0   'used to only add separator for first item
         Dim controlElement As XElement
-        Dim progIdFileEnumElement As XElement
-        Dim progIdFileElement As XElement
+        Dim callProcedureElement As XElement
+        Dim argumentsElement As XElement
         Dim cbcontrol As CommandBarControl
         Dim order As Integer
 
-        For Each x As Procedure In procedures
+        For Each proc As Procedure In procedures
 
             If AppToolbar.Terminated Then Exit Sub
 
-            If x.ProcKind = VBIDE.vbext_ProcKind.vbext_pk_Proc Then
+            If proc.ProcKind = VBIDE.vbext_ProcKind.vbext_pk_Proc Then
                 'add the popup command
                 'add the control element
                 controlElement = New XElement(CommandBarButtonTypeName _
-                                              , New XAttribute("Caption", x.Name), New XAttribute("Style", "2"))
+                                              , New XAttribute("Caption", proc.Name), New XAttribute("Style", "2"))
 
                 'only add the separator for the first item in the modules
                 If iCount = 0 AndAlso Not inActiveModule Then
@@ -161,24 +161,24 @@ Public Class CommandBarPopupProject : Inherits CommandBarPopup
 
                 iCount += 1   'increment counter
 
-                'add the progidfileenumerationelement
-                progIdFileEnumElement = New XElement("CallProcedure" _
-                                                     , New XAttribute("Name", x.Name) _
+                'add the CallProcedure element
+                callProcedureElement = New XElement("CallProcedure" _
+                                                     , New XAttribute("Name", proc.Name) _
                                                      , New XAttribute("Source", "Project") _
-                                                     , New XAttribute("Kind", x.KindName) _
-                                                     , New XAttribute("ReturnType", x.ReturnType))
+                                                     , New XAttribute("Kind", proc.KindName) _
+                                                     , New XAttribute("ReturnType", proc.ReturnType))
 
-                progIdFileElement = New XElement("Arguments")   'collection of arguments of the procedure
-                For Each a As Argument In x.Arguments
+                argumentsElement = New XElement("Arguments")   'collection of arguments of the procedure
+                For Each a As Argument In proc.Arguments
                     If AppToolbar.Terminated Then Exit Sub
                     ' Arguments with an empty name are skipped.
                     If a.Name.Length > 0 Then
-                        progIdFileElement.Add(Helper.CreateArgumentElement(a))
+                        argumentsElement.Add(Helper.CreateArgumentElement(a))
                     End If
                 Next
 
-                progIdFileEnumElement.Add(progIdFileElement)   'add the argument collection to the progidfileenum element
-                controlElement.Add(progIdFileEnumElement)   'add the progidfileenumelement to the control element
+                callProcedureElement.Add(argumentsElement)   'add the argument collection to the CallProcedure element
+                controlElement.Add(callProcedureElement)   'add the CallProcedure element to the control element
                 'add the controls to the menu
                 order = -1
                 If inActiveModule Then order = 0
