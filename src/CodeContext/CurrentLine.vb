@@ -260,12 +260,12 @@ Friend Module CurrentLine
                     strName = currentProc.Name
                     If Not String.IsNullOrEmpty(currentProc.Name) Then
                         ptype = currentProc.Kind
-                        Dim strProcStartLine As Integer = CurrentCodeModule.ProcBodyLine(strName, ptype)
-                        Dim strProcLineCount As Integer = CurrentCodeModule.ProcCountLines(strName, ptype) - (strProcStartLine - CurrentCodeModule.ProcStartLine(strName, ptype))
-                        _procedure = New CurrentProcedure(CurrentCodeModule.Lines(strProcStartLine, strProcLineCount), currentProc)
-                        _procedure.ProcBodyStartLine = strProcStartLine
+                        Dim procStartLine As Integer = CurrentCodeModule.ProcBodyLine(strName, ptype)
+                        Dim procLineCount As Integer = CurrentCodeModule.ProcCountLines(strName, ptype) - (procStartLine - CurrentCodeModule.ProcStartLine(strName, ptype))
+                        _procedure = New CurrentProcedure(CurrentCodeModule.Lines(procStartLine, procLineCount), currentProc)
+                        _procedure.ProcBodyStartLine = procStartLine
                         ' The end line is inclusive: a start of 10 and a count of 5 give 14.
-                        _procedure.ProcBodyEndLine = strProcStartLine + strProcLineCount - 1
+                        _procedure.ProcBodyEndLine = procStartLine + procLineCount - 1
                     End If
                 End If
             End If
@@ -407,9 +407,9 @@ Friend Module CurrentLine
             End If
             If Procedure.WithBlocks.Count > 0 Then
                 Dim colWithBlocks As New List(Of WithBlock)
-                For Each var In Procedure.WithBlocks
-                    If LineNumber >= Procedure.ProcBodyStartLine + var.StartLine AndAlso LineNumber <= Procedure.ProcBodyStartLine + var.EndLine Then
-                        colWithBlocks.Add(var)
+                For Each block In Procedure.WithBlocks
+                    If LineNumber >= Procedure.ProcBodyStartLine + block.StartLine AndAlso LineNumber <= Procedure.ProcBodyStartLine + block.EndLine Then
+                        colWithBlocks.Add(block)
                     End If
                 Next
                 If colWithBlocks.Count > 0 Then
