@@ -147,12 +147,10 @@ Friend Module CurrentLine
     ''' keyword. "Dim x" and "dim" match; "Dimension" does not.
     ''' </summary>
     Private Function StartDeclareWithOrWithoutSpace(strDeclare As String, strTextTrimStart As String) As Boolean
-        Dim result As Boolean
         Dim str As String
         Dim strText = strTextTrimStart.ToLower
         str = strDeclare.ToLower
-        result = (strText.StartsWith(str & " ") Or ((strText.StartsWith(str) And strTextTrimStart.Length = strDeclare.Length)))
-        Return result
+        Return (strText.StartsWith(str & " ") Or ((strText.StartsWith(str) And strTextTrimStart.Length = strDeclare.Length)))
     End Function
 
     Friend ReadOnly Property IsVariableDeclarationLine As Boolean
@@ -182,9 +180,7 @@ Friend Module CurrentLine
     ''' </summary>
     Friend ReadOnly Property IsProcedureDeclarationLine As Boolean
         Get
-            Dim result As Boolean = False
-            result = HasSingleWord_ScopeProcedure
-            Return result
+            Return HasSingleWord_ScopeProcedure
         End Get
     End Property
 
@@ -335,8 +331,7 @@ Friend Module CurrentLine
         ' Text stays Nothing and no position is computed.
         If HasCurrentModule AndAlso
            CurrentModule.Text IsNot Nothing Then
-            Dim mySelection = CurrentModule.SelectedArea
-            If mySelection.StartLine = CurrentModule.SelectedArea.EndLine Then
+            If CurrentModule.SelectedArea.StartLine = CurrentModule.SelectedArea.EndLine Then
                 _lineNumber = CurrentModule.SelectedArea.StartLine
                 If _lineNumber > 0 Then
                     _strText = CurrentCodeModule.Lines(_lineNumber, 1)
@@ -358,9 +353,8 @@ Friend Module CurrentLine
 
     Friend ReadOnly Property HasSelectedString As Boolean
         Get
-            Dim mySelection = CurrentModule.SelectedArea
             ' Compares columns only. A collapsed caret has equal columns and yields False.
-            Return mySelection.EndColumn > CurrentModule.SelectedArea.StartColumn
+            Return CurrentModule.SelectedArea.EndColumn > CurrentModule.SelectedArea.StartColumn
         End Get
     End Property
 
