@@ -102,7 +102,7 @@ Namespace CodeContext
                         Dim textAfterCursor As String = String.Empty
                         Dim textTrimmedFromLeft As String = String.Empty
                         Dim chLastCharUntilCursor As Char = String.Empty
-                        Dim chLastCharAfterCursor As Char = String.Empty
+                        Dim chFirstCharAfterCursor As Char = String.Empty
 
                         'textUntilCursor does not include the character on which the cursor is positioned
                         If Position > 1 Then
@@ -120,7 +120,7 @@ Namespace CodeContext
                             textTrimmedFromLeft = textAfterCursor.TrimStart()
                             If textTrimmedFromLeft.Length > 0 Then
                                 ' First non-space character at or right of the cursor.
-                                chLastCharAfterCursor = textTrimmedFromLeft.Substring(0, 1)
+                                chFirstCharAfterCursor = textTrimmedFromLeft.Substring(0, 1)
                             End If
                         End If
 
@@ -132,7 +132,7 @@ Namespace CodeContext
 
                         ' Pairs the characters on both sides of the cursor. For example, Foo(|, b)
                         ' gives "(,".
-                        Select Case chLastCharUntilCursor & chLastCharAfterCursor
+                        Select Case chLastCharUntilCursor & chFirstCharAfterCursor
                             Case "(,", "()", "=)", ",)"
                                 cpiplResult = cpiplCursorPositionInProcedureLine.cpiplLRinArgumentPosition
                                 Return cpiplResult
