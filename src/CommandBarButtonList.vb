@@ -83,7 +83,7 @@ Public Class CommandBarButtonList
     ''' A listName with no comma that is not Labels or Classes gives an empty list.
     ''' </summary>
     Friend Shared Function CreateList(ByVal listName As String) As List(Of PopListItem)
-        Dim putSeparators As Boolean = False
+        Dim assignShortcutKeys As Boolean = False
         Dim itemNames As New List(Of String)
         Dim ret As New List(Of PopListItem)
 
@@ -105,7 +105,7 @@ Public Class CommandBarButtonList
                 ' An inline list such as "Yes,No" gives the items No and Yes with the shortcut
                 ' keys N and Y.
                 If listName.Contains(",") Then
-                    putSeparators = True
+                    assignShortcutKeys = True
                     itemNames = listName.Split(New String() {","}, StringSplitOptions.RemoveEmptyEntries).ToList()
                 End If
         End Select
@@ -117,7 +117,7 @@ Public Class CommandBarButtonList
 
             Dim item = New PopListItem With {.Name = n.Trim(), .ShortCutKey = "", .IconFile = ""}
 
-            If putSeparators Then
+            If assignShortcutKeys Then
                 ' An item that already has "&" keeps its own access key.
                 If item.Name.IndexOf("&") = -1 Then
                     item.ShortCutKey = item.Name.Substring(0, 1)
