@@ -469,9 +469,9 @@ Module IconSelector
                 End If
             Else
                 f = IconFileFromName(IconName)
-                Dim ex As Boolean = File.Exists(f)
-                ExistingFiles.Add(IconName, ex)
-                If Not ex Then f = Nothing
+                Dim exists As Boolean = File.Exists(f)
+                ExistingFiles.Add(IconName, exists)
+                If Not exists Then f = Nothing
             End If
         End If
         IconFile = f
@@ -495,10 +495,10 @@ Module IconSelector
                 End If
             Else
                 Dim f As String = IconFileFromName(IconName)
-                Dim ex As Boolean = File.Exists(f)
+                Dim exists As Boolean = File.Exists(f)
                 ' The Image in the cache is handed to every caller for this name. Disposing it in
                 ' one place affects all later callers.
-                If ex Then img = Image.FromFile(f)
+                If exists Then img = Image.FromFile(f)
                 ExistingImages.Add(IconName, img)
             End If
         End If
@@ -732,9 +732,9 @@ Module IconSelector
                 ' through Synonym2MainEntry again because many loose entries are synonyms, not
                 ' icon names. For example, "RunMacro" matches "Run", which becomes "Sub". If
                 ' nothing matches, IconName keeps its synonym-mapped value and may have no file.
-                Dim ln As String = NameMatchLooseList(IconName)
-                If ln IsNot Nothing AndAlso ln <> IconName Then
-                    IconName = Synonym2MainEntry(ln)
+                Dim looseName As String = NameMatchLooseList(IconName)
+                If looseName IsNot Nothing AndAlso looseName <> IconName Then
+                    IconName = Synonym2MainEntry(looseName)
                 End If
             End If
         End If
