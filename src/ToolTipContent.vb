@@ -147,14 +147,14 @@ Friend Class ToolTipContent
             ' del texto al control la etiqueta es invisible, lo que hace que las dimensiones de la etiqueta
             ' sean 0 hasta que se hace visible. Nuestra intención es poder calcular el ancho del texto y 
             ' asignar ese valor a la propiedad Width antes de poner el control en visible.
-            Dim tw As Integer = GetFullTextSize(Me.Content.LinkLabelTitle).Width
-            ' Long titles wrap in a 550 px label, about 13 px high per 501 px of text: tw = 1200
+            Dim titleWidth As Integer = GetFullTextSize(Me.Content.LinkLabelTitle).Width
+            ' Long titles wrap in a 550 px label, about 13 px high per 501 px of text: titleWidth = 1200
             ' gives 13 * (3 + 2/3) = 47.67, stored as 48. Short ones get 10% slack: 200 gives 220.
-            If (tw > 500) Then
+            If (titleWidth > 500) Then
                 Me.Content.LinkLabelTitle.Width = 550
-                Me.Content.LinkLabelTitle.Height = 13 * ((Math.Ceiling((tw + 1) / 501)) + (2 / 3))
+                Me.Content.LinkLabelTitle.Height = 13 * ((Math.Ceiling((titleWidth + 1) / 501)) + (2 / 3))
             Else
-                Me.Content.LinkLabelTitle.Width = tw * 1.1
+                Me.Content.LinkLabelTitle.Width = titleWidth * 1.1
                 Me.Content.LinkLabelTitle.Height = 20
             End If
 
