@@ -187,20 +187,20 @@ Public Class CommandBarPopup
         ' hides the first and third entries. A separator after the last visible item stays
         ' visible.
         If Me.MenuItem IsNot Nothing AndAlso Me.MenuItem.DropDownItems IsNot Nothing Then
-            Dim sep As Boolean = False
-            Dim sepMnu As Boolean = False
+            Dim afterSeparator As Boolean = False
+            Dim afterMenuItem As Boolean = False
             For Each item In Me.MenuItem.DropDownItems
                 If TypeOf item Is System.Windows.Forms.ToolStripSeparator AndAlso item.visible Then
-                    If sep = True Then
+                    If afterSeparator = True Then
                         item.visible = False
-                    ElseIf sepMnu = False Then
+                    ElseIf afterMenuItem = False Then
                         item.visible = False
                     End If
-                    sep = True
-                    sepMnu = False
+                    afterSeparator = True
+                    afterMenuItem = False
                 ElseIf TypeOf item Is System.Windows.Forms.ToolStripMenuItem AndAlso item.visible Then
-                    sepMnu = True
-                    sep = False
+                    afterMenuItem = True
+                    afterSeparator = False
                 End If
             Next
         End If
@@ -569,14 +569,14 @@ Public Class CommandBarPopup
             ' are still present. Subfolders come first, then .vb6 files, then procedures, each
             ' group sorted by name.
             For Each f As System.IO.DirectoryInfo In subDirs
-                Dim pp As New CommandBarControl(f, Me, insertPos)
-                Me.Controls.Insert(insertPos, pp)
+                Dim control As New CommandBarControl(f, Me, insertPos)
+                Me.Controls.Insert(insertPos, control)
                 insertPos += 1
             Next
 
             For Each f As System.IO.FileInfo In files
-                Dim pp As New CommandBarControl(f, Me, insertPos)
-                Me.Controls.Insert(insertPos, pp)
+                Dim control As New CommandBarControl(f, Me, insertPos)
+                Me.Controls.Insert(insertPos, control)
                 insertPos += 1
             Next
 
