@@ -11,7 +11,7 @@ Partial Public Class CommandBarButtonMenu
     Friend _timer As Timer = Nothing
 
     ''' <summary>
-    ''' Adds the Office button to the parent bar's bv and records this menu in AppToolbar.Menu.
+    ''' Adds the Office button to the parent bar's controls and records this menu in AppToolbar.Menu.
     ''' Failures while adding or styling the button are ignored. The drop-down itself is only built
     ''' on the first click.
     ''' </summary>
