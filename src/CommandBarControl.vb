@@ -430,8 +430,6 @@ Public Class CommandBarControl
         Dim cursorStateValue As Integer = -1
         Dim cursorPositionValue As Integer = -1
         Dim cursorPositionDS As Integer = -1
-        Dim cursorPositionProcedureCursor As Integer = -1
-        Dim cursorPositionProcedureCursorLine As Integer = -1
         For i = 0 To rules.Length - 1
             If rules(i).Contains("=") Then
                 Dim element As String = rules(i)
