@@ -34,9 +34,6 @@ Public Class CommandBarPopupProject : Inherits CommandBarPopup
     Public Sub ParseProject()
 
 
-        Dim saveProject As Boolean = False
-
-
         If AppToolbar.CurrentProject IsNot Nothing Then
 
             ' The public entries leave out the active module's procedures, so another active
