@@ -244,7 +244,7 @@ Module CodeContext
 
 	Public Sub Refresh()
 		' A missing pane, or one outside a code window, initializes the context with no module.
-		Initialize(TestCodePaneEnabled)
+		Initialize(ActiveCodeWindowPane)
 	End Sub
 
     Friend Sub Initialize(textOfModule As String, selection As CurrentModule.Selection)
@@ -271,7 +271,7 @@ Module CodeContext
         ButtonClicked.Initialize()
     End Sub
 
-    Private Function TestCodePaneEnabled() As VBIDE.CodePane
+    Private Function ActiveCodeWindowPane() As VBIDE.CodePane
 		' Clearing the latched flag makes HasCurrentModule check the module text again.
 		HasCurrentModule = False
         If Connect.CurrentVBE.ActiveCodePane Is Nothing Then Return Nothing
