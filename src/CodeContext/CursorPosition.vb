@@ -190,10 +190,10 @@ Namespace CodeContext
                             Return cpiplResult
                         End If
 
-                        Dim mKeyWords = New String() {"If ", "While ", "Until ", "IIf("}
+                        Dim keywords = New String() {"If ", "While ", "Until ", "IIf("}
                         ' These keywords are followed by a condition. "If " also matches the end
                         ' of "ElseIf ".
-                        If mKeyWords.Any(Function(x) textUntilCursor.EndsWith(x, StringComparison.InvariantCultureIgnoreCase)) Or mKeyWords.Any(Function(x) textAfterCursor.StartsWith(x, StringComparison.InvariantCultureIgnoreCase)) Then
+                        If keywords.Any(Function(x) textUntilCursor.EndsWith(x, StringComparison.InvariantCultureIgnoreCase)) Or keywords.Any(Function(x) textAfterCursor.StartsWith(x, StringComparison.InvariantCultureIgnoreCase)) Then
                             cpiplResult = cpiplCursorPositionInProcedureLine.cpiplExpectsBooleanExpression
                             Return cpiplResult
                         End If
