@@ -456,7 +456,6 @@ Public Class CommandBarPopup
     Friend Sub ShowToolTip(control As CommandBarControl)
         AppToolbar.Menu.ExToolTip.Hide(True)
         If control.ToolTipText Is Nothing Then
-            Dim source As String = ""
             AppToolbar.Menu.ExToolTip.Keys.Clear()
             Dim src As String = ""
             Dim cls As String = ""
