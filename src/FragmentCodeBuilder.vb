@@ -83,31 +83,31 @@ Class FragmentCodeBuilder
         Dim variables As Dictionary(Of String, VariableInFragment) = Parse(Fragment)
 
         ' Buscamos en el lugar de la actualización si existe la variable necesaria para el Fragmento
-        Dim args As New Dictionary(Of String, Variable)
-        Dim idstw2 As New List(Of String)
-        Dim idstw1 As New List(Of String)
+        Dim variablesByType As New Dictionary(Of String, Variable)
+        Dim typesFoundMoreThanOnce As New List(Of String)
+        Dim typesFoundOnce As New List(Of String)
 
-        ' pu is reused across tags, and only Type and IsArray are reset on each pass.
-        Dim pu As New Variable
-        Dim recordcount As Integer
+        ' searchKey is reused across tags, and only Type and IsArray are reset on each pass.
+        Dim searchKey As New Variable
+        Dim matchCount As Integer
 
         For Each reg As KeyValuePair(Of String, VariableInFragment) In variables
             Dim vf As VariableInFragment = reg.Value
-            Dim pv As New Variable
-            pu.Type = vf.Type
-            pu.IsArray = vf.IsArray
-            recordcount = CodeBuilderHelper.CountVarsLikeArg(pu, VariablesAboveCurrentLine, pv)
+            Dim foundVariable As New Variable
+            searchKey.Type = vf.Type
+            searchKey.IsArray = vf.IsArray
+            matchCount = CodeBuilderHelper.CountVarsLikeArg(searchKey, VariablesAboveCurrentLine, foundVariable)
             ' A count of 1 maps TypeX to the found variable, and the first tag of that TypeX wins.
-            ' A count of 2 only records TypeX in idstw2. Any other count adds nothing.
-            Select Case recordcount
+            ' A count of 2 only records TypeX in typesFoundMoreThanOnce. Any other count adds nothing.
+            Select Case matchCount
                 Case 1
-                    If Not args.ContainsKey(vf.TypeX) Then
-                        args.Add(vf.TypeX, pv)
-                        idstw1.Add(vf.TypeX)
+                    If Not variablesByType.ContainsKey(vf.TypeX) Then
+                        variablesByType.Add(vf.TypeX, foundVariable)
+                        typesFoundOnce.Add(vf.TypeX)
                     End If
                 Case 2
-                    If Not idstw2.Contains(vf.TypeX) Then
-                        idstw2.Add(vf.TypeX)
+                    If Not typesFoundMoreThanOnce.Contains(vf.TypeX) Then
+                        typesFoundMoreThanOnce.Add(vf.TypeX)
                     End If
             End Select
         Next
@@ -124,7 +124,7 @@ Class FragmentCodeBuilder
                 .Type = vf.Type,
                 .IsArray = vf.IsArray
             }
-            vf.Name = CodeBuilderHelper.FindOrCreateVariable(arg, idstw2, idstw1, args, PreferencesDeclareVariables, VariablesToDeclare)
+            vf.Name = CodeBuilderHelper.FindOrCreateVariable(arg, typesFoundMoreThanOnce, typesFoundOnce, variablesByType, PreferencesDeclareVariables, VariablesToDeclare)
         Next
 
         'Se hacen los remplazos en el fragmento
