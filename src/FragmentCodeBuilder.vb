@@ -160,11 +160,11 @@ Class FragmentCodeBuilder
                     ' "For total = 1 To 3" give "total".
                     Dim pos As String = InStr(Subline, "=")
                     If pos > 0 Then
-                        Dim posname As String = Regex.Replace(Trim(Left(Subline, pos - 1)), "^For\s+", "", RegexOptions.IgnoreCase)
+                        Dim assignedName As String = Regex.Replace(Trim(Left(Subline, pos - 1)), "^For\s+", "", RegexOptions.IgnoreCase)
                         For Each reg As KeyValuePair(Of String, VariableInFragment) In variables
                             Dim vf As VariableInFragment = reg.Value
-                            If posname = vf.Name Then
-                                _ReturnVariable = posname
+                            If assignedName = vf.Name Then
+                                _ReturnVariable = assignedName
                                 Exit For
                             End If
                         Next
