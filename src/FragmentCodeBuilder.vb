@@ -158,7 +158,7 @@ Class FragmentCodeBuilder
                     ' The first kept line whose text before its first "=", after a leading "For",
                     ' equals a variable name sets ReturnVariable. For example, "total = a + b" and
                     ' "For total = 1 To 3" give "total".
-                    Dim pos As String = InStr(Subline, "=")
+                    Dim pos As Integer = InStr(Subline, "=")
                     If pos > 0 Then
                         Dim assignedName As String = Regex.Replace(Trim(Left(Subline, pos - 1)), "^For\s+", "", RegexOptions.IgnoreCase)
                         For Each reg As KeyValuePair(Of String, VariableInFragment) In variables
