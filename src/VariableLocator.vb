@@ -101,26 +101,26 @@ Module VariableLocator
             ' non-blank line.
             Dim lines As String() = sourceCode.Split(New String() {vbLf, vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
             Dim items As New List(Of String)
-            For Iterator As Integer = 0 To lines.Length - 1
-                Dim DoLoop As String = lines(Iterator)
+            For lineIndex As Integer = 0 To lines.Length - 1
+                Dim codeLine As String = lines(lineIndex)
                 ' The loop counter is advanced here so that joined lines are not read again. "x =
                 ' 1 + _" and "2" become "x = 1 +  2". A "_" on the final line stays as is.
-                While DoLoop.EndsWith("_") AndAlso Iterator < lines.Length - 1
-                    Iterator += 1
-                    DoLoop = DoLoop.Substring(0, DoLoop.Length - 1) & " "
-                    DoLoop &= lines(Iterator)
+                While codeLine.EndsWith("_") AndAlso lineIndex < lines.Length - 1
+                    lineIndex += 1
+                    codeLine = codeLine.Substring(0, codeLine.Length - 1) & " "
+                    codeLine &= lines(lineIndex)
                 End While
-                If Not String.IsNullOrEmpty(DoLoop) Then
+                If Not String.IsNullOrEmpty(codeLine) Then
                     ' Only lines starting exactly with one of these prefixes, with no indentation,
                     ' are dropped whole.
-                    If Not CommentPrefixes.Any(Function(x) DoLoop.StartsWith(x)) Then
+                    If Not CommentPrefixes.Any(Function(x) codeLine.StartsWith(x)) Then
                         ' For example "Retry: x = 1" becomes "x = 1".
-                        If System.Text.RegularExpressions.Regex.IsMatch(DoLoop, "^([a-zA-Z0-9_]+)(:)") Then
+                        If System.Text.RegularExpressions.Regex.IsMatch(codeLine, "^([a-zA-Z0-9_]+)(:)") Then
                             ' Remove a label if it starts at the line beginning.
-                            DoLoop = DoLoop.Substring(DoLoop.IndexOf(":") + 1).Trim
+                            codeLine = codeLine.Substring(codeLine.IndexOf(":") + 1).Trim
                         End If
-                        DoLoop = RemoveComment(DoLoop)
-                        Dim tempItems As List(Of String) = SplitCodeLine(DoLoop)
+                        codeLine = RemoveComment(codeLine)
+                        Dim tempItems As List(Of String) = SplitCodeLine(codeLine)
                         For Each item As String In tempItems
                             items.Add(item)
                         Next
