@@ -15,20 +15,20 @@ Module VariableDeclarer
         Dim Result As String = Nothing
 
         Dim Keyword As String
-        Dim VariableName As String
+        Dim ArrayBounds As String
         Dim TypeNameFormatted As String
 
         Dim Prefix As String = GetPrefix(TypeName)
         Keyword = "Dim " & Prefix
-        VariableName = ""
+        ArrayBounds = ""
         TypeNameFormatted = " As " & TypeName
         If DynamicArray IsNot Nothing Then
             ' DynamicArray must convert to "True" or "False", ignoring case, or Boolean.Parse
             ' throws. True gives an open array "()" and False a fixed "(0 To 10)".
             If Boolean.Parse(CStr(DynamicArray)) = True Then
-                VariableName = "()"
+                ArrayBounds = "()"
             ElseIf Boolean.Parse(CStr(DynamicArray)) = False Then
-                VariableName = "(0 To 10)"
+                ArrayBounds = "(0 To 10)"
             End If
         End If
 
@@ -81,7 +81,7 @@ Module VariableDeclarer
                 ' When the button gives a scope keyword, that keyword takes the place of "Dim".
                 Keyword = Keyword.Replace("Dim ", "")
             End If
-            codeToInsert += Keyword & "<cursor>" & VariableName & TypeNameFormatted
+            codeToInsert += Keyword & "<cursor>" & ArrayBounds & TypeNameFormatted
         ElseIf CodeContext.CursorPosition.CursorPositionInModule = CodeContext.cpimCursorPositionInModule.cpimInsideProcedure _
             AndAlso CodeContext.CursorPosition.CursorPositionInProcedure = CodeContext.cpipCursorPositionInProcedure.cpipInsideDeclaration Then
 
@@ -110,7 +110,7 @@ Module VariableDeclarer
                             codeToInsert = ", " & codeToInsert
                         End If
                     End If
-                    codeToInsert += Prefix & "<cursor>" & VariableName & TypeNameFormatted
+                    codeToInsert += Prefix & "<cursor>" & ArrayBounds & TypeNameFormatted
                     If textAfterCursor.Trim.Length > 0 AndAlso Not (textAfterCursor.Trim.StartsWith(")") OrElse textAfterCursor.Trim.StartsWith(",")) Then
                         codeToInsert += ","
                     End If
@@ -133,7 +133,7 @@ Module VariableDeclarer
                 codeBeforeCursor = Threading.Thread.CurrentThread.CurrentUICulture.TextInfo.ToTitleCase(firstWord) & codeBeforeCursor.Substring(firstWord.Length)
             End If
 
-            codeToInsert += " " & Prefix & "<cursor>" & VariableName & TypeNameFormatted
+            codeToInsert += " " & Prefix & "<cursor>" & ArrayBounds & TypeNameFormatted
             If textAfterCursor.Trim.Length > 0 AndAlso Not textAfterCursor.Trim.StartsWith(",") AndAlso Not textAfterCursor.Trim.StartsWith("'") Then
                 codeToInsert += ","
             End If
