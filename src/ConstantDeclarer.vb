@@ -47,13 +47,13 @@ Module ConstantDeclarer
 
 
         Dim prefix As String = Helper.GetPrefix(TypeName)
-        Dim trimmedNamePart As String = Helper.GetPrefix("Constant")
+        Dim constantPrefix As String = Helper.GetPrefix("Constant")
         Dim constKeyword As String = "Const "
 
 
         ' The <cursor> marker stays in the result. For example, TypeName "Long" ends in "<cursor>
         ' As Long = 0".
-        Dim name As String = trimmedNamePart & prefix & "<cursor> As {0} = {1}"
+        Dim name As String = constantPrefix & prefix & "<cursor> As {0} = {1}"
         Dim value As String = String.Empty
 
         Select Case TypeName
