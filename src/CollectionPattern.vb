@@ -56,11 +56,11 @@ Class CollectionPatternCodeBuilder
     End Sub
     Public Sub Execute(ByVal CollectionPattern As CollectionPattern, ByVal VariablesAboveCurrentLine As List(Of Variable), EmptyLine As Boolean, ByVal PreferencesDeclareVariables As Boolean, ByVal PreferencesExplicitArguments As Boolean, ByVal PreferencesUseShortSyntaxForItemInCollection As Boolean)
 
-        Dim myParentPropertyVar As String = String.Empty
+        Dim existingItemVar As String = String.Empty
         Dim myParentVar As String = String.Empty
 
         'First we have to check if we have an item object variable and a collection object variable
-        myParentPropertyVar = CodeBuilderHelper.LastObjectVariableAboveCurrentLine(VariablesAboveCurrentLine, CollectionPattern.Type)
+        existingItemVar = CodeBuilderHelper.LastObjectVariableAboveCurrentLine(VariablesAboveCurrentLine, CollectionPattern.Type)
 
         Dim myCollectionVar As String = CodeBuilderHelper.LastObjectVariableAboveCurrentLine(VariablesAboveCurrentLine, CollectionPattern.Collection)
         ' An existing collection variable is used directly, so no parent object is needed.
@@ -98,7 +98,7 @@ Class CollectionPatternCodeBuilder
 
         ' An existing variable of the item type is reused as the loop or item variable instead of
         ' a new prefixed name.
-        If myParentPropertyVar.Length > 0 Then myItemVar = myParentPropertyVar
+        If existingItemVar.Length > 0 Then myItemVar = existingItemVar
 
         If String.IsNullOrEmpty(myItemVar) Then myItemVar = "ite"
 
