@@ -109,30 +109,30 @@ Class CollectionPatternCodeBuilder
         If PreferencesUseShortSyntaxForItemInCollection = "0" Then myItemRef = ".Item"
 
         'new VariableName and type
-        Dim newVariable1 As New Variable
+        Dim patternVariable As New Variable
 
         Select Case CollectionPattern.Pattern
             Case CollectionPattern.ForEach
                 'For Each
-                newVariable1.Name = myItemVar
-                newVariable1.Type = CollectionPattern.Type
-                If Not CodeBuilderHelper.VariableExists(newVariable1, VariablesAboveCurrentLine) Then
-                    VariablesToDeclare.Add(newVariable1)
+                patternVariable.Name = myItemVar
+                patternVariable.Type = CollectionPattern.Type
+                If Not CodeBuilderHelper.VariableExists(patternVariable, VariablesAboveCurrentLine) Then
+                    VariablesToDeclare.Add(patternVariable)
                     ' Naming the return variable tells CodeInserter not to add an assignment line
                     ' for it.
-                    _ReturnVariableNames.Add(newVariable1.Name)
+                    _ReturnVariableNames.Add(patternVariable.Name)
                 End If
                 CodeBlock.Add("For Each " & myItemVar & " In " & myBuildString)
                 ' The tab becomes the indented empty loop body.
                 CodeBlock.Add(vbTab)
                 CodeBlock.Add("Next " & myItemVar)
             Case CollectionPattern.ForCount
-                newVariable1.Name = "i"
-                newVariable1.Type = "Long"
-                If Not CodeBuilderHelper.VariableExists(newVariable1, VariablesAboveCurrentLine) Then
-                    VariablesToDeclare.Add(newVariable1)
+                patternVariable.Name = "i"
+                patternVariable.Type = "Long"
+                If Not CodeBuilderHelper.VariableExists(patternVariable, VariablesAboveCurrentLine) Then
+                    VariablesToDeclare.Add(patternVariable)
                     ' The loop sets the counter, so it gets no assignment line.
-                    _ReturnVariableNames.Add(newVariable1.Name)
+                    _ReturnVariableNames.Add(patternVariable.Name)
                 End If
                 ' The loop body sets the item, so it is declared without an assignment line too.
                 Dim itemVariable As New Variable(myItemVar, CollectionPattern.Type)
@@ -160,21 +160,21 @@ Class CollectionPatternCodeBuilder
 
                         Select Case CollectionPattern.Pattern
                             Case CollectionPattern.ItemByName, CollectionPattern.ItemByNumber
-                                Dim newVariable2 As New Variable
+                                Dim indexVariable As New Variable
                                 If CollectionPattern.Pattern = CollectionPattern.ItemByName Then
                                     myAdditionalVar = Helper.GetPrefix("String")
                                     If String.IsNullOrEmpty(myAdditionalVar) Then myAdditionalVar = "str"
                                     ' For example, the String prefix "str" gives "strName".
                                     ' Without a configured prefix, "str" is used.
                                     myAdditionalVar = myAdditionalVar + "Name"
-                                    newVariable2.Type = "String"
+                                    indexVariable.Type = "String"
                                 ElseIf CollectionPattern.Pattern = CollectionPattern.ItemByNumber Then
                                     myAdditionalVar = "i"
-                                    newVariable2.Type = "Long"
+                                    indexVariable.Type = "Long"
                                 End If
-                                newVariable2.Name = myAdditionalVar
-                                If Not CodeBuilderHelper.VariableExists(newVariable2, VariablesAboveCurrentLine) Then
-                                    VariablesToDeclare.Add(newVariable2)
+                                indexVariable.Name = myAdditionalVar
+                                If Not CodeBuilderHelper.VariableExists(indexVariable, VariablesAboveCurrentLine) Then
+                                    VariablesToDeclare.Add(indexVariable)
                                 End If
                             Case CollectionPattern.ItemByUndecided
                                 ' The marker inside the parentheses makes CodeInserter place the
@@ -191,8 +191,8 @@ Class CollectionPatternCodeBuilder
                             myLinePrefix = "Set " & myItemVar & " = "
 
                             'new VariableName and type
-                            newVariable1.Name = myItemVar
-                            newVariable1.Type = CollectionPattern.Type
+                            patternVariable.Name = myItemVar
+                            patternVariable.Type = CollectionPattern.Type
                         End If
                     Case CollectionPattern.Count 'Return the number of items in this collection
                         'Line completion in the code window
@@ -204,8 +204,8 @@ Class CollectionPatternCodeBuilder
                             myLinePrefix = "iCount = "
 
                             'new VariableName and type
-                            newVariable1.Name = "iCount"
-                            newVariable1.Type = "Long"
+                            patternVariable.Name = "iCount"
+                            patternVariable.Type = "Long"
                         End If
                 End Select
 
@@ -215,9 +215,9 @@ Class CollectionPatternCodeBuilder
 
                 'Variables to add above the current line
                 ' The item or count variable is named only on an empty line.
-                If EmptyLine AndAlso Not CodeBuilderHelper.VariableExists(newVariable1, VariablesAboveCurrentLine) Then
-                    VariablesToDeclare.Add(newVariable1)
-                    _ReturnVariableNames.Add(newVariable1.Name)
+                If EmptyLine AndAlso Not CodeBuilderHelper.VariableExists(patternVariable, VariablesAboveCurrentLine) Then
+                    VariablesToDeclare.Add(patternVariable)
+                    _ReturnVariableNames.Add(patternVariable.Name)
                 End If
         End Select
     End Sub
