@@ -19,13 +19,13 @@ Friend Class CommandBarButtonDeclareProcedure
             Exit Sub
         End If
         Dim returnedCode As String = ""
-        Dim currentProcedure As String = ""
-        ' Only when the line is a single word is its trimmed text passed on as the procedure to
-        ' rewrite.
+        Dim scope As String = ""
+        ' Only when the line holds nothing but scope words is its trimmed text passed on as the
+        ' scope.
         If CodeContext.CurrentLine.HasSingleWord_ScopeProcedure Then
-            currentProcedure = CodeContext.CurrentLine.Text.Trim
+            scope = CodeContext.CurrentLine.Text.Trim
         End If
-        returnedCode = ProcedureDeclarer.DeclareProcedure(Me.VBAType, currentProcedure, Me)
+        returnedCode = ProcedureDeclarer.DeclareProcedure(Me.VBAType, scope, Me)
         ' Nothing means no declaration was produced, so the current line is left unchanged.
         If returnedCode Is Nothing Then
             Exit Sub

@@ -18,15 +18,15 @@ Friend Class CommandBarButtonDeclareProperty
             Exit Sub
         End If
         Dim identifier As String = ""
-        Dim currentProcedure As String = ""
+        Dim scope As String = ""
 
         If CodeContext.CurrentLine.HasSingleWord_ScopeProcedure Then
             ' Split with an empty separator array splits on white space, so only the first word of
             ' the trimmed line is kept.
-            currentProcedure = CodeContext.CurrentLine.Text.TrimStart.Split(New [Char]() {}).First()
+            scope = CodeContext.CurrentLine.Text.TrimStart.Split(New [Char]() {}).First()
         End If
 
-        Dim code = PropertyDeclarer.DeclareProperty(True, Me.VBAType, identifier, currentProcedure, Me)
+        Dim code = PropertyDeclarer.DeclareProperty(True, Me.VBAType, identifier, scope, Me)
 
         If code Is Nothing Then
             Exit Sub
