@@ -17,7 +17,7 @@ Friend Class CommandBarButtonDeclareProperty
                 Then
             Exit Sub
         End If
-        Dim identifier As String = ""
+        Dim fieldDeclaration As String = ""
         Dim scope As String = ""
 
         If CodeContext.CurrentLine.HasSingleWord_ScopeProcedure Then
@@ -26,7 +26,7 @@ Friend Class CommandBarButtonDeclareProperty
             scope = CodeContext.CurrentLine.Text.TrimStart.Split(New [Char]() {}).First()
         End If
 
-        Dim code = PropertyDeclarer.DeclareProperty(True, Me.VBAType, identifier, scope, Me)
+        Dim code = PropertyDeclarer.DeclareProperty(True, Me.VBAType, fieldDeclaration, scope, Me)
 
         If code Is Nothing Then
             Exit Sub
@@ -45,31 +45,31 @@ Friend Class CommandBarButtonDeclareProperty
         CodeContext.CodeContext.CurrentCodePane.SetSelection(rowIndex, columnIndex, rowIndex, columnIndex)
 
         'if a field was asked for
-        If identifier.Length > 0 Then
+        If fieldDeclaration.Length > 0 Then
             Dim spaces As String = ""
-            'add the identifier as a declaration
+            'add the field declaration
             'at the end of the declaration block
             If CodeContext.CodeContext.CurrentCodeModule.CountOfDeclarationLines > 0 Then
                 Dim lastDeclarationLine = CurrentModule.Lines(CodeContext.CodeContext.CurrentCodeModule.CountOfDeclarationLines, 1)
                 ' Copies the indentation of the last declaration line, e.g. four leading spaces
                 ' there give four spaces before the new field.
                 spaces = Space(lastDeclarationLine.Length - lastDeclarationLine.TrimStart.Length)
-                identifier = spaces & identifier
+                fieldDeclaration = spaces & fieldDeclaration
             End If
             CodeContext.CodeContext.Refresh()
             ' The field goes on the line right after the last declaration line, at the end of the
             ' declarations section.
-            CodeContext.CodeContext.CurrentCodeModule.InsertLines(CodeContext.CodeContext.CurrentCodeModule.CountOfDeclarationLines + 1, identifier)
+            CodeContext.CodeContext.CurrentCodeModule.InsertLines(CodeContext.CodeContext.CurrentCodeModule.CountOfDeclarationLines + 1, fieldDeclaration)
             ' The field line above moves the property down one line, and the caret with it.
             CodeContext.CodeContext.CurrentCodePane.SetSelection(rowIndex + 1, columnIndex, rowIndex + 1, columnIndex)
         End If
     End Sub
 
     Friend Overloads Function GetCode() As String
-        Dim identifier As String = ""
+        Dim fieldDeclaration As String = ""
         ' The fixed name "PropertyName" is used because a preview has no real identifier.
-        Dim code = PropertyDeclarer.DeclareProperty(Me.VBAType, identifier, "PropertyName", True, True, False, False, Nothing)
-        Return (identifier & vbCrLf & vbCrLf & code).Replace("<cursor>", "")
+        Dim code = PropertyDeclarer.DeclareProperty(Me.VBAType, fieldDeclaration, "PropertyName", True, True, False, False, Nothing)
+        Return (fieldDeclaration & vbCrLf & vbCrLf & code).Replace("<cursor>", "")
     End Function
 
 End Class
