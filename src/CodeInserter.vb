@@ -12,7 +12,7 @@ Class CodeInserter
     Private _CodeBlock As New List(Of String)
     Private _ExtraArguments As New List(Of String)
     Private _useBackSpace As Boolean = False
-    Private _isCursorPositioningMissing As Object = True
+    Private _isCursorPositioningMissing As Boolean = True
     Dim _moduleVariablesToDeclare As New List(Of Variable)
 
     Public WriteOnly Property ModuleVariablesToDeclare As List(Of Variable)
