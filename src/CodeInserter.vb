@@ -343,9 +343,9 @@ Class CodeInserter
         End If
 
         ' For example, an array named arr with no type gives "arr() As Variant".
-        Dim arr As String = IIf(var.IsArray = True, "()", "")
+        Dim arraySuffix As String = IIf(var.IsArray = True, "()", "")
 
-        Return var.Name & arr & " As " & strAsType
+        Return var.Name & arraySuffix & " As " & strAsType
     End Function
     Private Function DefaultInstance(ByVal var As Variable) As String
         DefaultInstance = String.Empty
