@@ -12,7 +12,7 @@ Public Class CommandBarButtonInsertArgument
         argsForm.Show()
     End Sub
 
-    Friend Sub Execute2()
+    Friend Sub InsertArgument()
         If CodeContext.HasCurrentModule AndAlso CurrentModule.HasCurrentLine Then
             ' The caption, with "&" removed, is the argument text that gets inserted.
             Dim s As String = Me.Caption.Replace("&", "")
@@ -31,7 +31,7 @@ Public Class CommandBarButtonInsertArgument
     End Sub
 
     Private Sub MenuItem_Click(sender As Object, e As EventArgs)
-        Me.Execute2()
+        Me.InsertArgument()
     End Sub
 
 End Class
