@@ -15,8 +15,7 @@ Public Class CommandBarButtonInsertArgument
     Friend Sub InsertArgument()
         If CodeContext.HasCurrentModule AndAlso CurrentModule.HasCurrentLine Then
             ' The caption, with "&" removed, is the argument text that gets inserted.
-            Dim s As String = Me.Caption.Replace("&", "")
-            ArgumentInserter.Execute(s)
+            ArgumentInserter.Execute(Me.Caption.Replace("&", ""))
         End If
     End Sub
 
