@@ -44,7 +44,7 @@ Public Class FormDeclareProperty
         btnOk.Enabled = Not String.IsNullOrEmpty(TextBoxName.Text)
     End Sub
 
-    Private Sub RadioButton1_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles rbtnPublic.CheckedChanged
+    Private Sub rbtnPublic_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles rbtnPublic.CheckedChanged
 
     End Sub
 End Class
