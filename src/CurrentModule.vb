@@ -356,7 +356,7 @@ Friend Module CurrentModule
     ''' </summary>
     Friend ReadOnly Property ProcNameOfLine(ByVal Line As Integer, ByVal ProcKind As VBIDE.vbext_ProcKind) As String
         Get
-            Dim iResult As String = ""
+            Dim strResult As String = ""
             Dim iCountLines As Integer = CountOfLines
 
             ' Lines inside the declaration or out of range give an empty name.
@@ -373,7 +373,7 @@ Friend Module CurrentModule
                     If strLine.EndsWith("End Sub") OrElse strLine.EndsWith("End Function") OrElse strLine.EndsWith("End Property") Then
                         If Index = (Line - 1) Then
                             If strLine.StartsWith("Function ") OrElse strLine.StartsWith("Sub ") OrElse strLine.StartsWith("Property ") Then
-                                iResult = ProcNameFromDefLine(strLine)
+                                strResult = ProcNameFromDefLine(strLine)
                                 Exit For
                             End If
                         ElseIf Index < (Line - 1) Then
@@ -383,13 +383,13 @@ Friend Module CurrentModule
                         End If
                     Else
                         If strLine.StartsWith("Function ") OrElse strLine.StartsWith("Sub ") OrElse strLine.StartsWith("Property ") Then
-                            iResult = ProcNameFromDefLine(strLine)
+                            strResult = ProcNameFromDefLine(strLine)
                             Exit For
                         End If
                     End If
                 Next
             End If
-            Return iResult
+            Return strResult
         End Get
     End Property
     ''' <summary>
