@@ -40,28 +40,28 @@ Friend Module CurrentModule
 #Region "Initialize"
     Friend Sub Initialize(ByVal CodeLines() As String)
         Dim SelectedCode As Selection
-        Dim StartLine, CharColumn As Integer
-        StartLine = 1
+        Dim LineNumber, CharColumn As Integer
+        LineNumber = 1
         CharColumn = 0
-        Dim _Text As String = Nothing
+        Dim JoinedText As String = Nothing
         'We need to search the selected code, if available.
         For Each CodeLine As String In CodeLines
-            If StartLine > 1 Then
+            If LineNumber > 1 Then
                 ' Joined with LF only, so the split in Initialize(String) gives back the same line
                 ' numbers.
-                _Text += vbLf
+                JoinedText += vbLf
             End If
             CharColumn = InStr(CodeLine, "[cp]")
             If SelectedCode.StartColumn = 0 AndAlso CharColumn > 0 Then
                 SelectedCode.StartColumn = CharColumn
                 SelectedCode.EndColumn = CharColumn
-                SelectedCode.StartLine = StartLine
-                SelectedCode.EndLine = StartLine
+                SelectedCode.StartLine = LineNumber
+                SelectedCode.EndLine = LineNumber
             End If
-            _Text += CodeLine.Replace("[cp]", "")
-            StartLine += 1
+            JoinedText += CodeLine.Replace("[cp]", "")
+            LineNumber += 1
         Next
-        Initialize(_Text, SelectedCode)
+        Initialize(JoinedText, SelectedCode)
     End Sub
 
     Friend Sub Initialize(ByVal strCode As String, ByVal selectedCode As Selection)
