@@ -348,7 +348,7 @@ Friend Class Procedure
         Dim fullName As String
         Dim funcIndex As Integer
         Dim subIndex As Integer
-        Dim startProcBody As Integer
+        Dim keywordIndex As Integer
 
         fullName = ""
         Me.IsPrivate = Declaration.StartsWith("Private")
@@ -370,18 +370,18 @@ Friend Class Procedure
             If isFunction Then
                 Kind = ptProcedureType.ptFunction
                 KindName = "Function"
-                startProcBody = funcIndex
+                keywordIndex = funcIndex
             Else
                 Me.Kind = ptProcedureType.ptSub
                 Me.KindName = "Sub"
-                startProcBody = subIndex
+                keywordIndex = subIndex
             End If
             ' The keyword plus the name marks where the search for the argument list begins.
             fullName = KindName & " " & Name
         Else
             Me.Kind = ptProcedureType.ptProperty
             Me.KindName = "Property"
-            startProcBody = Me.Declaration.IndexOf("Property")
+            keywordIndex = Me.Declaration.IndexOf("Property")
             Select Case ProcKind
                 Case vbext_ProcKind.vbext_pk_Get
                     fullName = PropertyGetString + " " + Name
@@ -395,7 +395,7 @@ Friend Class Procedure
         ' Find the first "(" after the keyword and name, and the ")" that closes it. The depth
         ' counter keeps inner pairs inside the list, so "Sub Foo(a() As Long)" yields the
         ' argument string "a() As Long".
-        For index = startProcBody + fullName.Length To Declaration.Length - 1
+        For index = keywordIndex + fullName.Length To Declaration.Length - 1
             Dim c As String = Declaration.Substring(index, 1)
             If c = "(" Then
                 If unbalancedCount = 0 Then
@@ -420,8 +420,8 @@ Friend Class Procedure
             ' When the character right after the name is not "(", it is a type-declaration
             ' character, as in "Function Foo$()". That single character is handed to
             ' Helper.TypeFromSign.
-            If Declaration.Substring(0, startProcBody + fullName.Length + 1).EndsWith("(") = False Then
-                Me.ReturnType = Helper.TypeFromSign(Declaration.Substring(startProcBody + fullName.Length, 1))
+            If Declaration.Substring(0, keywordIndex + fullName.Length + 1).EndsWith("(") = False Then
+                Me.ReturnType = Helper.TypeFromSign(Declaration.Substring(keywordIndex + fullName.Length, 1))
             Else
                 'search for "As"
                 Dim asRx As Regex = New System.Text.RegularExpressions.Regex("(?<= As )\S+")
