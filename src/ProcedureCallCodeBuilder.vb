@@ -140,16 +140,16 @@ Friend Class ProcedureCallCodeBuilder
 
         Dim Args As String = String.Empty
 
-        Dim useFirstArgumentLine As Integer
+        Dim explicitArgumentsFlag As Integer
         ' Named arguments are used only when the preference is on and there is more than one
         ' argument, or always in the Immediate window.
         If PreferencesExplicitArguments AndAlso (Procedure.Arguments.Count > 1 OrElse CodeContext.ActiveWindow.Type = vbext_WindowType.vbext_wt_Immediate) Then
-            useFirstArgumentLine = 1
+            explicitArgumentsFlag = 1
         Else
-            useFirstArgumentLine = 0
+            explicitArgumentsFlag = 0
         End If
         ' The integer converts to a Boolean: 1 gives True and 0 gives False.
-        Dim ExplicitArguments As Boolean = useFirstArgumentLine
+        Dim ExplicitArguments As Boolean = explicitArgumentsFlag
         Dim moreArguments As String = String.Empty
         Dim CursorSet As Boolean
         For Each Argument In Procedure.Arguments
