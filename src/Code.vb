@@ -31,13 +31,13 @@ Public Class Code
                         Dim startLine As Integer, startColumn As Integer, endLine As Integer, endColumn As Integer
                         activePane.GetSelection(startLine, startColumn, endLine, endColumn)
                         ' Columns are 1-based, so startColumn 5 keeps the first 4 characters.
-                        Dim s As String = objCodeModule.Lines(startLine, 1).Substring(0, startColumn - 1)
-                        Dim e As String = objCodeModule.Lines(endLine, 1).Substring(endColumn - 1)
+                        Dim textBefore As String = objCodeModule.Lines(startLine, 1).Substring(0, startColumn - 1)
+                        Dim textAfter As String = objCodeModule.Lines(endLine, 1).Substring(endColumn - 1)
                         If (endLine > startLine) And (endColumn = 1) Then
                             endLine = endLine - 1
-                            e = ""
+                            textAfter = ""
                         End If
-                        strCode = s & strCode & e
+                        strCode = textBefore & strCode & textAfter
                         objCodeModule.DeleteLines(startLine, endLine - startLine + 1)
                         objCodeModule.InsertLines(startLine, strCode)
                 End If
