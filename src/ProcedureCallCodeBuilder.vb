@@ -87,13 +87,13 @@ Friend Class ProcedureCallCodeBuilder
         Dim VariableToCheck As Variable
         Dim VarMatchingArgument As Variable
         ' One search key is reused, and only its Type and IsArray are set.
-        Dim Var As New Variable
+        Dim SearchKey As New Variable
         For Each Argument In Procedure.Arguments
             VarMatchingArgument = New Variable
             ' Check if there are variables already present like this argument
-            Var.Type = Argument.Type
-            Var.IsArray = Argument.IsArray
-            ExistsCount = CodeBuilderHelper.CountVarsLikeArg(Var, VariablesAboveCurrentLine, VarMatchingArgument)
+            SearchKey.Type = Argument.Type
+            SearchKey.IsArray = Argument.IsArray
+            ExistsCount = CodeBuilderHelper.CountVarsLikeArg(SearchKey, VariablesAboveCurrentLine, VarMatchingArgument)
             ' With exactly one match, the first argument of that type fixes the mapping.
             If ExistsCount = 1 Then
                 VariableToCheck = VarMatchingArgument
@@ -112,12 +112,12 @@ Friend Class ProcedureCallCodeBuilder
             End If
         Next
 
-        Var.Type = Procedure.ReturnType
-        Var.IsArray = Procedure.ReturnsArray
+        SearchKey.Type = Procedure.ReturnType
+        SearchKey.IsArray = Procedure.ReturnsArray
         VarMatchingArgument = New Variable
 
         ' check if a variable is available for the return value
-        ExistsCount = CodeBuilderHelper.CountVarsLikeArg(Var, VariablesAboveCurrentLine, VarMatchingArgument)
+        ExistsCount = CodeBuilderHelper.CountVarsLikeArg(SearchKey, VariablesAboveCurrentLine, VarMatchingArgument)
 
         'if the procedure call also returns a value, we need to add this value as a argument
         ' to find the variable name
