@@ -54,21 +54,21 @@ Friend Class CommandBarButtonInsertWith
         ' The last object variable in the code up to the cursor is used first. Failing that, the
         ' first object-type argument that is not a ParamArray is used.
         Dim lastVariable As Variable = VariableLocator.LastObjectVariable(CodeContext.CurrentLine.Procedure.Variables, CodeContext.CurrentLine.Procedure.CodeUpToCurrentCodeLine())
-        Dim s As String = String.Empty
+        Dim objectName As String = String.Empty
 
         If Not IsNothing(lastVariable) Then
-            s = lastVariable.Name
+            objectName = lastVariable.Name
         Else
             For Each a As Argument In CodeContext.CurrentLine.Procedure.Arguments
                 If VB6Helper.IsObjectType(a.Type) And Not a.IsParamArray Then
-                    s = a.Name
+                    objectName = a.Name
                     Exit For
                 End If
             Next
         End If
 
-        ' If neither is found, s stays empty and the line is plain "With ".
-        pBlock.Add("With " & s)
+        ' If neither is found, objectName stays empty and the line is plain "With ".
+        pBlock.Add("With " & objectName)
         pBlock.Add(vbTab & "<cursor>")
         pBlock.Add("End With")
 
