@@ -161,7 +161,7 @@ PROC_ERR:
 		Dim botLine As Integer
 		Dim botCol As Integer
 		Dim modifyLastLine As Boolean
-		Dim hasSelection As Boolean
+		Dim isBareCaret As Boolean
 		Dim text As String
 		Dim lines As Object
 		Dim i As Integer
@@ -179,7 +179,7 @@ PROC_ERR:
 		End If
 		
 		' True only for a bare caret, where start and end are the same point.
-		hasSelection = (botLine = topLine) And (topCol = botCol)
+		isBareCaret = (botLine = topLine) And (topCol = botCol)
 		
 		[module] = pane.CodeModule
 		text = [module].Lines(topLine, botLine - topLine + 1)
@@ -213,7 +213,7 @@ PROC_ERR:
 		End If
 		
 		' A bare caret is restored as a caret at its start column.
-		If hasSelection Then botCol = topCol
+		If isBareCaret Then botCol = topCol
 		
 		pane.SetSelection(topLine, topCol, botLine, botCol)
 		pane = Nothing
@@ -238,7 +238,7 @@ PROC_ERR:
 		Dim topCol As Integer
 		Dim topLine As Integer
 		Dim modifyLastLine As Boolean
-		Dim hasSelection As Boolean
+		Dim isBareCaret As Boolean
 		Dim text As String
 		Dim lines As Object
 		Dim i As Integer
@@ -255,7 +255,7 @@ PROC_ERR:
 			botLine = botLine - 1
 		End If
 		
-		hasSelection = (botLine = topLine) And (topCol = botCol)
+		isBareCaret = (botLine = topLine) And (topCol = botCol)
 		
 		[module] = pane.CodeModule
 		text = [module].Lines(topLine, botLine - topLine + 1)
@@ -294,7 +294,7 @@ PROC_ERR:
 		' each line
 		If modifyLastLine Then botLine = botLine + 1
 		
-		If hasSelection Then botCol = topCol
+		If isBareCaret Then botCol = topCol
 		
 		pane.SetSelection(topLine, topCol, botLine, botCol)
 		pane = Nothing
