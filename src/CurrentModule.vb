@@ -177,8 +177,8 @@ Friend Module CurrentModule
             If Text IsNot Nothing Then
                 ' With StartLine 0 or out of range, Lines returns "", so the array holds one empty
                 ' string.
-                Dim _lines As String = Lines(SelectedArea.StartLine, (SelectedArea.EndLine - SelectedArea.StartLine + 1))
-                aResult = _lines.Replace(ControlChars.Cr, "").Split(vbLf)
+                Dim selectedLinesText As String = Lines(SelectedArea.StartLine, (SelectedArea.EndLine - SelectedArea.StartLine + 1))
+                aResult = selectedLinesText.Replace(ControlChars.Cr, "").Split(vbLf)
             End If
 
             Return aResult
