@@ -20,7 +20,7 @@ Public Class ControlCodeExplorer
 
     ''' <summary>
     ''' These are VBE command bar control IDs. MenuExecute runs them through FindControl(Id:=...),
-    ''' and PopUpMenuCreate repeats the same values as literals.
+    ''' and PopUpMenuCreate adds its menu items with them.
     ''' </summary>
     Private Enum ecId
         Print = 4
@@ -1804,9 +1804,9 @@ Public Class ControlCodeExplorer
             ' The first ID supplies the caption from the built-in control with that ID, and the
             ' last ID supplies the face. These are the same IDs as the ecId members handled in
             ' MenuExecute.
-            CommandBarViewObject = CType(AddMenuCommand(mnuPopUp, 2553, Office.MsoControlType.msoControlButton, False, Nothing, "", True, 2553), Office.CommandBarButton)
-            CommandBarViewCode = CType(AddMenuCommand(mnuPopUp, 2558, Office.MsoControlType.msoControlButton, False, Nothing, "", True, 2558), Office.CommandBarButton)
-            CommandBarProperties = CType(AddMenuCommand(mnuPopUp, 2578, Office.MsoControlType.msoControlButton, True, Nothing, "", True, 2578), Office.CommandBarButton)
+            CommandBarViewObject = CType(AddMenuCommand(mnuPopUp, ecId.ViewObject, Office.MsoControlType.msoControlButton, False, Nothing, "", True, ecId.ViewObject), Office.CommandBarButton)
+            CommandBarViewCode = CType(AddMenuCommand(mnuPopUp, ecId.ViewCode, Office.MsoControlType.msoControlButton, False, Nothing, "", True, ecId.ViewCode), Office.CommandBarButton)
+            CommandBarProperties = CType(AddMenuCommand(mnuPopUp, ecId.Properties, Office.MsoControlType.msoControlButton, True, Nothing, "", True, ecId.Properties), Office.CommandBarButton)
             ' ID -1 means there is no built-in caption, so the caption is set just below. The item
             ' stays hidden unless a procedure node is selected.
             CommandBarGoTo = CType(AddMenuCommand(mnuPopUp, -1, Office.MsoControlType.msoControlButton, True, Nothing, "", False, 0, "GoToNextRecord"), Office.CommandBarButton)
@@ -1822,30 +1822,30 @@ Public Class ControlCodeExplorer
             CommandBarSelect.Caption = "&Select"
             CommandBarSelect.Visible = False
             CommandBarInsert = CType(AddMenuCommand(mnuPopUp, 32804, Office.MsoControlType.msoControlPopup, True, Nothing, "", False, 0), Office.CommandBarPopup)
-            CommandBarImportModule = CType(AddMenuCommand(mnuPopUp, 524, Office.MsoControlType.msoControlButton, False, Nothing, "", False, 0), Office.CommandBarButton)
+            CommandBarImportModule = CType(AddMenuCommand(mnuPopUp, ecId.Import, Office.MsoControlType.msoControlButton, False, Nothing, "", False, 0), Office.CommandBarButton)
             CommandBarImportModule.Caption = "&Import File..."
-            CommandBarExportModule = CType(AddMenuCommand(mnuPopUp, 525, Office.MsoControlType.msoControlButton, False, Nothing, "", False, 0), Office.CommandBarButton)
+            CommandBarExportModule = CType(AddMenuCommand(mnuPopUp, ecId.Export, Office.MsoControlType.msoControlButton, False, Nothing, "", False, 0), Office.CommandBarButton)
             CommandBarExportModule.Caption = "&Export File..."
             CommandBarComment = CType(AddMenuCommand(mnuPopUp, -1, Office.MsoControlType.msoControlButton, True, Nothing, "", False, 0, "CommentLines"), Office.CommandBarButton)
             CommandBarComment.Caption = "Comment"
             CommandBarComment.Visible = False
-            CommandBarRemove = CType(AddMenuCommand(mnuPopUp, 746, Office.MsoControlType.msoControlButton, False, Nothing, "", False, 0, "Delete"), Office.CommandBarButton)
+            CommandBarRemove = CType(AddMenuCommand(mnuPopUp, ecId.Remove, Office.MsoControlType.msoControlButton, False, Nothing, "", False, 0, "Delete"), Office.CommandBarButton)
             CommandBarNumberingAdd = CType(AddMenuCommand(mnuPopUp, -1, Office.MsoControlType.msoControlButton, True, Nothing, "", False, 0, "Numbering"), Office.CommandBarButton)
             CommandBarNumberingAdd.Caption = "&Add Line Numbers"
             CommandBarNumberingAdd.Visible = False
             CommandBarNumberingRemove = CType(AddMenuCommand(mnuPopUp, -1, Office.MsoControlType.msoControlButton, False, Nothing, "", False, 0), Office.CommandBarButton)
             CommandBarNumberingRemove.Caption = "Remove Line Numbers"
             CommandBarNumberingRemove.Visible = False
-            CommandBarPrint = CType(AddMenuCommand(mnuPopUp, 4, Office.MsoControlType.msoControlButton, True, Nothing, "", True, 4), Office.CommandBarButton)
+            CommandBarPrint = CType(AddMenuCommand(mnuPopUp, ecId.Print, Office.MsoControlType.msoControlButton, True, Nothing, "", True, ecId.Print), Office.CommandBarButton)
             CommandBarPrintAsHTML = CType(AddMenuCommand(mnuPopUp, -1, Office.MsoControlType.msoControlButton, False, Nothing, "", False, 0, "PrintAsHtml"), Office.CommandBarButton)
             CommandBarPrintAsHTML.Caption = "Print as &HTML"
 
             If CommandBarInsert IsNot Nothing Then
-                CommandBarAddProcedure = CType(AddMenuCommand(mnuPopUp, 559, Office.MsoControlType.msoControlButton, False, CommandBarInsert, "", True, 559), Office.CommandBarButton)
+                CommandBarAddProcedure = CType(AddMenuCommand(mnuPopUp, ecId.AddProcedure, Office.MsoControlType.msoControlButton, False, CommandBarInsert, "", True, ecId.AddProcedure), Office.CommandBarButton)
                 CommandBarInsert.Caption = "I&nsert"
-                CommandBarAddModule = CType(AddMenuCommand(mnuPopUp, 3039, Office.MsoControlType.msoControlButton, False, CommandBarInsert, "", True, 3039), Office.CommandBarButton)
-                CommandBarAddClassModule = CType(AddMenuCommand(mnuPopUp, 2579, Office.MsoControlType.msoControlButton, False, CommandBarInsert, "", True, 2579), Office.CommandBarButton)
-                CommandBarAddUserForm = CType(AddMenuCommand(mnuPopUp, 512, Office.MsoControlType.msoControlButton, False, CommandBarInsert, "", True, 512), Office.CommandBarButton)
+                CommandBarAddModule = CType(AddMenuCommand(mnuPopUp, ecId.AddModule, Office.MsoControlType.msoControlButton, False, CommandBarInsert, "", True, ecId.AddModule), Office.CommandBarButton)
+                CommandBarAddClassModule = CType(AddMenuCommand(mnuPopUp, ecId.AddClassModule, Office.MsoControlType.msoControlButton, False, CommandBarInsert, "", True, ecId.AddClassModule), Office.CommandBarButton)
+                CommandBarAddUserForm = CType(AddMenuCommand(mnuPopUp, ecId.AddUserForm, Office.MsoControlType.msoControlButton, False, CommandBarInsert, "", True, ecId.AddUserForm), Office.CommandBarButton)
             End If
 
             ' customize popup menu
