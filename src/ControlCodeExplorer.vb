@@ -1249,14 +1249,14 @@ Public Class ControlCodeExplorer
                 Else
 
                     Dim vbProcKind As VBIDE.vbext_ProcKind = VBIDE.vbext_ProcKind.vbext_pk_Proc
-                    Dim s As Integer, c As Integer, sline As Integer, ecol As Integer
-                    .GetSelection(s, c, sline, ecol)
+                    Dim startLine As Integer, startCol As Integer, endLine As Integer, endCol As Integer
+                    .GetSelection(startLine, startCol, endLine, endCol)
 
                     ' An empty name means the cursor is in the declarations section, so the
                     ' (Declarations) node is targeted.
-                    procName = .CodeModule.ProcOfLine(sline, vbProcKind)
+                    procName = .CodeModule.ProcOfLine(endLine, vbProcKind)
                     If Not String.IsNullOrEmpty(procName) Then
-                        vbProcKind = Helper.CorrectProcType(.CodeModule, procName, sline)
+                        vbProcKind = Helper.CorrectProcType(.CodeModule, procName, endLine)
                         Select Case vbProcKind
                             Case VBIDE.vbext_ProcKind.vbext_pk_Proc
                                 ' nop (continue)
@@ -1506,8 +1506,8 @@ Public Class ControlCodeExplorer
     Private Sub PositionSet(node As TreeNode, Optional blnSetCodePosition As Boolean = True, Optional blnSelectCodeItem As Boolean = False)
 
         Dim selLine As Integer = 0
-        Dim selColStart As Integer = 1
-        Dim selColEnd As Integer = 0
+        Dim selEndCol As Integer = 1
+        Dim selEndLine As Integer = 0
 
         Dim ProcName As String = ""
         Dim ProcType As VBIDE.vbext_ProcKind
@@ -1543,24 +1543,24 @@ Public Class ControlCodeExplorer
                         ProcName = ProcName.Split(" "c)(0)
                         If ProcName Like WordDeclarations Then
                             selLine = 1
-                            selColEnd = .CountOfDeclarationLines
+                            selEndLine = .CountOfDeclarationLines
                         Else
                             selLine = .ProcBodyLine(ProcName, ProcType)
-                            ' selColEnd holds a line number here, the last line of the procedure.
+                            ' selEndLine is the last line of the procedure.
                             ' With ProcStartLine 10 and ProcCountLines 6, it is 15.
-                            selColEnd = .ProcStartLine(ProcName, ProcType) + .ProcCountLines(ProcName, ProcType) - 1
+                            selEndLine = .ProcStartLine(ProcName, ProcType) + .ProcCountLines(ProcName, ProcType) - 1
                         End If
-                        If selColEnd = 0 Then selColEnd = 1
-                        selColStart = .Lines(selColEnd, 1).Length + 1
+                        If selEndLine = 0 Then selEndLine = 1
+                        selEndCol = .Lines(selEndLine, 1).Length + 1
 
                         ' Without blnSelectCodeItem, the selection collapses to a caret at column
                         ' 1 of the procedure's first line.
                         If Not blnSelectCodeItem Then
-                            selColEnd = selLine
-                            selColStart = 1
+                            selEndLine = selLine
+                            selEndCol = 1
                         End If
 
-                        .CodePane.SetSelection(selLine, 1, selColEnd, selColStart)
+                        .CodePane.SetSelection(selLine, 1, selEndLine, selEndCol)
                     End If
                     SetFocusInCode(.CodePane)
                 End With
@@ -2384,9 +2384,9 @@ Public Class ControlCodeExplorer
                 ' The selection runs from the first line after the procedure's declaration lines
                 ' to its end line before the numbering call.
                 Dim selLine As Integer = proc.ProcBodyStartLine + proc.DeclarationLines
-                Dim selColEnd As Integer = proc.ProcBodyEndLine
+                Dim selEndLine As Integer = proc.ProcBodyEndLine
                 CodeMod.CodePane.Show()
-                CodeMod.CodePane.SetSelection(selLine, 1, selColEnd, 1000)
+                CodeMod.CodePane.SetSelection(selLine, 1, selEndLine, 1000)
                 NumberLines.NumberLinesAdd(0)
             Catch ex As Exception
                 Helper.ReportError(ex, "There was an error in CodeVBA. This may be due to a programming bug.", "", "The action you requested was not performed.")
@@ -2406,9 +2406,9 @@ Public Class ControlCodeExplorer
                 Dim CodeMod As VBIDE.CodeModule = VBComponentGet(tvCodeExplorer.SelectedNode).CodeModule
                 Dim proc As New Procedure(CodeMod, ProcName)
                 Dim selLine As Integer = proc.ProcBodyStartLine + proc.DeclarationLines
-                Dim selColEnd As Integer = proc.ProcBodyEndLine
+                Dim selEndLine As Integer = proc.ProcBodyEndLine
                 CodeMod.CodePane.Show()
-                CodeMod.CodePane.SetSelection(selLine, 1, selColEnd, 1000)
+                CodeMod.CodePane.SetSelection(selLine, 1, selEndLine, 1000)
                 NumberLines.NumberLinesRemove()
             Catch ex As Exception
                 Helper.ReportError(ex, "There was an error in CodeVBA. This may be due to a programming bug.", "", "The action you requested was not performed.")
