@@ -36,10 +36,10 @@ Module NumberLines
         Dim lngInt%, lngOther%
         Dim strLine$, strLineNoSpaces$
         Dim Declarations$
-        Dim lngSelStart%
-        Dim lngSelLength%
-        Dim i As Integer ' help var
-        Dim intEndProc% ' proc endline
+        Dim intStartLine%
+        Dim intStartColumn%
+        Dim intEndColumn As Integer
+        Dim intEndLine%
 
         On Error GoTo CatchExceptions
         ' Matching is by prefix, ignoring case, against the trimmed line. Any line starting with
@@ -62,13 +62,13 @@ Module NumberLines
         End With
         ' GetSelection returns start line, start column, end line and end column, in that order,
         ' into these variables.
-        objCP.GetSelection(lngSelStart, lngSelLength, _
-                            intEndProc, i)
+        objCP.GetSelection(intStartLine, intStartColumn, _
+                            intEndLine, intEndColumn)
         ' An end column of 1 means no text of the last line is selected, so that line drops out of
         ' the range unless it is also the first line.
-        If i = 1 Then
-            If intEndProc > lngSelStart Then
-                intEndProc -= 1
+        If intEndColumn = 1 Then
+            If intEndLine > intStartLine Then
+                intEndLine -= 1
             End If
         End If
         If lngAddingNumber = 0 Then
@@ -81,7 +81,7 @@ Module NumberLines
             ''
             ' Start to set the line number, from the selected line, or the first line after the
             ' declarations, to the last line of the selection
-            For lngInt = Math.Max(lngSelStart, .CountOfDeclarationLines + 1) To intEndProc
+            For lngInt = Math.Max(intStartLine, .CountOfDeclarationLines + 1) To intEndLine
 
                 ' Get the line
                 strLine = .Lines(lngInt, 1)
@@ -152,8 +152,8 @@ Module NumberLines
 
         ' Restores the selection that was read at the start, using the possibly shortened end
         ' line.
-        objCP.SetSelection(lngSelStart, lngSelLength, _
-                            intEndProc, i)
+        objCP.SetSelection(intStartLine, intStartColumn, _
+                            intEndLine, intEndColumn)
 
         objOR = Nothing
         objCP = Nothing
@@ -405,8 +405,8 @@ CatchExceptions:
         Dim lngInt As Integer
         Dim lngCodeLineStart As Integer
         Dim lngCodeLineEnd As Integer
-        Dim lngSelStart As Integer
-        Dim lngSelLength As Integer
+        Dim lngStartColumn As Integer
+        Dim lngEndColumn As Integer
         Dim objOR As VBIDE.CodeModule
         Dim objCP As VBIDE.CodePane
         Dim strModuleLine As String
@@ -418,9 +418,8 @@ CatchExceptions:
 1000:
         With Connect.CurrentVBE
             objCP = .ActiveCodePane
-            ' Here lngSelStart receives the start column and lngSelLength the end column.
-            objCP.GetSelection(lngCodeLineStart, lngSelStart, _
-                               lngCodeLineEnd, lngSelLength)
+            objCP.GetSelection(lngCodeLineStart, lngStartColumn, _
+                               lngCodeLineEnd, lngEndColumn)
             objOR = objCP.CodeModule
         End With
 
@@ -445,8 +444,8 @@ CatchExceptions:
 
         End With
 
-        objCP.SetSelection(lngCodeLineStart, lngSelStart, _
-                           lngCodeLineEnd, lngSelLength)
+        objCP.SetSelection(lngCodeLineStart, lngStartColumn, _
+                           lngCodeLineEnd, lngEndColumn)
         objOR = Nothing
         objCP = Nothing
 Exit_Proc:
