@@ -54,7 +54,7 @@ Module NumberLines
         NumberLinesRemove()
 
         Dim objCP As VBIDE.CodePane
-        Dim objOR As VBIDE.CodeModule
+        Dim objCM As VBIDE.CodeModule
         With Connect.CurrentVBE
             ''
             ' Get the current selection position, then, gets the active CodePane and CodeModule
@@ -74,9 +74,9 @@ Module NumberLines
         If lngAddingNumber = 0 Then
             lngAddingNumber = 1000
         End If
-        objOR = objCP.CodeModule
+        objCM = objCP.CodeModule
         ' now do number line addition
-        With objOR
+        With objCM
 
             ''
             ' Start to set the line number, from the selected line, or the first line after the
@@ -155,7 +155,7 @@ Module NumberLines
         objCP.SetSelection(intStartLine, intStartColumn, _
                             intEndLine, intEndColumn)
 
-        objOR = Nothing
+        objCM = Nothing
         objCP = Nothing
 Exit_Proc:
         Exit Sub
@@ -407,7 +407,7 @@ CatchExceptions:
         Dim lngCodeLineEnd As Integer
         Dim lngStartColumn As Integer
         Dim lngEndColumn As Integer
-        Dim objOR As VBIDE.CodeModule
+        Dim objCM As VBIDE.CodeModule
         Dim objCP As VBIDE.CodePane
         Dim strModuleLine As String
         Dim strIsUnNumbered As String
@@ -420,12 +420,12 @@ CatchExceptions:
             objCP = .ActiveCodePane
             objCP.GetSelection(lngCodeLineStart, lngStartColumn, _
                                lngCodeLineEnd, lngEndColumn)
-            objOR = objCP.CodeModule
+            objCM = objCP.CodeModule
         End With
 
         ''
         ' Loop when the module's line is part of the selection
-        With objOR
+        With objCM
             For lngInt = lngCodeLineStart To lngCodeLineEnd
                 strModuleLine = .Lines(lngInt, 1)
                 ''
@@ -446,7 +446,7 @@ CatchExceptions:
 
         objCP.SetSelection(lngCodeLineStart, lngStartColumn, _
                            lngCodeLineEnd, lngEndColumn)
-        objOR = Nothing
+        objCM = Nothing
         objCP = Nothing
 Exit_Proc:
         Exit Sub
