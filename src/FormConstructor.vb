@@ -75,9 +75,9 @@ Public Class FormConstructor
             }
             ' The grid's only row at this point gets the same defaults UserAddedRow gives to later
             ' rows.
-            grdControls.Rows(0).Cells(1).Value = "String"
-            grdControls.Rows(0).Cells(2).Value = "TextBox"
-            grdControls.Rows(0).Cells(3).Value = True
+            grdControls.Rows(0).Cells(Columns.ColumnDataType).Value = "String"
+            grdControls.Rows(0).Cells(Columns.ColumnControlType).Value = "TextBox"
+            grdControls.Rows(0).Cells(Columns.ColumnRequired).Value = True
             ' Select Case True runs the first case that is True. Type and class builders hide
             ' Control Type and Required, but their cells keep the defaults, and OK still reads
             ' them.
@@ -85,12 +85,12 @@ Public Class FormConstructor
                 Case Builder Is Nothing
                     Return
                 Case TypeOf Builder Is TypeBuilder
-                    grdControls.Columns(2).Visible = False
-                    grdControls.Columns(3).Visible = False
+                    grdControls.Columns(Columns.ColumnControlType).Visible = False
+                    grdControls.Columns(Columns.ColumnRequired).Visible = False
                     GroupBoxFields.Text = "Fields"
                 Case TypeOf Builder Is ClassBuilder
-                    grdControls.Columns(2).Visible = False
-                    grdControls.Columns(3).Visible = False
+                    grdControls.Columns(Columns.ColumnControlType).Visible = False
+                    grdControls.Columns(Columns.ColumnRequired).Visible = False
                     GroupBoxFields.Text = "Fields"
             End Select
         Catch ex As Exception
@@ -105,8 +105,8 @@ Public Class FormConstructor
             For Each gridRow As DataGridViewRow In grdControls.Rows
                 ' Rows with no Name are skipped, including the empty row at the bottom of the
                 ' grid. An empty Required cell gives False.
-                If gridRow.Cells(0).Value IsNot Nothing Then
-                    BuilderItems.Add(New BuilderItem(CStr(gridRow.Cells(0).Value), CStr(gridRow.Cells(1).Value), CStr(gridRow.Cells(2).Value), CBool(gridRow.Cells(3).Value)))
+                If gridRow.Cells(Columns.ColumnName).Value IsNot Nothing Then
+                    BuilderItems.Add(New BuilderItem(CStr(gridRow.Cells(Columns.ColumnName).Value), CStr(gridRow.Cells(Columns.ColumnDataType).Value), CStr(gridRow.Cells(Columns.ColumnControlType).Value), CBool(gridRow.Cells(Columns.ColumnRequired).Value)))
                 End If
             Next
 
@@ -156,21 +156,21 @@ Public Class FormConstructor
     End Sub
 
     Private Sub grdControls_CellValueChanged(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles grdControls.CellValueChanged
-        If e.RowIndex >= 0 AndAlso e.ColumnIndex = 0 Then
+        If e.RowIndex >= 0 AndAlso e.ColumnIndex = Columns.ColumnName Then
 
             If grdControls.Rows(e.RowIndex).Cells(e.ColumnIndex).Value Is Nothing Then
             Else
                 ' Cell 4 is the delete column. Its button is enabled only after the row has a
                 ' name.
-                DirectCast(grdControls.Rows(e.RowIndex).Cells(4), DataGridViewImageButtonDeleteCell).Enabled = True
-                DirectCast(grdControls.Rows(e.RowIndex).Cells(4), DataGridViewImageButtonDeleteCell).ButtonState = System.Windows.Forms.VisualStyles.PushButtonState.Normal
+                DirectCast(grdControls.Rows(e.RowIndex).Cells(Columns.ColumnDelete), DataGridViewImageButtonDeleteCell).Enabled = True
+                DirectCast(grdControls.Rows(e.RowIndex).Cells(Columns.ColumnDelete), DataGridViewImageButtonDeleteCell).ButtonState = System.Windows.Forms.VisualStyles.PushButtonState.Normal
             End If
             grdControls.Invalidate()
         End If
     End Sub
 
     Private Sub grdControls_EditingControlShowing(sender As Object, e As DataGridViewEditingControlShowingEventArgs) Handles grdControls.EditingControlShowing
-        If TypeOf e.Control Is DataGridViewComboBoxEditingControl AndAlso grdControls.CurrentCell.ColumnIndex = 1 Then
+        If TypeOf e.Control Is DataGridViewComboBoxEditingControl AndAlso grdControls.CurrentCell.ColumnIndex = Columns.ColumnDataType Then
 
             Dim cb As ComboBox = TryCast(e.Control, ComboBox)
             If cb IsNot Nothing Then
@@ -188,15 +188,15 @@ Public Class FormConstructor
         ' Boolean switches Control Type to CheckBox and every other type to TextBox, replacing
         ' whatever was picked there before.
         If combo.Text = "Boolean" Then
-            grdControls.Rows(CInt(rowIndex)).Cells(2).Value = "CheckBox"
+            grdControls.Rows(CInt(rowIndex)).Cells(Columns.ColumnControlType).Value = "CheckBox"
         Else
-            grdControls.Rows(CInt(rowIndex)).Cells(2).Value = "TextBox"
+            grdControls.Rows(CInt(rowIndex)).Cells(Columns.ColumnControlType).Value = "TextBox"
         End If
     End Sub
     Private Sub grdControls_UserAddedRow(sender As Object, e As DataGridViewRowEventArgs) Handles grdControls.UserAddedRow
-        e.Row.Cells(1).Value = "String"
-        e.Row.Cells(2).Value = "TextBox"
-        e.Row.Cells(3).Value = True
+        e.Row.Cells(Columns.ColumnDataType).Value = "String"
+        e.Row.Cells(Columns.ColumnControlType).Value = "TextBox"
+        e.Row.Cells(Columns.ColumnRequired).Value = True
     End Sub
 
     Private Sub SetGridButtonState(ByVal dgv As System.Windows.Forms.DataGridView, ByVal rowIndex As Integer, ByVal columnIndex As Integer, ByVal pushButtonState As System.Windows.Forms.VisualStyles.PushButtonState)
