@@ -184,13 +184,13 @@ Public Class FormConstructor
 
     Private Sub DataType_SelectedIndexChanged(sender As Object, e As EventArgs)
         Dim combo As ComboBox = TryCast(sender, ComboBox)
-        Dim rowIndex As Long = grdControls.CurrentRow.Index
+        Dim rowIndex As Integer = grdControls.CurrentRow.Index
         ' Boolean switches Control Type to CheckBox and every other type to TextBox, replacing
         ' whatever was picked there before.
         If combo.Text = "Boolean" Then
-            grdControls.Rows(CInt(rowIndex)).Cells(Columns.ColumnControlType).Value = "CheckBox"
+            grdControls.Rows(rowIndex).Cells(Columns.ColumnControlType).Value = "CheckBox"
         Else
-            grdControls.Rows(CInt(rowIndex)).Cells(Columns.ColumnControlType).Value = "TextBox"
+            grdControls.Rows(rowIndex).Cells(Columns.ColumnControlType).Value = "TextBox"
         End If
     End Sub
     Private Sub grdControls_UserAddedRow(sender As Object, e As DataGridViewRowEventArgs) Handles grdControls.UserAddedRow
