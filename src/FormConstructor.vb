@@ -121,7 +121,7 @@ Public Class FormConstructor
         Me.Close()
     End Sub
 
-    Private Sub txtUserFormName_TextChanged(sender As System.Object, e As System.EventArgs) Handles txtObjectName.TextChanged
+    Private Sub txtObjectName_TextChanged(sender As System.Object, e As System.EventArgs) Handles txtObjectName.TextChanged
         ' Any non-empty name enables Create, even one made only of spaces.
         OK_Button.Enabled = Not String.IsNullOrEmpty(txtObjectName.Text)
     End Sub
