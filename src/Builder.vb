@@ -86,7 +86,7 @@ Public Class ClassCreator
                     sPrefix = "cls"
                 End If
                 sName = VB6Helper.NormalizeVBAName(sPrefix & Name, 31)
-                Dim cer As Integer = 0
+                Dim counter As Integer = 0
                 Dim strUnique As String = ""
                 ' A counter is appended until no component has the name, e.g. clsPerson,
                 ' clsPerson1, clsPerson2.
@@ -94,8 +94,8 @@ Public Class ClassCreator
                     Dim found As Boolean = False
                     For Each cp As VBComponent In Project.VBComponents
                         If cp.Name = sName & strUnique Then
-                            cer = cer + 1
-                            strUnique = cer.ToString
+                            counter = counter + 1
+                            strUnique = counter.ToString
                             found = True
                             Exit For
                         End If
