@@ -9,15 +9,15 @@ Public Class CustomDataTypeCreator
 
         Dim strFields As String = ""
 
-        Dim c As VBIDE.VBComponent = Nothing
+        Dim moduleForInserting As VBIDE.VBComponent = Nothing
 
         Try
 
-            TestTypeName(Me.Name, c)
+            TestTypeName(Me.Name, moduleForInserting)
 
-            ' c is Nothing when there is no active module or the type name was already found, so
-            ' nothing is inserted.
-            If c Is Nothing Then
+            ' moduleForInserting is Nothing when there is no active module or the type name was
+            ' already found, so nothing is inserted.
+            If moduleForInserting Is Nothing Then
                 Return
             End If
 
@@ -33,22 +33,22 @@ Public Class CustomDataTypeCreator
                     ' Type Point", two tab-indented "As Long" lines, then "End Type".
                     Dim strType As String = "Public Type " & Me.Name & vbCrLf & strFields & "End Type"
 
-                    If c.CodeModule.CountOfDeclarationLines = 0 Then
-                        c.CodeModule.InsertLines(1, strType)
+                    If moduleForInserting.CodeModule.CountOfDeclarationLines = 0 Then
+                        moduleForInserting.CodeModule.InsertLines(1, strType)
                     Else
                         ' Looping back from the last declaration line means that the type goes
                         ' directly after the last Option statement, below any comment above them,
                         ' or at line 1 when there is none.
-                        For i As Integer = c.CodeModule.CountOfDeclarationLines To 0 Step -1
-                            If i = 0 OrElse c.CodeModule(i, 1).TrimStart.StartsWith("Option ") Then
-                                c.CodeModule.InsertLines(i + 1, strType)
+                        For i As Integer = moduleForInserting.CodeModule.CountOfDeclarationLines To 0 Step -1
+                            If i = 0 OrElse moduleForInserting.CodeModule(i, 1).TrimStart.StartsWith("Option ") Then
+                                moduleForInserting.CodeModule.InsertLines(i + 1, strType)
                                 Exit For
                             End If
                         Next
                     End If
 
                     ' Set only after an insert, so it stays unchanged when nothing was added.
-                    Me.VBComponent = c
+                    Me.VBComponent = moduleForInserting
 
                 End If
 
