@@ -152,9 +152,9 @@ Public Class ControlCodeExplorer
 
         Dim pt As Point = tv.PointToClient(New Point(e.X, e.Y))
 
-        Dim destNode As TreeNode = CType(sender, TreeView).GetNodeAt(pt) ' Get the node underneath the mouse.
-        If CType(sender, TreeView).SelectedNode IsNot destNode Then
-            CType(sender, TreeView).SelectedNode = destNode
+        Dim destNode As TreeNode = tv.GetNodeAt(pt) ' Get the node underneath the mouse.
+        If tv.SelectedNode IsNot destNode Then
+            tv.SelectedNode = destNode
 
             ' The dragged item is looked up by the TreeNodeEx type. Only TreeNodeEx nodes (modules
             ' and procedures) can be read back here.
