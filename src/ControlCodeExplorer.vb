@@ -2204,10 +2204,10 @@ Public Class ControlCodeExplorer
         NodeDoubleClick(tvCodeExplorer.SelectedNode)
 
         CodeContext.CodeContext.Refresh()
-        Dim m_cbbPrintAsHTML As New CommandBarButtonExecuteCommand
-        m_cbbPrintAsHTML.Command = "PrintAsHTML"
-        m_cbbPrintAsHTML.Execute()
-        m_cbbPrintAsHTML.Dispose()
+        Dim cbbPrintAsHTML As New CommandBarButtonExecuteCommand
+        cbbPrintAsHTML.Command = "PrintAsHTML"
+        cbbPrintAsHTML.Execute()
+        cbbPrintAsHTML.Dispose()
 
     End Sub
 
@@ -2298,21 +2298,21 @@ Public Class ControlCodeExplorer
                 ' inserted. Property procedures get only their name inserted.
                 If ProcName = tvCodeExplorer.SelectedNode.Text.Trim Then
 
-                    Dim m_cbbCallProcedure As New CommandBarButtonCallProcedure
-                    m_cbbCallProcedure.Procedure = New Procedure(VBComponentGet(tvCodeExplorer.SelectedNode).CodeModule, ProcName)
-                    m_cbbCallProcedure.Procedure.Source = WordProject
-                    AppToolbar.LastMenuClickCalledProcedure = m_cbbCallProcedure.Procedure
-                    m_cbbCallProcedure.Execute()
-                    m_cbbCallProcedure.Dispose()
+                    Dim cbbCallProcedure As New CommandBarButtonCallProcedure
+                    cbbCallProcedure.Procedure = New Procedure(VBComponentGet(tvCodeExplorer.SelectedNode).CodeModule, ProcName)
+                    cbbCallProcedure.Procedure.Source = WordProject
+                    AppToolbar.LastMenuClickCalledProcedure = cbbCallProcedure.Procedure
+                    cbbCallProcedure.Execute()
+                    cbbCallProcedure.Dispose()
 
                 Else
 
-                    Dim m_cbbInsertName As New CommandBarButtonInsertName
-                    m_cbbInsertName.NameText = ProcName
-                    m_cbbInsertName.NameType = "DoNothing"
+                    Dim cbbInsertName As New CommandBarButtonInsertName
+                    cbbInsertName.NameText = ProcName
+                    cbbInsertName.NameType = "DoNothing"
                     AppToolbar.LastMenuClickCalledProcedure = Nothing
-                    m_cbbInsertName.Execute()
-                    m_cbbInsertName.Dispose()
+                    cbbInsertName.Execute()
+                    cbbInsertName.Dispose()
 
                 End If
 
