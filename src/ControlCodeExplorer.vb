@@ -1099,7 +1099,7 @@ Public Class ControlCodeExplorer
 
         ' This collects every component node that still has a component behind it. Any node found
         ' in a folder but not in this list is removed below.
-        Dim majorFolderNodes As New List(Of TreeNodeEx)
+        Dim presentComponentNodes As New List(Of TreeNodeEx)
 
         ' Investigate all components in the project and insert new modules
         For Each vbComponent As VBIDE.VBComponent In vbProject.VBComponents
@@ -1121,7 +1121,7 @@ Public Class ControlCodeExplorer
             End If
 
             If ComponentNode IsNot Nothing Then
-                majorFolderNodes.Add(ComponentNode)
+                presentComponentNodes.Add(ComponentNode)
             End If
 
         Next
@@ -1146,7 +1146,7 @@ Public Class ControlCodeExplorer
             For j As Integer = folderNode.Nodes.Count - 1 To 0 Step -1
                 Dim vbcNode As TreeNodeEx = CType(folderNode.Nodes(j), TreeNodeEx)
 
-                If Not majorFolderNodes.Contains(vbcNode) Then
+                If Not presentComponentNodes.Contains(vbcNode) Then
                     If _isTraceMode Then
                         xe.Add(New XElement("ComponentNodeRemove", New XAttribute("VBComponent", vbcNode.Text), New XAttribute("Time", Now.ToString("HH.mm.ss"))))
                     End If
@@ -1157,7 +1157,7 @@ Public Class ControlCodeExplorer
 
         Next
 
-        majorFolderNodes.Clear()
+        presentComponentNodes.Clear()
 
         ' Sorting is done only when something changed, because TreeNodeEx.Sort clears and re-adds
         ' every child.
