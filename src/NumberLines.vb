@@ -410,7 +410,7 @@ CatchExceptions:
         Dim objCM As VBIDE.CodeModule
         Dim objCP As VBIDE.CodePane
         Dim strModuleLine As String
-        Dim strIsUnNumbered As String
+        Dim strUnNumbered As String
 
         On Error GoTo CatchExceptions
         ''
@@ -431,13 +431,13 @@ CatchExceptions:
                 ''
                 ' Get the original line keeping the original tabulation
 1010:
-                strIsUnNumbered = GetLineWithoutNumber(strModuleLine)
+                strUnNumbered = GetLineWithoutNumber(strModuleLine)
                 ' Every line in the range is rewritten, and a line that would be empty is written
                 ' as a single space.
-                If Len(strIsUnNumbered) = 0 Then strIsUnNumbered = " "
+                If Len(strUnNumbered) = 0 Then strUnNumbered = " "
                 ''
                 ' Remove the old line and add the unnumbered one
-1014:           .ReplaceLine(lngInt, strIsUnNumbered)
+1014:           .ReplaceLine(lngInt, strUnNumbered)
 1020:
 
             Next
