@@ -280,7 +280,7 @@ Exit_Proc:
             CharAt = Mid(LineToSearch, index, 1)
 
             Select Case CharAt
-                Case Ghil()
+                Case QuoteChar()
                     QuotationMarkOpened = Not QuotationMarkOpened
                 Case "'"
                     If Not QuotationMarkOpened Then
@@ -364,11 +364,11 @@ CatchExceptions:
 
     ''
     ' Gets the char(s) used to highlight a string quote
-    Private Function Ghil(Optional ByVal All As Boolean = False) As String
+    Private Function QuoteChar(Optional ByVal All As Boolean = False) As String
 
-        Ghil = """"
+        QuoteChar = """"
         If All Then
-            Ghil = """"
+            QuoteChar = """"
         End If
 
     End Function
