@@ -31,7 +31,7 @@ End Class
 
 Public Class TypeBuilder
     Inherits Builder
-    ' Class module builder.
+    ' Type builder.
     Friend Property Name As String = Nothing
     Friend Property Fields As List(Of BuilderItem)
 
