@@ -28,7 +28,6 @@ Public Class CommandBarButtonGenerateClass
     End Sub
 
     Friend Sub Execute()
-        Dim typ = Me._reflectedObjectType
     End Sub
 
 End Class
