@@ -28,7 +28,7 @@ Friend Class CommandBarCheckboxSwitchPreference
                 End If
             End If
 
-            If _preferenceName = "ShowCodeExplorer" Then
+            If _preferenceName = Preferences.ShowCodeExplorer Then
                 ' This menu item is handed to AppToolbar.CodeExplorerMenuItem.
                 AppToolbar.CodeExplorerMenuItem = MenuItem
             End If

@@ -485,8 +485,8 @@ Public Class ControlCodeExplorer
                     If IsCodeWindow() Then
                         ProcessCurrentProcedure(xe)
                     End If
-                ElseIf Preferences.preferenceTable("ShowCodeExplorer") = "-1" Then
-                    Preferences.SetPreference("ShowCodeExplorer", "0")
+                ElseIf Preferences.preferenceTable(Preferences.ShowCodeExplorer) = "-1" Then
+                    Preferences.SetPreference(Preferences.ShowCodeExplorer, "0")
                     Try
                         If AppToolbar.CodeExplorerMenuItem IsNot Nothing Then
                             AppToolbar.CodeExplorerMenuItem.Checked = False
